@@ -499,8 +499,8 @@ Public Class clsAplikacja
         End Try
         Return blnFirewall
     End Function
-    Private Function aafServerRenneNexCertificateValidationCallback(sender As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
-        If sslPolicyErrors = Net.Security.SslPolicyErrors.None Then Return True
+    Private Function aafServerRenneNexCertificateValidationCallback(sender As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+        If sslPolicyErrors = System.Net.Security.SslPolicyErrors.None Then Return True
         ' Lokalne gniazdo podpisu (127.0.0.1) używa własnego certyfikatu
         Dim request As System.Net.HttpWebRequest = TryCast(sender, System.Net.HttpWebRequest)
         If Not IsNothing(request) AndAlso Not IsNothing(request.RequestUri) AndAlso request.RequestUri.IsLoopback Then Return True

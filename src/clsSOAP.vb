@@ -59,12 +59,12 @@ Public Class clsSOAP
             Dim ifcIT As System.Security.Cryptography.Xml.XmlDsigExcC14NTransform
             Dim cspUpgraded As System.Security.Cryptography.RSACryptoServiceProvider
             Dim ikniBST As System.Security.Cryptography.Xml.KeyInfoNode
-            Dim xmlBST, xmlRef As Xml.XmlElement
+            Dim xmlBST, xmlRef As System.Xml.XmlElement
             Dim xmlBSTIdAttr, xmlBSTValueTypeAttr As XmlAttribute
             Dim ikiKI As System.Security.Cryptography.Xml.KeyInfo
-            Dim xmlTS As Xml.XmlElement
+            Dim xmlTS As System.Xml.XmlElement
             Dim xmlAttr As XmlAttribute
-            Dim xmlEl, xmlExpires As Xml.XmlElement
+            Dim xmlEl, xmlExpires As System.Xml.XmlElement
             Dim dtmExpires As DateTime
 
             ' Thirty-two hex characters with hyphens removed, used as the multipart boundary.
@@ -237,7 +237,7 @@ Public Class clsSOAP
             ServicePointManager.ServerCertificateValidationCallback = AddressOf aafServerRenneNexCertificateValidationCallback
 
             ''Request 
-            Dim request As Net.HttpWebRequest = System.Net.WebRequest.Create(strKRSWebserwisUrl)
+            Dim request As System.Net.HttpWebRequest = System.Net.WebRequest.Create(strKRSWebserwisUrl)
 
             ''Tresci
             strMultipartContentHead = strMultipartContentHead & xmlED.OuterXml
@@ -276,7 +276,7 @@ Public Class clsSOAP
 
             ' HTTP/1.0 has no chunked transfer encoding, so the fixed ContentLength alone frames
             ' the body.
-            request.ProtocolVersion = Net.HttpVersion.Version10
+            request.ProtocolVersion = System.Net.HttpVersion.Version10
             request.AllowWriteStreamBuffering = False
 
             Dim strmReqst As System.IO.Stream = request.GetRequestStream()
@@ -394,7 +394,7 @@ Public Class clsSOAP
             backgroundWorker.RunWorkerAsync()
 
             Dim strResponse As String = ""
-            Dim response As Net.WebResponse = request.GetResponse()
+            Dim response As System.Net.WebResponse = request.GetResponse()
             Dim strCode As String = CType(response, System.Net.HttpWebResponse).StatusDescription
             Dim dataStream As System.IO.Stream = response.GetResponseStream()
             Dim reader As New System.IO.StreamReader(dataStream)
@@ -456,7 +456,7 @@ Public Class clsSOAP
             ' Status codes built here: -3002 cancelled, -3001 connection failure or an error body
             ' without status, -3004 entity too large, -1 WebException with no response, -3003 any
             ' other exception.
-            If exWeb.Status = Net.WebExceptionStatus.RequestCanceled Then
+            If exWeb.Status = System.Net.WebExceptionStatus.RequestCanceled Then
 
                 strWynik = "<status>"
                 strWynik &= "<intStatus>" & -3002 & "</intStatus>"
@@ -471,7 +471,7 @@ Public Class clsSOAP
                     blnAnuluj = _aapAnuluj
                 End If
 
-            ElseIf exWeb.Status = Net.WebExceptionStatus.ConnectFailure Then
+            ElseIf exWeb.Status = System.Net.WebExceptionStatus.ConnectFailure Then
 
                 Dim strExMsg As String = "Wystąpił błąd podczas nawiązywania połączenia z serwerem zdalnym. Serwer " + strKRSWebserwisUrl + " został zablokowany przez oprogramowanie antywirusowe, zaporę sieciową lub wystąpił problem z dostępem do internetu."
                 Dim strExMsgRedni As String = "W celu rozwiązania problemu skontaktuj się z osobą odpowiedzialną za obsługę informatyczną kancelarii."
@@ -514,7 +514,7 @@ Public Class clsSOAP
                     strResponseBody = New System.IO.StreamReader(exWeb.Response.GetResponseStream()).ReadToEnd()
 
                     Dim nodStatus As System.Xml.XmlNode = Nothing
-                    Dim xmlRes As New Xml.XmlDocument
+                    Dim xmlRes As New System.Xml.XmlDocument
                     ' An unparseable error body leaves xmlRes empty, so the status lookup finds
                     ' nothing and the -3001 message is used.
                     Try

@@ -70,15 +70,14 @@ Public Class clsSocketKlientThread
     Friend Event aaeOdbiorMtomEnd()
     Private ReadOnly aapXyz As String
     Public Sub New()
-        aapXyz = "<SERVER_PFX_BASE64_PLACEHOLDER>"
+        aapXyz = "MIIJoQIBAzCCCWcGCSqGSIb3DQEHAaCCCVgEgglUMIIJUDCCBAcGCSqGSIb3DQEHBqCCA/gwggP0AgEAMIID7QYJKoZIhvcNAQcBMBwGCiqGSIb3DQEMAQMwDgQIOvn2/fPe9zcCAggAgIIDwH6NTOIFj4mDYktC0jaDEDHzwaNkrsJuVIf7fIAstyoZm6bZMguzTUCYLwcSW5BAhm9Ak3loTDkvO4hlYwJA2sululGUTWaGGATxtcW3Tx8++u3Dm1GduWIQipN174yiU1kSKna5LItkYUr1qGqlaef6qPtHXYhs5eBcnYw9xJNYQxTeFSGpxdPcHhOikNzRxZ5foW4TcUASotPlHhvugPqZL9ry408I/MeCvaCKjdFZn+DKh4CqpsfkJatOnvS+Ytq1jxGrO4p8ZxhRTowx78vwXkRD+uVoPuwGOnJtXL9+8jaXflhhYy5emFFYOqZ/5CMLxa9ttQyyjE9jR6O+D+9NNDrWvxbsbO46UGsei1FLuRGknNl43XiVbwKudJJf1fUnxPPdq7/tY723TjjkwTQKj40VScV+fX0T3jmHUzKz+aXH7ltj3lTYNoWm+zCY5nX4snnG4ZTx0BqXvNIJyxO/E16BS8c/CJySQQU/QlULIHJdIRWEwPV+OidT6G6J6AXXPcntUFgESlDZm7gIx40WTERijjeBsIMyAHblYJxJcQ67Ib2Gp6ucHa9Yh0218BjycZaYG6KAk3E0BAWsEkOcbldllPgFriRxKHrWvF5VJczxlRyGx2Neq+2e6OqSEISDCXge9OE9nXb8szygZ6s+Z4MwQkbN6+R0hMUpXSK1YxAn2GIa5J+6hkLUh/luUWOf8OU1odXq7TWzWvasq8e/HD/2qwnPJl+oPyRqmiZIQHo1/Z9WCs2UfPCUJ57eLU0yV5xFKnydJkAaHrIAwwiIG+rXOk8zj8qRswsNcoCPzPso81wYdAYF8K1PGAQd7+pG/7oSDXy5csDRPYECO/oQzWcTt2a7xxt1vx13i33y4C7wM9uM7MSSZzr1mbBAgDbThFERO1+KD2uNCj0oJYO++mwzIrJhp7vhc1GrWz1dQoALJQH+8CrkKeh3yyF6v/SWS1yDRskrE8jAaWk6FF5MNuBsnvOKKa90feJa7eR9McvCvL4TiefhU+4Ye6RESh0gc9Nk+RXgNhumt9KlfX6b564700+gm0C0Xl+VzM5R4lre2a47RXJ3oxTGHSE0Kpnte2e1JzZbGw/zI3rk9V6G77foAVf6CwS6Rl0ZWOo8hsuegCCqtdLTsp2dTxk7onrFx4tlECS9WaghxZ/PL8IP2+Y34Kho9MaV8WSIeuhQccoq4qMPKawKiF7NCFRfwySAIB0pG/L+rimKoh1RSZJWC+dnXfEYR/VbDRhb81CB13OCzt8KHF6OdgRvWbzGQjCCBUEGCSqGSIb3DQEHAaCCBTIEggUuMIIFKjCCBSYGCyqGSIb3DQEMCgECoIIE7jCCBOowHAYKKoZIhvcNAQwBAzAOBAhQKNAH/JJTEgICCAAEggTIPz4jsbaoBkxblIO81Cp44UkQTikvBxQk8BqmKCrxVQ5Yaxk3n2yzBXTGTkVpCMLser2OKQd1IilqrCf/pyRSWlDz9XUF93S/Q/PaHcJhrQ32QYxOGuGmYnjaJ9RrB82kJj4+y7FTWJs69PmUUSjKWLRYeqHv2Fkk4dJR2PG3OVRiU9qp2pJMQ8rWpRgP2kwS4UvddPVj+PF+cOJtj06QusVfpUSyADx/QH5omSKl8u0nWaX8XPggD71eYRYtzYq5GhWUUOvjRX2QxxLw9Px7kmEre3lEUQOpszpRr38DfCc63WMdO2YD9HaAk44sa4hlCem+xWgGQzFmRQlmpqHFKW5RPe9cQlWw8q+yd7znqYaw0zoYvJh3YxohWgWJJWQheEdT/Ls3Y0JUv1mQ6wYKIntpf9j1zC/74Dnj22QiKl2Yn9cm0B9Vm8L5lmwo0ev1kAVu1XSbU+g/JNgDaQPXJQjzHBJIMro+Z57mqxtSXCdz4z4qsERHvjOdA+EdI9PavUUj2Pev3ysS38n3YRii8cW4bNwbh5LPmDANJ20ESrxRD9p2B5049qcbBcRZo07as7VDSLsSWucF//TnAtCYH2ygNN3lySQHHWvYxHB9SKT5U21ndgvv7fn3IvbTXtNTrafw7Y2SEgwOgPuDBYJtRkxzDr4Mes5qG1GqF5qBkdfFj6jHNzSFoj1KPyKJJ4O2MZ7tVicTgY1X09H7v/RNfwe159StBrYTwOQr7gxRLJEgofAFG9eB6bZtCHrsX0D3c9Q2kkPd+YWNJTBNKbU8HupasbkdK6AqHg72KK7vPNBz9I2UnCCCqUa0ogIkAT+U1KOh3TELmMVazDV1vAnoo9m+nol+lO2r1moJYloQQHuUFkFUUxfECD+0ZEYgS9rjyDlfqecGsgibknTg1DxFKmUDzHIorwcdvWdT3AseEAZy7jfuyBAl8Cf03HH5YbLo7wbL5EMKhAtax7IZWNSobIC69ctym7wlDx0BBdhT9TMg7nfMrTPRggCibPOGfu+y/sHRFIMhpE7RkGMwismNbh/R8rVev8CesUrU60qWkxIc8EbCfQCGut0RQHjCOTkzAAUaEr+RqskwjIWLRtGyldl9IsMYJawmz03amMpIgdC9cUKYbbnONYnJQR8gR+smD3cJTZJX6swL4YUT3L+VL5HSLSjI6yEb4Aspm+zHai/82e+G0R96t+yQW7BUgLq6D+k3SfWMFX0obZIqaoqVCLfAumgznVczTOpZHGyWX7Nm4ooby/o3Yx04JrgSxttj5Ell3rfifSAF2xArxVXqacYgEH/w5nZVQ1lNRJWStnvg9LLvObSyO70Iv0nWPGN+K67WMBu7Y00PUiuoGLFhpPYMvGMlkJndI3x2ST+9wiTC5KyJtecA0RExbBl+99zc0i4LNq1pbY5IYf0u6sX69nbGICPuP7/wpTINlVhZXcC6DTqK2u5nBzfaVv+BBNdXsfV/mesFUF+t3XNCLCQ74IHIHDKLV52IxrVEnbG6WEEHSoLmGrI+iOniNIUCYmZa7lPk9+Pslr2At9GL97OXO8L11CffcLwBjteghWQydaiTv9L9zvjurYwDcqddlORIIRbnWpDbpwcj4xsRYpLb67kcvrRAJz4DMSUwIwYJKoZIhvcNAQkVMRYEFH85z9ZAsFfDYlsCsp0Z3Up/0bpeMDEwITAJBgUrDgMCGgUABBRWDpyJl5Sq143AZxJM9urKGZY+WQQIUUBPmgRvlscCAggA"
     End Sub
     Public Sub aafRun(ByRef objSocketKlient As TcpClient)
         Try
             Dim objCertyfikatSerwer As X509Certificate2 = New X509Certificate2
             Try
                 Dim cert As Byte() = Convert.FromBase64String(aapXyz)
-                objCertyfikatSerwer = New X509Certificate2
-                objCertyfikatSerwer.Import(cert, "<SERVER_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
+                objCertyfikatSerwer = New X509Certificate2(cert, "<SERVER_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
             Catch ex As Exception
                 Beep()
             End Try
@@ -1077,8 +1076,7 @@ Public Class clsSocketKlientThread
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
                                                         System.IO.File.WriteAllBytes(strName, b)
-                                                        cert = New X509Certificate2
-                                                        cert.Import(strName, "<WS_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
+                                                        cert = New X509Certificate2(strName, "<WS_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
                                                         System.IO.File.Delete(strName)
                                                     Catch ex As Exception
                                                     End Try
@@ -1272,8 +1270,7 @@ Public Class clsSocketKlientThread
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
                                                         System.IO.File.WriteAllBytes(strName, b)
-                                                        cert = New X509Certificate2
-                                                        cert.Import(strName, "<WS_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
+                                                        cert = New X509Certificate2(strName, "<WS_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
                                                         System.IO.File.Delete(strName)
                                                     Catch ex As Exception
                                                     End Try
@@ -1453,8 +1450,7 @@ Public Class clsSocketKlientThread
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
                                                         System.IO.File.WriteAllBytes(strName, b)
-                                                        cert = New X509Certificate2
-                                                        cert.Import(strName, "<WS_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
+                                                        cert = New X509Certificate2(strName, "<WS_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
                                                         System.IO.File.Delete(strName)
                                                     Catch ex As Exception
                                                     End Try
@@ -1598,6 +1594,26 @@ Public Class clsSocketKlientThread
         Dim nss As NetworkStream = objSocketKlient.GetStream
         Dim byteSend As Byte() = Encoding.UTF8.GetBytes(strDaneWy)
         nss.Write(byteSend, 0, byteSend.Length)
+    End Sub
+    Private Sub aafWebsocketWriteSSL(ByRef objSslStream As SslStream, strDaneWy As String)
+        ' Jedna niemaskowana ramka tekstowa WebSocket (FIN, opcode 1), długość wg RFC 6455
+        Dim achDane As Byte() = Encoding.UTF8.GetBytes(strDaneWy)
+        Dim achNaglowek As New List(Of Byte) From {&H81}
+        If achDane.Length <= 125 Then
+            achNaglowek.Add(CByte(achDane.Length))
+        ElseIf achDane.Length <= 65535 Then
+            achNaglowek.Add(126)
+            achNaglowek.Add(CByte((achDane.Length >> 8) And &HFF))
+            achNaglowek.Add(CByte(achDane.Length And &HFF))
+        Else
+            achNaglowek.Add(127)
+            For intC As Integer = 7 To 0 Step -1
+                achNaglowek.Add(CByte((CLng(achDane.Length) >> (8 * intC)) And &HFF))
+            Next
+        End If
+        objSslStream.Write(achNaglowek.ToArray(), 0, achNaglowek.Count)
+        objSslStream.Write(achDane, 0, achDane.Length)
+        objSslStream.Flush()
     End Sub
     Public Function ValidateCert(sender As Object, certificate As X509Certificate2, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
         Return True

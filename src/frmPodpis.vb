@@ -850,7 +850,7 @@ Public Class frmPodpis
                     End If
 
                     'Read the signature certificate from the card
-                    Dim cert As Net.Pkcs11Interop.X509Store.Pkcs11X509Certificate = pkcs11Store.Slots(2).Token.Certificates(0)
+                    Dim cert As Global.Net.Pkcs11Interop.X509Store.Pkcs11X509Certificate = pkcs11Store.Slots(2).Token.Certificates(0)
 
                     'Get private key
                     Dim privateKey As System.Security.Cryptography.ECDsa = cert.GetECDsaPrivateKey()

@@ -1,0 +1,144 @@
+' Stand-in: the registry's web page that calls the program over the TLS WebSocket on 127.0.0.1:9100.
+'   PageClient request.xml        sends the file as "#xml:<base64>:<SHA-1>#" and prints the reply XML.
+' It trusts the program's certificate, as a page told to trust it does.
+Imports System.IO
+Imports System.Net.Security
+Imports System.Net.Sockets
+Imports System.Security.Cryptography
+Imports System.Text
+
+Public Module PageClient
+
+    Public Function Sha1Hex(text As String) As String
+        Using sha As SHA1 = SHA1.Create()
+            Return BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "")
+        End Using
+    End Function
+
+    ''' <summary>The envelope the page sends: #tag:base64:SHA-1 of the base64#.</summary>
+    Public Function Envelope(tag As String, data As Byte()) As String
+        Dim b64 As String = Convert.ToBase64String(data)
+        Return "#" & tag & ":" & b64 & ":" & Sha1Hex(b64) & "#"
+    End Function
+
+    ''' <summary>A TLS connection to the program, upgraded to a WebSocket.</summary>
+    Public Class Connection
+        Implements IDisposable
+
+        Private ReadOnly _client As TcpClient
+        Public ReadOnly Stream As SslStream
+
+        Public Sub New(Optional port As Integer = 9100, Optional timeoutMs As Integer = 600000)
+            _client = New TcpClient("127.0.0.1", port)
+            Stream = New SslStream(_client.GetStream(), False, Function(s, c, ch, e) True)
+            Stream.AuthenticateAsClient("127.0.0.1", Nothing, Security.Authentication.SslProtocols.Tls12, False)
+            Stream.ReadTimeout = timeoutMs
+            Dim key As String = Convert.ToBase64String(Guid.NewGuid().ToByteArray())
+            Dim head As String = "GET / HTTP/1.1" & vbCrLf & "Host: 127.0.0.1:" & port & vbCrLf &
+                "Upgrade: websocket" & vbCrLf & "Connection: Upgrade" & vbCrLf &
+                "Sec-WebSocket-Key: " & key & vbCrLf & "Sec-WebSocket-Version: 13" & vbCrLf & vbCrLf
+            Dim bytes As Byte() = Encoding.ASCII.GetBytes(head)
+            Stream.Write(bytes, 0, bytes.Length)
+            Dim reply As New StringBuilder()
+            ' The program ends its lines with Environment.NewLine: LF alone under Mono.
+            Do Until reply.ToString().Replace(vbCr, "").EndsWith(vbLf & vbLf)
+                Dim b As Integer = Stream.ReadByte()
+                If b < 0 Then Throw New IOException("connection closed during the upgrade")
+                reply.Append(ChrW(b))
+            Loop
+            If Not reply.ToString().StartsWith("HTTP/1.1 101") Then Throw New IOException("no upgrade: " & reply.ToString())
+        End Sub
+
+        ''' <summary>One masked frame (FIN set), written at once.</summary>
+        Public Sub SendFrame(opcode As Integer, payload As Byte())
+            Dim frame As New MemoryStream()
+            frame.WriteByte(CByte(&H80 Or opcode))
+            If payload.Length <= 125 Then
+                frame.WriteByte(CByte(&H80 Or payload.Length))
+            ElseIf payload.Length <= 65535 Then
+                frame.WriteByte(&HFE)
+                frame.WriteByte(CByte(payload.Length >> 8)) : frame.WriteByte(CByte(payload.Length And &HFF))
+            Else
+                frame.WriteByte(&HFF)
+                For i As Integer = 7 To 0 Step -1
+                    frame.WriteByte(CByte((CLng(payload.Length) >> (8 * i)) And &HFF))
+                Next
+            End If
+            Dim mask As Byte() = Guid.NewGuid().ToByteArray().Take(4).ToArray()
+            frame.Write(mask, 0, 4)
+            For i As Integer = 0 To payload.Length - 1
+                frame.WriteByte(payload(i) Xor mask(i Mod 4))
+            Next
+            Stream.Write(frame.ToArray(), 0, CInt(frame.Length))
+            Stream.Flush()
+        End Sub
+
+        Public Sub SendText(text As String)
+            SendFrame(1, Encoding.UTF8.GetBytes(text))
+        End Sub
+
+        ''' <summary>The payload of the next frame from the program, as text.</summary>
+        Public Function ReceiveText() As String
+            Dim head As Byte() = ReadExact(2)
+            Dim len As Long = head(1) And &H7F
+            If len = 126 Then
+                Dim l As Byte() = ReadExact(2)
+                len = (CLng(l(0)) << 8) Or l(1)
+            ElseIf len = 127 Then
+                Dim l As Byte() = ReadExact(8)
+                len = 0
+                For i As Integer = 0 To 7
+                    len = (len << 8) Or l(i)
+                Next
+            End If
+            Return Encoding.UTF8.GetString(ReadExact(CInt(len)))
+        End Function
+
+        Private Function ReadExact(count As Integer) As Byte()
+            Dim buffer(count - 1) As Byte
+            Dim offset As Integer = 0
+            Do While offset < count
+                Dim n As Integer = Stream.Read(buffer, offset, count - offset)
+                If n <= 0 Then Throw New IOException("connection closed")
+                offset += n
+            Loop
+            Return buffer
+        End Function
+
+        ''' <summary>Closes as a page does: a close frame, then the connection.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Try
+                SendFrame(8, New Byte() {})
+            Catch
+            End Try
+            Stream.Dispose()
+            _client.Close()
+        End Sub
+    End Class
+
+    ''' <summary>Sends one request text and returns the program's reply text.</summary>
+    Public Function Exchange(request As String) As String
+        Using conn As New Connection()
+            conn.SendText(request)
+            Return conn.ReceiveText()
+        End Using
+    End Function
+
+    ''' <summary>The reply's XML after its envelope and SHA-1 are checked.</summary>
+    Public Function DecodeReply(reply As String) As String
+        If Not (reply.StartsWith("#xml:") AndAlso reply.EndsWith("#")) Then Throw New InvalidDataException("reply without its marks: " & reply)
+        Dim parts As String() = reply.Substring(1, reply.Length - 2).Split(":"c)
+        If Sha1Hex(parts(1)) <> parts(2).ToUpperInvariant() Then Throw New InvalidDataException("reply SHA-1 does not match")
+        Return Encoding.UTF8.GetString(Convert.FromBase64String(parts(1)))
+    End Function
+
+    Function Main(args As String()) As Integer
+        If args.Length < 1 Then
+            Console.Error.WriteLine("usage: PageClient request.xml")
+            Return 2
+        End If
+        Console.WriteLine(DecodeReply(Exchange(Envelope("xml", File.ReadAllBytes(args(0))))))
+        Return 0
+    End Function
+
+End Module
