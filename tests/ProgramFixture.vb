@@ -29,7 +29,8 @@ Public Class ProgramFixture
 
     Public Shared Function PortOpen() As Boolean
         Try
-            Using c As New System.Net.Sockets.TcpClient("127.0.0.1", 9100)
+            ' A whole WebSocket upgrade and close: a bare connect would fail the program's TLS handshake.
+            Using c As New PageClient.PageClient.Connection()
                 Return True
             End Using
         Catch
@@ -61,6 +62,37 @@ Public Class ProgramFixture
             If TypeOf f Is T AndAlso f.Visible Then Return CType(f, T)
         Next
         Return Nothing
+    End Function
+
+    ''' <summary>A page request (dokument/info, dokument/zapytanie/dane) as the page sends it.</summary>
+    Public Shared Function Request(modul As String, operacja As String, dane As String) As String
+        Dim xml As String = "<dokument><info><strTyp>Z</strTyp><strModul>" & modul & "</strModul><strOperacja>" & operacja &
+            "</strOperacja><intOchronaPoziom>0</intOchronaPoziom><intOchronaKlucz>0</intOchronaKlucz></info><zapytanie><dane>" &
+            dane & "</dane></zapytanie></dokument>"
+        Return PageClient.PageClient.Envelope("xml", System.Text.Encoding.UTF8.GetBytes(xml))
+    End Function
+
+    ''' <summary>Sends a request on a worker thread, as the page does while the user works with the program's forms.</summary>
+    Public Shared Function Send(request As String) As Task(Of XDocument)
+        Return Task.Run(Function() XDocument.Parse(PageClient.PageClient.DecodeReply(PageClient.PageClient.Exchange(request))))
+    End Function
+
+    Public Shared Function B64(text As String) As String
+        Return Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(text))
+    End Function
+
+    ''' <summary>The text of the next message box (Mono's MessageBoxForm), which is then closed.</summary>
+    Public Shared Function TakeMessage(timeoutMs As Integer) As String
+        Dim box As Form = Nothing
+        WaitUntil(Function()
+                      box = Application.OpenForms.Cast(Of Form)().ToArray().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
+                      Return box IsNot Nothing
+                  End Function, timeoutMs)
+        If box Is Nothing Then Return Nothing
+        Dim text As String = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+        box.BeginInvoke(New Action(AddressOf box.Close))
+        WaitUntil(Function() Not box.Visible, 5000)
+        Return text
     End Function
 
     ''' <summary>Runs an action on the form's own thread.</summary>
