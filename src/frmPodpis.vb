@@ -362,7 +362,6 @@ Public Class frmPodpis
                         Me.pnlPodpisOsobistyPin.Dock = DockStyle.Fill
                         Me.txtPin.Visible = False
 
-                        Me.cbtPodpisz.Enabled = False
                         Me.cbtPodpisz.Text = "Kontynuuj"
                     End If
                 End If
@@ -624,8 +623,9 @@ Public Class frmPodpis
                         Dim fCertyfikat As X509Certificate2 = Me.aafGetDowodCertyfikat
 
                         If IsNothing(fCertyfikat) = False Then
-                            Me.lblPodpisOsobistyInfo1.Text = "Dokument zostanie podpisany certyfikatem wystawionym dla " & aafCertyfikatGetCN(fCertyfikat) & ControlChars.NewLine & "Jeżeli powyższe informacje zgadzają się z treścią dowodu osobistego wprowadź numer PIN, a następnie kliknij klawisz Podpisz."
+                            Me.lblInfo2.Text = "Dokument zostanie podpisany certyfikatem wystawionym dla " & aafCertyfikatGetCN(fCertyfikat) & ControlChars.NewLine & "Jeżeli powyższe informacje zgadzają się z treścią dowodu osobistego wprowadź numer PIN, a następnie kliknij klawisz Podpisz."
                             Me.txtPin.Visible = True
+                            cbtPodpisz.Enabled = False
                             cbtPodpisz.Text = "Podpisz"
                             cbtPodpisz.Tag = True
                         End If
@@ -642,7 +642,10 @@ Public Class frmPodpis
                     End If
 
                     If bPinOk Then
-                        If lsvCertyfikaty.SelectedIndices.Count = 0 Then
+                        If cbtPodpisz.Tag = True Then
+                            Call aafPodpiszSzyfruj()
+                            If _aapPodpisdane.blnStatus Then DialogResult = Windows.Forms.DialogResult.OK
+                        ElseIf lsvCertyfikaty.SelectedIndices.Count = 0 Then
                             Beep()
                             aafMessageBox("Wybierz certyfikat !!!", "", "", MessageBoxIcon.Information, MessageBoxButtons.OK)
                         Else

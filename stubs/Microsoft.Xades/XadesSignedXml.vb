@@ -9,6 +9,11 @@ Namespace Microsoft.Xades
     Public Class XadesSignedXml
         Inherits SignedXml
 
+        ' The ID card's signature method (EcdsaSignatureDescription), which SignedXml finds through CryptoConfig.
+        Shared Sub New()
+            System.Security.Cryptography.CryptoConfig.AddAlgorithm(GetType(EcdsaSignatureDescription), EcdsaSignatureDescription.Algorithm)
+        End Sub
+
         Public Sub New(document As XmlDocument)
             MyBase.New(document)
         End Sub
