@@ -1,0 +1,141 @@
+Imports System.IO
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Security.Cryptography.Xml
+Imports System.Text
+Imports System.Xml
+Imports Net.Pkcs11Interop.X509Store
+
+''' <summary>
+''' The ID card jobs against the SoftHSM2 card of stubs/card: tests/run puts its driver, under the name
+''' the code loads, into the tests' folder, which the program reads as its current folder.
+''' </summary>
+<Collection("Program")>
+Public Class CardTests
+    Private Const Sterownik As String = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
+    Private Shared ReadOnly Folder As String = Path.GetDirectoryName(GetType(frmPodpis).Assembly.Location)
+
+    Public Sub New(program As ProgramFixture)
+        Directory.SetCurrentDirectory(Folder)
+    End Sub
+
+    Private Shared Function Request(operacja As String, dane As String) As Task(Of XmlDocument)
+        Dim xml As String = "<dokument><info><strModul>modPodpisEl</strModul><strOperacja>" & operacja &
+            "</strOperacja><intOchronaPoziom>0</intOchronaPoziom><intOchronaKlucz>0</intOchronaKlucz></info><zapytanie><dane>" &
+            dane & "</dane></zapytanie></dokument>"
+        Return Task.Run(Function()
+                            Dim reply As New XmlDocument()
+                            reply.LoadXml(PageClient.DecodeReply(PageClient.Exchange(PageClient.Envelope("xml", Encoding.UTF8.GetBytes(xml)))))
+                            Return reply
+                        End Function)
+    End Function
+
+    Private Shared Function Odpowiedz(reply As Task(Of XmlDocument), name As String) As String
+        Assert.True(reply.Wait(60000), "no reply")
+        Return reply.Result.SelectSingleNode("dokument/odpowiedz/" & name).InnerText
+    End Function
+
+    Private Shared Function B64(text As String) As String
+        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(text))
+    End Function
+
+    ''' <summary>xmlsec1's verdict on the signed document with the certificate's key only.</summary>
+    Private Shared Function Xmlsec1Verifies(signed As String, cert As X509Certificate2) As Boolean
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "cert.pem"), "-----BEGIN CERTIFICATE-----" & vbLf & Convert.ToBase64String(cert.RawData, Base64FormattingOptions.InsertLineBreaks) & vbLf & "-----END CERTIFICATE-----" & vbLf)
+        File.WriteAllText(Path.Combine(dir, "signed.xml"), signed)
+        Dim p = Process.Start(New ProcessStartInfo("xmlsec1", "--verify --enabled-key-data key-name --pubkey-cert-pem cert.pem --id-attr:Id http://uri.etsi.org/01903/v1.3.2#:SignedProperties signed.xml") With {
+            .WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardError = True})
+        p.StandardError.ReadToEnd()
+        p.WaitForExit()
+        Directory.Delete(dir, True)
+        Return p.ExitCode = 0
+    End Function
+
+    Private Shared Function Karta() As Pkcs11X509Certificate
+        Return New Pkcs11X509Store(Sterownik, New ConstPinProvider("")).Slots(2).Token.Certificates(0)
+    End Function
+
+    <Fact>
+    Public Sub CertyfikatDowodDane_KontynuujReturnsHolderName()
+        Dim reply = Request("cmbCertyfikatDowod.Dane", "")
+        Dim f As frmGetDowodOsobistyID = ProgramFixture.WaitForForm(Of frmGetDowodOsobistyID)(20000)
+        Assert.True(f.cbtKontynuuj.Enabled)
+        ProgramFixture.Click(f, "cbtKontynuuj")
+        Assert.Equal("2", Odpowiedz(reply, "status/intId"))
+        Assert.Equal(B64("Ewa Dowodowa"), Odpowiedz(reply, "strDane"))
+    End Sub
+
+    <Fact>
+    Public Sub CertyfikatDowodDane_WithoutDriver_ShowsInstallNoticeAndCancels()
+        Dim empty As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Directory.CreateDirectory(empty)
+        Directory.SetCurrentDirectory(empty)
+        Try
+            Dim reply = Request("cmbCertyfikatDowod.Dane", "")
+            Dim f As frmGetDowodOsobistyID = ProgramFixture.WaitForForm(Of frmGetDowodOsobistyID)(20000)
+            Assert.True(f.lblInfo3.Visible)
+            Assert.False(f.cbtKontynuuj.Enabled)
+            ProgramFixture.Click(f, "cbtAnuluj")
+            Assert.Equal("1", Odpowiedz(reply, "status/intId"))
+        Finally
+            Directory.SetCurrentDirectory(Folder)
+            Directory.Delete(empty)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PodpiszEDowodXades_PinPanelThenEcdsaXadesVerifiedWithCardCertificate()
+        Dim dokument As String = "<akt><tresc>Akt notarialny 1/2026</tresc></akt>"
+        Dim reply = Request("cmdPodpisz.eDowod-Xades", "<strTytul>" & B64("Wypis") & "</strTytul><strDaneDoPodpisu>" & B64(dokument) & "</strDaneDoPodpisu>")
+        Dim f As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
+        ProgramFixture.WaitUntil(Function() f.pnlPodpisOsobistyPin.Visible, 10000)
+        Assert.False(f.lsvCertyfikaty.Visible)
+        Assert.True(f.cbtPodpisz.Enabled AndAlso f.cbtPodpisz.Text = "Kontynuuj" AndAlso Not f.txtPin.Visible)
+
+        ProgramFixture.Click(f, "cbtPodpisz")
+        Assert.True(ProgramFixture.WaitUntil(Function() f.txtPin.Visible, 20000))
+        Assert.Contains("Ewa Dowodowa", f.lblInfo2.Text)
+        ProgramFixture.OnUi(f, Sub() f.txtPin.Text = "12345")
+        Assert.False(f.cbtPodpisz.Enabled)
+        ProgramFixture.OnUi(f, Sub() f.txtPin.Text = "123456")
+        Assert.True(f.cbtPodpisz.Enabled)
+
+        ProgramFixture.Click(f, "cbtPodpisz")
+        Assert.Equal("2", Odpowiedz(reply, "status/intId"))
+        Dim signed As String = Encoding.UTF8.GetString(Convert.FromBase64String(Odpowiedz(reply, "strDane")))
+        Assert.Contains("xmldsig-more#ecdsa-sha256", signed)
+        Assert.Contains("SignedProperties", signed)
+        Assert.True(Xmlsec1Verifies(signed, Karta().Info.ParsedCertificate))
+    End Sub
+
+    <Fact>
+    Public Sub Store_ListsSlotsInOrderWithCardCertificateOnThirdToken()
+        Dim store As New Pkcs11X509Store(Sterownik, New ConstPinProvider(""))
+        ' SoftHSM2: the three tokens of stubs/card, then its free slot.
+        Assert.Equal(4, store.Slots.Count)
+        Assert.All(store.Slots, Sub(s) Assert.StartsWith("SoftHSM slot ID", s.Info.Description))
+        Assert.Empty(store.Slots(0).Token.Certificates)
+        Dim cert As X509Certificate2 = store.Slots(2).Token.Certificates.Single().Info.ParsedCertificate
+        Assert.Equal("Ewa Dowodowa", cert.GetNameInfo(X509NameType.SimpleName, False))
+        Assert.Equal("Test CA appRennenexSign", cert.GetNameInfo(X509NameType.SimpleName, True))
+    End Sub
+
+    <Fact>
+    Public Sub CardKey_SignsEcdsaSha256WithoutLogin_VerifiedWithCertificate()
+        Dim card As Pkcs11X509Certificate = Karta()
+        Dim doc As New XmlDocument With {.PreserveWhitespace = True}
+        doc.LoadXml("<akt><tresc>1/2026</tresc></akt>")
+        Dim signedXml As New Microsoft.Xades.XadesSignedXml(doc) With {.SigningKey = card.GetECDsaPrivateKey()}
+        Dim r As New Reference With {.Uri = "", .DigestMethod = "http://www.w3.org/2001/04/xmlenc#sha256"}
+        r.AddTransform(New XmlDsigEnvelopedSignatureTransform())
+        signedXml.AddReference(r)
+        signedXml.SignedInfo.SignatureMethod = "http://www.w3.org/2001/04/xmldsig-more#ecdsa-sha256"
+        signedXml.ComputeSignature()
+        ' XML-DSig's ECDSA value: r and s, 32 bytes each for P-256.
+        Assert.Equal(64, signedXml.SignatureValue.Length)
+        doc.DocumentElement.AppendChild(doc.ImportNode(signedXml.GetXml(), True))
+        Assert.True(Xmlsec1Verifies(doc.OuterXml, card.Info.ParsedCertificate))
+        Assert.False(Xmlsec1Verifies(doc.OuterXml.Replace("1/2026", "2/2026"), card.Info.ParsedCertificate))
+    End Sub
+End Class
