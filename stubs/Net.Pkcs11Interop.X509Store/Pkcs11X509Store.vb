@@ -32,7 +32,6 @@ Namespace Net.Pkcs11Interop.X509Store
     End Class
 
     Public Class Pkcs11X509StoreInfo
-        Public Property LibraryPath As String
     End Class
 
     Public Class Pkcs11SlotInfo
@@ -40,7 +39,6 @@ Namespace Net.Pkcs11Interop.X509Store
     End Class
 
     Public Class Pkcs11TokenInfo
-        Public Property Label As String
     End Class
 
     Public Class Pkcs11X509CertificateInfo
@@ -54,7 +52,7 @@ Namespace Net.Pkcs11Interop.X509Store
         Friend Shared ReadOnly Factories As New Pkcs11InteropFactories()
 
         Public ReadOnly Property Slots As New List(Of Pkcs11Slot)
-        Public ReadOnly Property Info As New Pkcs11X509StoreInfo
+        Friend ReadOnly Info As New Pkcs11X509StoreInfo
 
         Public Sub New(libraryPath As String, pinProvider As IPinProvider)
             Dim library As IPkcs11Library = Nothing
@@ -64,7 +62,6 @@ Namespace Net.Pkcs11Interop.X509Store
                     _libraries(libraryPath) = library
                 End If
             End SyncLock
-            Info.LibraryPath = libraryPath
             For Each slot As ISlot In library.GetSlotList(SlotsType.WithOrWithoutTokenPresent)
                 Dim s As New Pkcs11Slot With {.Info = New Pkcs11SlotInfo With {.Description = slot.GetSlotInfo().SlotDescription.Trim()}}
                 If slot.GetSlotInfo().SlotFlags.TokenPresent Then s.Token = New Pkcs11Token(Me, s, slot, pinProvider)
@@ -80,7 +77,7 @@ Namespace Net.Pkcs11Interop.X509Store
 
     Public Class Pkcs11Token
         Public ReadOnly Property Certificates As New List(Of Pkcs11X509Certificate)
-        Public ReadOnly Property Info As New Pkcs11TokenInfo
+        Friend ReadOnly Info As New Pkcs11TokenInfo
         Friend ReadOnly Store As Pkcs11X509Store, Slot As Pkcs11Slot, PinProvider As IPinProvider
         Friend Session As ISession
         Private _loggedIn As Boolean
@@ -88,7 +85,6 @@ Namespace Net.Pkcs11Interop.X509Store
         Friend Sub New(store As Pkcs11X509Store, slot As Pkcs11Slot, p11Slot As ISlot, pinProvider As IPinProvider)
             Me.Store = store : Me.Slot = slot : Me.PinProvider = pinProvider
             Dim tokenInfo As ITokenInfo = p11Slot.GetTokenInfo()
-            Info.Label = tokenInfo.Label.Trim()
             If Not tokenInfo.TokenFlags.TokenInitialized Then Return
             Session = p11Slot.OpenSession(SessionType.ReadOnly)
             If tokenInfo.TokenFlags.LoginRequired Then Login(pinProvider.GetTokenPin(store.Info, slot.Info, Info))
