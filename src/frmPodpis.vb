@@ -78,8 +78,8 @@ Public Class frmPodpis
             Dim strTempFolderNazwa As String = strTempFolderSciezka & IIf(Not strTempFolderSciezka.EndsWith("\"), "\", "") & Guid.NewGuid.ToString
             Dim strTempPlikNazwa As String = System.IO.Path.GetFullPath(strTempFolderNazwa & IIf(Not strTempFolderNazwa.EndsWith("\"), "\", "") & strPlikNazwa)
             Dim strTempFolderPelna As String = System.IO.Path.GetFullPath(strTempFolderNazwa)
-            If Not strTempFolderPelna.EndsWith("\") Then
-                strTempFolderPelna &= "\"
+            If Not strTempFolderPelna.EndsWith(System.IO.Path.DirectorySeparatorChar) Then
+                strTempFolderPelna &= System.IO.Path.DirectorySeparatorChar
             End If
             If Not strTempPlikNazwa.StartsWith(strTempFolderPelna, StringComparison.OrdinalIgnoreCase) Then
                 Throw New ArgumentException("Nieprawidłowa nazwa pliku: " & strPlikNazwa)
