@@ -1,0 +1,279 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Security.Cryptography
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Security.Cryptography.Xml
+Imports System.Text
+Imports System.Xml
+Imports Microsoft.Xades
+
+''' <summary>XAdES jobs (issue 5) through the WebSocket, the XAdES rules and clsNtp. Each test has the time servers' stand-in running unless it stops it.</summary>
+<Collection("Program")>
+Public Class XadesTests
+    Implements IDisposable
+
+    Private Shared ReadOnly CaPath As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), ".cache/appRennenexSign-certs/ca.crt")
+    Private _ntp As SntpServer.SntpResponder = New SntpServer.SntpResponder()
+
+    Public Sub New(program As ProgramFixture)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopNtp()
+    End Sub
+
+    Private Sub StopNtp()
+        If _ntp IsNot Nothing Then _ntp.Dispose()
+        _ntp = Nothing
+    End Sub
+
+    Private Shared Function B64(text As String) As String
+        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(text))
+    End Function
+
+    Private Shared Function Send(operacja As String, dane As String, Optional modul As String = "modPodpisEl") As Task(Of XDocument)
+        Dim xml As String = "<dokument><info><strTyp>Z</strTyp><strModul>" & modul & "</strModul><strOperacja>" & operacja &
+            "</strOperacja><intOchronaPoziom>0</intOchronaPoziom><intOchronaKlucz>0</intOchronaKlucz></info><zapytanie><dane>" & dane & "</dane></zapytanie></dokument>"
+        Dim request As String = PageClient.PageClient.Envelope("xml", Encoding.UTF8.GetBytes(xml))
+        Return Task.Run(Function() XDocument.Parse(PageClient.PageClient.DecodeReply(PageClient.PageClient.Exchange(request))))
+    End Function
+
+    Private Shared Function Status(reply As Task(Of XDocument)) As Integer
+        Assert.True(reply.Wait(60000))
+        Return CInt(reply.Result.Descendants("intId").First().Value)
+    End Function
+
+    Private Shared Function Dane(reply As Task(Of XDocument)) As String
+        Return Encoding.UTF8.GetString(Convert.FromBase64String(reply.Result.Descendants("strDane").First().Value))
+    End Function
+
+    Private Shared Function Common(tytul As String) As String
+        Return "<strTytul>" & B64(tytul) & "</strTytul><strCa>" & B64(File.ReadAllText(CaPath)) & "</strCa>"
+    End Function
+
+    ''' <summary>In frmPodpis: chooses the valid certificate "Jan Testowy" and clicks Podpisz.</summary>
+    Private Shared Function ChooseAndSign() As frmPodpis
+        Dim form As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
+        Assert.NotNull(form)
+        Dim list As ListView = CType(form.Controls.Find("lsvCertyfikaty", True)(0), ListView)
+        Dim item As ListViewItem = Nothing
+        Assert.True(ProgramFixture.WaitUntil(Function()
+                                                 ProgramFixture.OnUi(form, Sub() item = list.Items.Cast(Of ListViewItem)().FirstOrDefault(Function(i) CType(i.Tag, X509Certificate2).Subject.Contains("CN=Jan Testowy")))
+                                                 Return item IsNot Nothing
+                                             End Function, 20000))
+        ProgramFixture.OnUi(form, Sub() item.Selected = True)
+        ProgramFixture.Click(form, "cbtPodpisz")
+        Return form
+    End Function
+
+    ''' <summary>The text of the message box that the program shows (Mono's MessageBoxForm), after OK.</summary>
+    Private Shared Function CloseMessageBox() As String
+        Dim box As Form = Nothing
+        Assert.True(ProgramFixture.WaitUntil(Function()
+                                                 box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm")
+                                                 Return box IsNot Nothing
+                                             End Function, 30000))
+        Dim text As String = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+        ProgramFixture.OnUi(box, Sub() box.Controls.OfType(Of Button)().First().PerformClick())
+        Return text
+    End Function
+
+    Private Shared Function CloseKomunikat() As String
+        Dim form As frmKomunikat = ProgramFixture.WaitForForm(Of frmKomunikat)(30000)
+        Assert.NotNull(form)
+        Dim text As String = form.Controls.Find("lblKomunikat", True)(0).Text
+        ProgramFixture.Click(form, "cbtZamknij")
+        Return text
+    End Function
+
+    ''' <summary>Debian's xmlsec1 verifies the signature file, its references resolved in dir, up to the test authority.</summary>
+    Private Shared Function Xmlsec1Verifies(dir As String, signature As String) As Boolean
+        File.WriteAllText(Path.Combine(dir, "sig.xml"), signature)
+        Dim psi As New ProcessStartInfo("xmlsec1", "--verify --trusted-pem """ & CaPath & """ --id-attr:Id SignedProperties sig.xml") With {
+            .WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardError = True}
+        Using p As Process = Process.Start(psi)
+            p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            Return p.ExitCode = 0
+        End Using
+    End Function
+
+    Private Shared Function Sha256B64(data As Byte()) As String
+        Using sha As SHA256 = SHA256.Create()
+            Return Convert.ToBase64String(sha.ComputeHash(data))
+        End Using
+    End Function
+
+    Private Shared Function Load(xml As String) As XmlDocument
+        Dim doc As New XmlDocument With {.PreserveWhitespace = True}
+        doc.LoadXml(xml)
+        Return doc
+    End Function
+
+    <Fact>
+    Public Sub XadesBes_EnvelopedSignatureWithSigningTimeFromTheTimeServer()
+        Dim reply = Send("cmdPodpisz.Xades-BES", Common("Akt XAdES") & "<strDaneDoPodpisu>" & B64("<akt><tresc>Umowa</tresc></akt>") & "</strDaneDoPodpisu>")
+        ChooseAndSign()
+        Assert.Equal(2, Status(reply))
+
+        Dim doc As XmlDocument = Load(Dane(reply))
+        Dim check As New SignedXml(doc)
+        check.LoadXml(CType(doc.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)(0), XmlElement))
+        Assert.True(check.CheckSignature())
+        ' The signature covers the SignedProperties through their reference.
+        Dim spRef As Reference = check.SignedInfo.References.Cast(Of Reference)().Single(Function(r) r.Type = "http://uri.etsi.org/01903#SignedProperties")
+        Dim sp As XmlElement = CType(doc.GetElementsByTagName("SignedProperties", XadesSignedXml.XadesNamespaceUri)(0), XmlElement)
+        Assert.Equal("#" & sp.GetAttribute("Id"), spRef.Uri)
+        Dim time As XmlNode = doc.GetElementsByTagName("SigningTime", XadesSignedXml.XadesNamespaceUri)(0)
+        Assert.InRange(DateTime.Parse(time.InnerText).ToUniversalTime(), DateTime.UtcNow.AddMinutes(-2), DateTime.UtcNow)
+        time.InnerText = "2000-01-01T00:00:00Z"
+        check = New SignedXml(doc)
+        check.LoadXml(CType(doc.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)(0), XmlElement))
+        Assert.False(check.CheckSignature())
+    End Sub
+
+    <Fact>
+    Public Sub XadesBes_TimeServersSilent_ErrorKeepsTheFormThenAnulujReturnsOne()
+        StopNtp()
+        Dim reply = Send("cmdPodpisz.Xades-BES", Common("Akt XAdES") & "<strDaneDoPodpisu>" & B64("<akt/>") & "</strDaneDoPodpisu>")
+        Dim form As frmPodpis = ChooseAndSign()
+        Assert.Contains("tempus2.gum.gov.pl", CloseMessageBox())
+        Assert.False(reply.Wait(1000))
+        Assert.True(form.Visible)
+        ProgramFixture.Click(form, "cbtAnuluj")
+        Assert.Equal(1, Status(reply))
+    End Sub
+
+    <Fact>
+    Public Sub XadesDetached_SignsTheFilesByNameWithTheirSha256()
+        Dim files As New Dictionary(Of String, String) From {{"a.txt", "tekst A"}, {"b.xml", "<b  x=""1""><c/></b>"}}
+        Dim zal As String = "<zalaczniki>" & String.Concat(files.Select(Function(f) "<zalacznik><strNazwa>" & f.Key & "</strNazwa><strTresc>" & B64(f.Value) & "</strTresc></zalacznik>")) & "</zalaczniki>"
+        Dim reply = Send("cmdPodpisz.Xades-Detached", Common("Zalaczniki") & "<strDaneDoPodpisu><x>" & B64(zal) & "</x></strDaneDoPodpisu>")
+        ChooseAndSign()
+        Assert.Equal(2, Status(reply))
+
+        Dim doc As XmlDocument = Load(Dane(reply))
+        Assert.Equal("http://uri.etsi.org/02918/v1.2.1#", doc.DocumentElement.NamespaceURI)
+        Assert.Equal("XAdESSignatures", doc.DocumentElement.LocalName)
+        Dim refs = doc.GetElementsByTagName("Reference", SignedXml.XmlDsigNamespaceUrl).Cast(Of XmlElement)().ToList()
+        Assert.Equal({"a.txt", "b.xml"}, refs.Take(2).Select(Function(r) r.GetAttribute("URI")))
+        Assert.All(refs, Sub(r) Assert.Equal("http://www.w3.org/2001/04/xmlenc#sha256", r("DigestMethod", SignedXml.XmlDsigNamespaceUrl).GetAttribute("Algorithm")))
+        Assert.Equal(Sha256B64(Encoding.UTF8.GetBytes("tekst A")), refs(0)("DigestValue", SignedXml.XmlDsigNamespaceUrl).InnerText)
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+        For Each f In files
+            File.WriteAllText(Path.Combine(dir, f.Key), f.Value)
+        Next
+        Assert.True(Xmlsec1Verifies(dir, doc.OuterXml))
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Shared Function AsicDane(Optional extra As String = "<intSoapRozmiarMax>10000000</intSoapRozmiarMax>") As String
+        Dim pliki As String = "<pliki><plik><strNazwa>a.txt</strNazwa><strDaneB64>" & B64("tekst A") & "</strDaneB64></plik>" &
+            "<plik><strNazwa>b.xml</strNazwa><strDaneB64>" & B64("<b><c/></b>") & "</strDaneB64></plik></pliki>"
+        Return Common("ASiC") & "<strDaneDoPodpisu>" & B64(pliki) & "</strDaneDoPodpisu>" & extra
+    End Function
+
+    <Fact>
+    Public Sub Asic_ReturnsAZipOfTheFilesAndTheirSignature()
+        Dim reply = Send("cmdPodpisz.Asic", AsicDane())
+        ChooseAndSign()
+        Assert.Equal(2, Status(reply))
+
+        Dim plik As XElement = XElement.Parse(Dane(reply))
+        Assert.Equal("asic-wykreslenie.zip", plik.Element("strNazwa").Value)
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Using zip As New ZipArchive(New MemoryStream(Convert.FromBase64String(plik.Element("strDaneB64").Value)))
+            Assert.Equal({"META-INF/podpis-signatures.xml", "a.txt", "b.xml", "mimetype"}, zip.Entries.Select(Function(e) e.FullName).OrderBy(Function(n) n, StringComparer.Ordinal))
+            zip.ExtractToDirectory(dir)
+        End Using
+        Assert.True(Xmlsec1Verifies(dir, File.ReadAllText(Path.Combine(dir, "META-INF/podpis-signatures.xml"))))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub Asic_OverTheSizeLimitOrBelowTheMinimalVersion_ShowsTheMessageAndReturnsOne()
+        Dim reply = Send("cmdPodpisz.Asic", AsicDane("<intSoapRozmiarMax>100</intSoapRozmiarMax>"))
+        ChooseAndSign()
+        Assert.Contains("Rozmiar wybranych plików przekracza dopuszczalny limit.", CloseKomunikat())
+        Assert.Equal(1, Status(reply))
+
+        reply = Send("cmdPodpisz.Asic", AsicDane("<intSoapRozmiarMax>10000000</intSoapRozmiarMax><dtWersjaMin>2099-01-01</dtWersjaMin>"))
+        Assert.Contains("Wymagana wersja: 2099-01-01", CloseKomunikat())
+        Assert.Equal(1, Status(reply))
+    End Sub
+
+    ''' <summary>An ASiC whose META-INF/signatures.xml signs a ds:Object inside itself (Mono cannot resolve references to files).</summary>
+    Private Shared Function AsicDoWeryfikacji(tresc As String, zmien As Boolean, Optional zPodpisem As Boolean = True) As String
+        Dim doc As New XmlDocument()
+        doc.LoadXml("<asic:XAdESSignatures xmlns:asic=""http://uri.etsi.org/02918/v1.2.1#""/>")
+        Dim data As XmlElement = doc.CreateElement("dokument")
+        data.InnerText = tresc
+        Dim sig As New SignedXml(doc)
+        Using rsa As New RSACryptoServiceProvider(2048)
+            sig.SigningKey = rsa
+            sig.AddObject(New DataObject("dane", "", "", data))
+            sig.AddReference(New Reference("#dane"))
+            sig.KeyInfo = New KeyInfo()
+            sig.KeyInfo.AddClause(New RSAKeyValue(rsa))
+            sig.ComputeSignature()
+            doc.DocumentElement.AppendChild(doc.ImportNode(sig.GetXml(), True))
+        End Using
+        Dim xml As String = doc.OuterXml
+        If zmien Then xml = xml.Replace(tresc, tresc.ToUpperInvariant())
+        Dim ms As New MemoryStream()
+        Using zip As New ZipArchive(ms, ZipArchiveMode.Create)
+            Using w As New StreamWriter(zip.CreateEntry("mimetype").Open())
+                w.Write("application/vnd.etsi.asic-e+zip")
+            End Using
+            If zPodpisem Then
+                Using w As New StreamWriter(zip.CreateEntry("META-INF/signatures.xml").Open())
+                    w.Write(xml)
+                End Using
+            End If
+        End Using
+        Return "<rejPlikPodpis><strNazwa>podpis.asice</strNazwa><strTresc>" & Convert.ToBase64String(ms.ToArray()) & "</strTresc></rejPlikPodpis>"
+    End Function
+
+    <Fact>
+    Public Sub WeryfikujAsic_TwoWhenTheSignatureVerifies_MinusSixteenWhenChanged_MinusFifteenWithoutIt()
+        StopNtp()
+        Assert.Equal(2, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", False), "modPoswiadczeniaEl")))
+        Assert.Equal(-16, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", True), "modPoswiadczeniaEl")))
+        Assert.Equal(-15, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", False, False), "modPoswiadczeniaEl")))
+    End Sub
+
+    <Fact>
+    Public Sub XadesSignedXml_FindsAnIdInAnotherNamespace()
+        StopNtp()
+        Dim doc As XmlDocument = Load("<e:Envelope xmlns:e=""http://schemas.xmlsoap.org/soap/envelope/""><e:Body wsu:Id=""id-1"" xmlns:wsu=""http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-utility-1.0.xsd""><x>1</x></e:Body></e:Envelope>")
+        Using rsa As New RSACryptoServiceProvider(2048)
+            Dim sig As New XadesSignedXml(doc) With {.SigningKey = rsa}
+            Dim r As New Reference("#id-1")
+            r.AddTransform(New XmlDsigExcC14NTransform())
+            sig.AddReference(r)
+            sig.ComputeSignature()
+            doc.DocumentElement.AppendChild(doc.ImportNode(sig.GetXml(), True))
+            Dim check As New XadesSignedXml(doc)
+            check.LoadXml(CType(doc.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)(0), XmlElement))
+            Assert.True(check.CheckSignature(rsa))
+            Assert.Equal("Body", check.GetIdElement(doc, "id-1").LocalName)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClsNtp_AsksTheSecondServerWhenTheFirstIsSilent_ThrowsWhenNoneAnswers()
+        StopNtp()
+        Dim served As New DateTime(2001, 2, 3, 4, 5, 6, DateTimeKind.Utc)
+        Using udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, 123))
+            Dim asked = Task.Run(Function() clsNtp.aafGetNetworkTime())
+            Dim client As New IPEndPoint(IPAddress.Any, 0)
+            udp.Receive(client)                               ' tempus1: no answer
+            Dim request As Byte() = udp.Receive(client)       ' tempus2
+            udp.Send(SntpServer.SntpResponder.Answer(request, served), 48, client)
+            Assert.Equal(served.ToLocalTime(), asked.Result)
+        End Using
+        Assert.ThrowsAny(Of Exception)(Function() clsNtp.aafGetNetworkTime())
+    End Sub
+End Class
