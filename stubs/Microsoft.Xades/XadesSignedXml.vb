@@ -51,24 +51,25 @@ Namespace Microsoft.Xades
             AddReference(r)
         End Sub
 
-        ''' <summary>Before signing, references that name a file of the current folder are made from its bytes.</summary>
+        ''' <summary>Before signing, references that name a file of the current folder are made again from its bytes, in their order.</summary>
         Public Shadows Sub ComputeSignature()
             If _filesInCurrentFolder Then
                 Dim refs As Reference() = SignedInfo.References.Cast(Of Reference)().ToArray()
                 SignedInfo.References.Clear()
                 For Each r As Reference In refs
-                    If Not String.IsNullOrEmpty(r.Uri) AndAlso Not r.Uri.StartsWith("#") Then
-                        Dim fromFile As New Reference(New MemoryStream(File.ReadAllBytes(Path.Combine(Directory.GetCurrentDirectory(), r.Uri))))
-                        fromFile.Uri = r.Uri
-                        fromFile.Id = r.Id
-                        fromFile.Type = r.Type
-                        fromFile.DigestMethod = r.DigestMethod
-                        For Each t As Transform In r.TransformChain
-                            fromFile.AddTransform(t)
-                        Next
-                        r = fromFile
+                    If String.IsNullOrEmpty(r.Uri) OrElse r.Uri.StartsWith("#") Then
+                        AddReference(r)
+                        Continue For
                     End If
-                    AddReference(r)
+                    Dim fromFile As New Reference(New MemoryStream(File.ReadAllBytes(Path.Combine(Directory.GetCurrentDirectory(), r.Uri))))
+                    fromFile.Uri = r.Uri
+                    fromFile.Id = r.Id
+                    fromFile.Type = r.Type
+                    fromFile.DigestMethod = r.DigestMethod
+                    For Each t As Transform In r.TransformChain
+                        fromFile.AddTransform(t)
+                    Next
+                    AddReference(fromFile)
                 Next
             End If
             MyBase.ComputeSignature()
