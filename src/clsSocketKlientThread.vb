@@ -194,6 +194,7 @@ Public Class clsSocketKlientThread
                                 End If
                                 achBuforWs = New Byte(16500) {}
                                 receivedBytesLength = objSslStream.Read(achBuforWs, 0, achBuforWs.Length)
+                                If receivedBytesLength = 0 Then Throw New IOException("połączenie zamknięte")
                                 ReDim Preserve achBuforWs(receivedBytesLength - 1)
                                 If intWsFrames > 0 Then
                                     ReDim Preserve achFrame(achFrame.Length + receivedBytesLength - 1)
@@ -321,7 +322,7 @@ Public Class clsSocketKlientThread
                                             Dim odbior As String = ""
                                             Dim blnOdebrana As Boolean = False
                                             strBuforZnakowy += str_data
-                                            If strBuforZnakowy.StartsWith("#mtomb") Then
+                                            If Not blnWebsocketMtom AndAlso strBuforZnakowy.StartsWith("#mtomb") Then
                                                 strMtomPoczatek = str_data
                                                 blnWebsocketMtom = True
                                                 RaiseEvent aaeOdbiorMtomBegin()

@@ -28,7 +28,7 @@ Public Class clsWebSocket
                 If obiSocket.Pending() Then
                     objSocketKlient = obiSocket.AcceptTcpClient()
 
-                    Dim objKlientThread As New clsSocketKlientThread
+                    objKlientThread = New clsSocketKlientThread
                     Try
                         ' aafRun is called inline, so the next Pending check runs only after it
                         ' returns.

@@ -1,11 +1,13 @@
 ' Stand-in: the registry's web page that calls the program over the TLS WebSocket on 127.0.0.1:9100.
 '   PageClient request.xml        sends the file as "#xml:<base64>:<SHA-1>#" and prints the reply XML.
+'   PageClient --mtom request.xml file...   sends the files as MTOM (see MtomFrames), prints the reply XML.
 ' It trusts the program's certificate, as a page told to trust it does.
 Imports System.IO
 Imports System.Net.Security
 Imports System.Net.Sockets
 Imports System.Security.Cryptography
 Imports System.Text
+Imports System.Xml.Linq
 
 Public Module PageClient
 
@@ -132,10 +134,68 @@ Public Module PageClient
         Return Encoding.UTF8.GetString(Convert.FromBase64String(parts(1)))
     End Function
 
+    ''' <summary>
+    ''' The frames of an MTOM request as the program reads them: the text "#mtomb:<base64>:<SHA-1>#" whose
+    ''' base64 is the root part (MIME headers with the boundary, then the request XML on one line, with a
+    ''' zalacznik per file in dokument/zapytanie/dane: strNazwa in base64, Dane with xop:Include
+    ''' href="cid:..."); then the multipart body in binary frames: each part's headers (lower-case
+    ''' "content-id: <cid>", as the program looks for it) in a frame of their own, the file in chunks, and
+    ''' the closing delimiter; then the text "#mtome". partCids (default: the zalaczniki's) name the parts.
+    ''' </summary>
+    Public Function MtomFrames(requestXml As String, names As String(), files As Byte()(), Optional partCids As String() = Nothing, Optional chunk As Integer = 65536) As List(Of Byte())
+        Dim boundary As String = "----=_Part_" & Guid.NewGuid().ToString("N")
+        Dim cids As String() = names.Select(Function(n, i) "zalacznik" & i & "." & Guid.NewGuid().ToString("N") & "@page").ToArray()
+        Dim xop As XNamespace = "http://www.w3.org/2004/08/xop/include"
+        Dim doc As XDocument = XDocument.Parse(requestXml)
+        For i As Integer = 0 To names.Length - 1
+            doc.Root.Element("zapytanie").Element("dane").Add(New XElement("zalacznik",
+                New XElement("strNazwa", Convert.ToBase64String(Encoding.UTF8.GetBytes(names(i)))),
+                New XElement("Dane", New XElement(xop + "Include", New XAttribute(XNamespace.Xmlns + "xop", xop.NamespaceName), New XAttribute("href", "cid:" & cids(i))))))
+        Next
+        Dim root As String = "MIME-Version: 1.0" & vbCrLf &
+            "Content-Type: multipart/related; boundary=""" & boundary & """; type=""application/xop+xml""; start=""<root@page>""; start-info=""text/xml""" & vbCrLf & vbCrLf &
+            "--" & boundary & vbCrLf & "Content-Type: application/xop+xml; charset=UTF-8; type=""text/xml""" & vbCrLf &
+            "Content-Transfer-Encoding: binary" & vbCrLf & "Content-ID: <root@page>" & vbCrLf & vbCrLf &
+            doc.Root.ToString(SaveOptions.DisableFormatting) & vbCrLf
+        Dim frames As New List(Of Byte()) From {Encoding.ASCII.GetBytes(Envelope("mtomb", Encoding.UTF8.GetBytes(root)))}
+        For i As Integer = 0 To files.Length - 1
+            frames.Add(Encoding.UTF8.GetBytes(If(i = 0, "", vbCrLf) & "--" & boundary & vbCrLf &
+                "content-type: application/octet-stream; name=" & names(i) & vbCrLf & "content-transfer-encoding: binary" & vbCrLf &
+                "content-id: <" & If(partCids, cids)(i) & ">" & vbCrLf & vbCrLf))
+            For offset As Integer = 0 To files(i).Length - 1 Step chunk
+                frames.Add(files(i).Skip(offset).Take(chunk).ToArray())
+            Next
+        Next
+        frames.Add(Encoding.ASCII.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf))
+        frames.Add(Encoding.ASCII.GetBytes("#mtome"))
+        Return frames
+    End Function
+
+    ''' <summary>Sends MtomFrames' frames (text first and last, binary between), each but the last
+    ''' answered "OK" (afterOk(i) runs then); returns the reply to "#mtome".</summary>
+    Public Function SendMtom(conn As Connection, frames As List(Of Byte()), Optional afterOk As Action(Of Integer) = Nothing) As String
+        For i As Integer = 0 To frames.Count - 1
+            conn.SendFrame(If(i = 0 OrElse i = frames.Count - 1, 1, 2), frames(i))
+            If i = frames.Count - 1 Then Exit For
+            Dim ok As String = conn.ReceiveText()
+            If ok <> "OK" Then Throw New InvalidDataException("frame " & i & " answered: " & ok)
+            If afterOk IsNot Nothing Then afterOk(i)
+        Next
+        Return conn.ReceiveText()
+    End Function
+
     Function Main(args As String()) As Integer
-        If args.Length < 1 Then
-            Console.Error.WriteLine("usage: PageClient request.xml")
+        If args.Length < 1 OrElse (args(0) = "--mtom" AndAlso args.Length < 3) Then
+            Console.Error.WriteLine("usage: PageClient request.xml | PageClient --mtom request.xml file...")
             Return 2
+        End If
+        If args(0) = "--mtom" Then
+            Dim paths As String() = args.Skip(2).ToArray()
+            Using conn As New Connection()
+                Console.WriteLine(DecodeReply(SendMtom(conn, MtomFrames(File.ReadAllText(args(1)),
+                    paths.Select(Function(p) Path.GetFileName(p)).ToArray(), paths.Select(Function(p) File.ReadAllBytes(p)).ToArray()))))
+            End Using
+            Return 0
         End If
         Console.WriteLine(DecodeReply(Exchange(Envelope("xml", File.ReadAllBytes(args(0))))))
         Return 0
