@@ -1,0 +1,69 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Text
+Imports PageClient.PageClient
+
+''' <summary>Issue "MTOM": files for cmdPodpisz.Asic sent in binary frames through the WebSocket.</summary>
+<Collection("Program")>
+Public Class MtomTests
+    Private ReadOnly _program As ProgramFixture
+    Private Const Zadanie As String = "<dokument><info><intOchronaKlucz>0</intOchronaKlucz><intOchronaPoziom>0</intOchronaPoziom><strModul>modPodpisEl</strModul>" &
+        "<strOperacja>cmdPodpisz.Asic</strOperacja></info><zapytanie><dane><strTytul>UGxpa2kgTVRPTQ==</strTytul></dane></zapytanie></dokument>"
+    Private ReadOnly _names As String() = {"umowa.txt", "skan.bin"}
+    Private ReadOnly _files As Byte()() = {Encoding.UTF8.GetBytes("Umowa sprzedaży" & vbCrLf), New Byte(300000) {}}
+
+    Public Sub New(program As ProgramFixture)
+        _program = program
+        Dim rnd As New Random(8) : rnd.NextBytes(_files(1))
+    End Sub
+
+    Private Shared Function Status(replyText As String) As String
+        Return WebSocketTests.Reply(replyText).Element("odpowiedz").Element("status").Element("intId").Value
+    End Function
+
+    <Fact>
+    Public Sub Mtom_FilesArriveWhole_WindowWhileArriving_PodpisOpensForTheFolder()
+        Dim shownWhileArriving As Boolean = True
+        Dim frames As List(Of Byte()) = MtomFrames(Zadanie, _names, _files)
+        Dim t = Task.Run(Function()
+                             Using conn As New Connection()
+                                 Return SendMtom(conn, frames, Sub(i) shownWhileArriving = shownWhileArriving AndAlso ProgramFixture.FindForm(Of frmMtomOdbiorKomunikat)() IsNot Nothing)
+                             End Using
+                         End Function)
+        Dim fPodpis As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(30000)
+        Assert.NotNull(fPodpis)
+        Assert.True(shownWhileArriving)
+        Assert.Null(ProgramFixture.FindForm(Of frmMtomOdbiorKomunikat)())
+        Assert.Equal("Pliki MTOM", fPodpis.lblNaglowek.Text)
+        Dim dane As Object = GetType(frmPodpis).GetField("_aapPodpisdane", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(fPodpis)
+        Dim folder As String = CStr(dane.GetType().GetField("strPlikiSciezka").GetValue(dane))
+        For i As Integer = 0 To _names.Length - 1
+            Assert.Equal(_files(i), File.ReadAllBytes(folder & "\" & _names(i)))
+        Next
+        ProgramFixture.Click(fPodpis, "cbtAnuluj")
+        Assert.True(t.Wait(20000))
+        Assert.Equal("1", Status(t.Result))
+    End Sub
+
+    <Fact>
+    Public Sub Mtom_PartMatchingNoZalacznik_Minus13()
+        Using conn As New Connection()
+            Assert.Equal("-13", Status(SendMtom(conn, MtomFrames(Zadanie, {"a.txt"}, {New Byte() {1, 2, 3}}, {"inny@page"}))))
+        End Using
+        Assert.Null(ProgramFixture.FindForm(Of frmMtomOdbiorKomunikat)())
+    End Sub
+
+    <Fact>
+    Public Sub Mtom_AnulujInWindow_ClosesConnection()
+        Dim frames As List(Of Byte()) = MtomFrames(Zadanie, _names, _files, chunk:=4096)
+        Using conn As New Connection()
+            conn.SendFrame(1, frames(0))
+            Assert.Equal("OK", conn.ReceiveText())
+            Dim okno As frmMtomOdbiorKomunikat = ProgramFixture.WaitForForm(Of frmMtomOdbiorKomunikat)(5000)
+            ProgramFixture.Click(okno, "cbtAnuluj")
+            ' All frames but "#mtome": were they all answered, the last "OK" would come back as the reply.
+            Assert.ThrowsAny(Of IOException)(Sub() SendMtom(conn, frames.Skip(1).Take(frames.Count - 2).ToList()))
+        End Using
+        Assert.True(ProgramFixture.WaitUntil(Function() ProgramFixture.FindForm(Of frmMtomOdbiorKomunikat)() Is Nothing, 5000))
+    End Sub
+End Class
