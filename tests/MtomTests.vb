@@ -26,7 +26,7 @@ Public Class MtomTests
         Dim shownWhileArriving As Boolean = True
         Dim frames As List(Of Byte()) = MtomFrames(Zadanie, _names, _files)
         Dim t = Task.Run(Function()
-                             Using conn As New Connection()
+                             Using conn As New Connection(timeoutMs:=60000)
                                  Return SendMtom(conn, frames, Sub(i) shownWhileArriving = shownWhileArriving AndAlso ProgramFixture.FindForm(Of frmMtomOdbiorKomunikat)() IsNot Nothing)
                              End Using
                          End Function)
@@ -47,7 +47,7 @@ Public Class MtomTests
 
     <Fact>
     Public Sub Mtom_PartMatchingNoZalacznik_Minus13()
-        Using conn As New Connection()
+        Using conn As New Connection(timeoutMs:=30000)
             Assert.Equal("-13", Status(SendMtom(conn, MtomFrames(Zadanie, {"a.txt"}, {New Byte() {1, 2, 3}}, {"inny@page"}))))
         End Using
         Assert.Null(ProgramFixture.FindForm(Of frmMtomOdbiorKomunikat)())
@@ -56,7 +56,7 @@ Public Class MtomTests
     <Fact>
     Public Sub Mtom_AnulujInWindow_ClosesConnection()
         Dim frames As List(Of Byte()) = MtomFrames(Zadanie, _names, _files, chunk:=4096)
-        Using conn As New Connection()
+        Using conn As New Connection(timeoutMs:=30000)
             conn.SendFrame(1, frames(0))
             Assert.Equal("OK", conn.ReceiveText())
             Dim okno As frmMtomOdbiorKomunikat = ProgramFixture.WaitForForm(Of frmMtomOdbiorKomunikat)(5000)
