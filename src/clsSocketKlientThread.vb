@@ -1071,7 +1071,7 @@ Public Class clsSocketKlientThread
                                                         Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
                                                         Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
-                                                        Dim b(Convert.ToInt32(resource.Length)) As Byte
+                                                        Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
@@ -1265,7 +1265,7 @@ Public Class clsSocketKlientThread
                                                         Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
                                                         Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
-                                                        Dim b(Convert.ToInt32(resource.Length)) As Byte
+                                                        Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
@@ -1445,7 +1445,7 @@ Public Class clsSocketKlientThread
                                                         Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
                                                         Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
-                                                        Dim b(Convert.ToInt32(resource.Length)) As Byte
+                                                        Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
