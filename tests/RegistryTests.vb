@@ -44,7 +44,7 @@ Public Class RegistryTests
         Dim dok As String = "<DokumentNot xmlns=""http://lorvivex.pl/rn/rejWypisy#20180101""><operacja><strNazwa>wypisKas</strNazwa></operacja><strRepA>A 12/2026</strRepA></DokumentNot>"
         Dim req As String = "<dokument><info><strModul>" & modul & "</strModul><strOperacja>" & operacja & "</strOperacja><intOchronaPoziom>0</intOchronaPoziom><intOchronaKlucz>0</intOchronaKlucz></info>" &
             "<zapytanie><dane><strTytul>" & Convert.ToBase64String(Encoding.UTF8.GetBytes("Wypis do rejestru")) & "</strTytul>" &
-            "<strDaneDoPodpisu><plik>" & Convert.ToBase64String(Encoding.UTF8.GetBytes(dok)) & "</plik></strDaneDoPodpisu>" & extra & "</dane></zapytanie></dokument>"
+            "<strDaneDoPodpisu><plik>" & Convert.ToBase64String(Encoding.UTF8.GetBytes(dok)) & "</plik></strDaneDoPodpisu><intSoapRozmiarMax>5000000</intSoapRozmiarMax>" & extra & "</dane></zapytanie></dokument>"
         Return Task.Run(Function()
                             Dim x As New XmlDocument()
                             x.LoadXml(PageClient.DecodeReply(PageClient.Exchange(PageClient.Envelope("xml", Encoding.UTF8.GetBytes(req)))))
