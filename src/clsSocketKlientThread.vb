@@ -1072,7 +1072,7 @@ Public Class clsSocketKlientThread
                                                         Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
                                                         Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
-                                                        Dim b(Convert.ToInt32(resource.Length)) As Byte
+                                                        Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
@@ -1266,7 +1266,7 @@ Public Class clsSocketKlientThread
                                                         Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
                                                         Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
-                                                        Dim b(Convert.ToInt32(resource.Length)) As Byte
+                                                        Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
@@ -1446,7 +1446,7 @@ Public Class clsSocketKlientThread
                                                         Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
                                                         Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
-                                                        Dim b(Convert.ToInt32(resource.Length)) As Byte
+                                                        Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
                                                         resource.Close()
                                                         Dim strName As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "rej-" & Guid.NewGuid.ToString)
