@@ -397,7 +397,7 @@ Public Class clsAplikacja
     Friend Function aafCheckFirewall(blnThread As Boolean) As Boolean
         Dim blnFirewall As Boolean = False
         Try
-            If My.Computer.Network.Ping("8.8.8.8") OrElse My.Computer.Network.Ping("8.8.4.4") OrElse My.Computer.Network.Ping("203.0.113.10") Then
+            If My.Computer.Network.Ping(My.Settings.aapPingAdres1) OrElse My.Computer.Network.Ping(My.Settings.aapPingAdres2) OrElse My.Computer.Network.Ping(My.Settings.aapPingAdres3) Then
                 Dim request As System.Net.HttpWebRequest
                 Dim response As System.Net.HttpWebResponse = Nothing
                 Dim address As String
@@ -426,6 +426,9 @@ Public Class clsAplikacja
 
                 request.Abort()
             End If
+        Catch ex As Exception
+
+        End Try
 
             If Not blnFirewall Then
                 If blnThread AndAlso Not aapKomunikatVisible Then
@@ -440,10 +443,6 @@ Public Class clsAplikacja
                     aapKomunikatVisible = False
                 End If
             End If
-
-        Catch ex As Exception
-
-        End Try
         Return blnFirewall
     End Function
     Friend Function aafCheckFirewallKrsSoap()

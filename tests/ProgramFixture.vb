@@ -10,6 +10,10 @@ Public Class ProgramFixture
     Public ReadOnly KonfiguracjaDialogShown As Boolean
 
     Public Sub New()
+        ' The addresses that aafCheckFirewall pings (the program's app.config) point at this machine.
+        For Each name As String In {"aapPingAdres1", "aapPingAdres2", "aapPingAdres3"}
+            Global.appRennenexSign.My.MySettings.Default(name) = "127.0.0.1"
+        Next
         Dim mainThread As New Thread(AddressOf modAplikacja.Main)
         mainThread.SetApartmentState(ApartmentState.STA)
         mainThread.IsBackground = True

@@ -1,0 +1,134 @@
+Imports System.Reflection
+Imports System.Threading
+Imports Microsoft.Win32
+
+''' <summary>frmStart's Test and Aktualizacja, the timers' checks, the start's configuration check.</summary>
+<Collection("Program")>
+Public Class DiagnosticsTests
+    Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+    Private Const Polaczenie As String = "Wystąpił błąd podczas próby nawiązania połączenia internetowego!"
+
+    Public Sub New(program As ProgramFixture)
+    End Sub
+
+    ''' <summary>frmStart, shown as the tray menu's Przywróć shows it, on the program's thread (the tray icon's).</summary>
+    Private Shared Function ShowStart() As frmStart
+        Dim tray As NotifyIcon = CType(GetType(clsTray).GetProperty("_aapTray", Hidden).GetValue(aapAplikacja.aapTray), NotifyIcon)
+        Dim window As Control = CType(GetType(NotifyIcon).GetField("window", Hidden).GetValue(tray), Control)
+        window.Invoke(New Action(Sub() aapAplikacja.aapTray.mnuMenuClick(New ToolStripMenuItem() With {.Name = "Przywroc"}, EventArgs.Empty)))
+        Return ProgramFixture.WaitForForm(Of frmStart)(10000)
+    End Function
+
+    ''' <summary>The message boxes showing (Mono's MessageBoxForm) whose text holds part.</summary>
+    Private Shared Function Boxes(part As String) As Form()
+        Return Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm" AndAlso
+            CStr(f.GetType().GetField("msgbox_text", Hidden).GetValue(f)).Contains(part)).ToArray()
+    End Function
+
+    ''' <summary>Waits for the message box whose text holds part and answers it.</summary>
+    Private Shared Sub Answer(part As String, result As DialogResult)
+        Dim box As Form = Nothing
+        Assert.True(ProgramFixture.WaitUntil(Function()
+                                                  box = Boxes(part).FirstOrDefault()
+                                                  Return box IsNot Nothing
+                                              End Function, 20000), "no message: " & part)
+        ' Mono's buttons carry no DialogResult: their texts are its names.
+        Dim button As Button = CType(box.GetType().GetField("buttons", Hidden).GetValue(box), Button()).
+            First(Function(b) b IsNot Nothing AndAlso b.Text.Replace("&", "") = result.ToString())
+        box.BeginInvoke(New Action(Sub() button.PerformClick()))
+        Assert.True(ProgramFixture.WaitUntil(Function() Not box.Visible, 5000))
+    End Sub
+
+    ''' <summary>Runs the action while nothing answers on 127.0.0.1:9100 (the WebSocket's loop ended), then starts the WebSocket again as Main does.</summary>
+    Private Shared Sub WithoutWebSocket(action As Action)
+        Dim koniec As FieldInfo = GetType(clsWebSocket).GetField("_aapKoniec", Hidden)
+        koniec.SetValue(aapWebSocket, True)
+        Try
+            Assert.True(threadMain.Join(10000))
+            action()
+        Finally
+            koniec.SetValue(aapWebSocket, False)
+            threadMain = New Thread(AddressOf aapWebSocket.aafStart) With {.IsBackground = True}
+            threadMain.SetApartmentState(ApartmentState.STA)
+            threadMain.Start()
+            Assert.True(ProgramFixture.WaitUntil(AddressOf ProgramFixture.PortOpen, 10000))
+        End Try
+    End Sub
+
+    Private Shared Sub TimerTick(start As frmStart)
+        Dim tick As MethodInfo = GetType(clsAplikacja).GetMethod("aafTimerTick", Hidden)
+        start.BeginInvoke(New Action(Sub() tick.Invoke(aapAplikacja, {Nothing, EventArgs.Empty})))
+    End Sub
+
+    <Fact>
+    Public Sub Test_ReportsTheRegistryOrTheConnection()
+        Dim start As frmStart = ShowStart()
+        ' MachineKeys writable, the ping and the WebSocket's test handshake answer; the registry's
+        ' service does not run here: its message.
+        ProgramFixture.Click(start, "cbtTest")
+        Answer("serwerem systemu Rejestry Notarialne", DialogResult.OK)
+
+        WithoutWebSocket(
+            Sub()
+                ProgramFixture.Click(start, "cbtTest")
+                Answer(Polaczenie, DialogResult.OK)
+                ' The five-minute timer's check tells it too, once.
+                TimerTick(start)
+                Assert.True(ProgramFixture.WaitUntil(Function() Boxes(Polaczenie).Length > 0, 20000))
+                Thread.Sleep(2000)
+                Assert.Single(Boxes(Polaczenie))
+                Answer(Polaczenie, DialogResult.OK)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Aktualizacja_TellsCurrentOrAsks()
+        Dim start As frmStart = ShowStart()
+        Dim server As System.Net.HttpListener = UpdateServer.Start(aapAplikacja.aapWersja.Replace(".", ""))
+        Try
+            ' The five-minute timer: all answers and the version is the program's: nothing shows; then hourly.
+            TimerTick(start)
+            Thread.Sleep(3000)
+            Assert.Empty(Boxes(""))
+            Dim update As Windows.Forms.Timer = CType(GetType(clsAplikacja).GetProperty("_aapTimerUpdate", Hidden).GetValue(aapAplikacja), Windows.Forms.Timer)
+            Assert.True(update.Enabled)
+            Assert.Equal(3600000, update.Interval)
+
+            ProgramFixture.Click(start, "cbtAktualizacja")
+            Answer("Aplikacja appRennenexSign jest w aktualnej wersji.", DialogResult.OK)
+        Finally
+            server.Stop()
+        End Try
+        ' Another version: it asks (Tak would start the updater and end this process).
+        server = UpdateServer.Start("20991231")
+        Try
+            ProgramFixture.Click(start, "cbtAktualizacja")
+            Answer("Dostępna jest nowa wersja aplikacji appRennenexSign.", DialogResult.No)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Konfiguracja_CorrectAfterTheConfigurationProgram()
+        ' The program starts appRennenexSignKonfig.exe from its own folder (the runner's, in tests): run the one built beside the tests.
+        Dim poprawna As MethodInfo = GetType(clsAplikacja).GetMethod("aafKonfiguracjaPoprawna", Hidden)
+        Assert.False(CBool(poprawna.Invoke(aapAplikacja, Nothing)))
+        Try
+            Dim konfig As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(DiagnosticsTests).Assembly.Location), "appRennenexSignKonfig.exe")
+            Using proc As Process = Process.Start(New ProcessStartInfo(konfig) With {.UseShellExecute = True})
+                Assert.True(proc.WaitForExit(30000))
+            End Using
+            Assert.True(CBool(poprawna.Invoke(aapAplikacja, Nothing)))
+        Finally
+            ' The values stay on the machine, and a new start would not ask: remove them.
+            For Each wartosc As String() In {New String() {"SOFTWARE\Microsoft\.NETFramework\Security", "SignedXmlAllowDetachedSignature"},
+                                             New String() {"SOFTWARE\Policies\Google\Chrome", "ChromeRootStoreEnabled"}}
+                Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(wartosc(0), True)
+                    If key IsNot Nothing Then key.DeleteValue(wartosc(1), False)
+                End Using
+            Next
+        End Try
+        Assert.False(CBool(poprawna.Invoke(aapAplikacja, Nothing)))
+    End Sub
+End Class
