@@ -5,10 +5,17 @@ Imports Microsoft.Win32
 ''' <summary>frmStart's Test and Aktualizacja, the timers' checks, the start's configuration check.</summary>
 <Collection("Program")>
 Public Class DiagnosticsTests
+    Implements IDisposable
     Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
     Private Const Polaczenie As String = "Wystąpił błąd podczas próby nawiązania połączenia internetowego!"
 
     Public Sub New(program As ProgramFixture)
+    End Sub
+
+    ''' <summary>Closing frmStart only hides it, as the tests found it.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dim start As frmStart = aapAplikacja.aapOknoGlowne
+        If start.IsHandleCreated Then start.Invoke(New Action(AddressOf start.Close))
     End Sub
 
     ''' <summary>frmStart, shown as the tray menu's Przywróć shows it, on the program's thread (the tray icon's).</summary>
