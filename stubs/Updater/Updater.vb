@@ -9,7 +9,8 @@ Imports System.Threading
 Module Updater
 
     Sub Main()
-        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        ' The program names this file by a Windows path ("...\appRennenexSignUpdate.exe", found through MONO_IOMAP).
+        Dim folder As String = Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location.Replace("\"c, "/"c))
         Dim parent As String = Field(File.ReadAllText("/proc/self/stat"), 1)
         Do While Running(parent)
             Thread.Sleep(200)
