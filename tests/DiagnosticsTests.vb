@@ -70,8 +70,13 @@ Public Class DiagnosticsTests
     <Fact>
     Public Sub Test_ReportsTheRegistryOrTheConnection()
         Dim start As frmStart = ShowStart()
-        ' MachineKeys writable, the ping and the WebSocket's test handshake answer; the registry's
-        ' service does not run here: its message.
+        ' MachineKeys writable, the ping, the WebSocket's test handshake and the registry's WSDL answer.
+        Dim certs As String = IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), ".cache/appRennenexSign-certs")
+        Using New RegistryService(IO.Path.Combine(certs, "registry.pfx"), "test", IO.Path.GetTempPath())
+            ProgramFixture.Click(start, "cbtTest")
+            Answer("Aplikacja pracuje poprawnie.", DialogResult.OK)
+        End Using
+        ' The registry's service stopped: its message.
         ProgramFixture.Click(start, "cbtTest")
         Answer("serwerem systemu Rejestry Notarialne", DialogResult.OK)
 

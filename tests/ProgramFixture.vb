@@ -8,6 +8,8 @@ Imports System.Threading
 Public Class ProgramFixture
     Implements IDisposable
     Public ReadOnly KonfiguracjaDialogShown As Boolean
+    ''' <summary>The official time servers' stand-in (stubs/SntpServer), answering as on a notary's machine.</summary>
+    Public Ntp As New SntpServer.SntpResponder()
 
     Public Sub New()
         ' The addresses that aafCheckFirewall pings (the program's app.config) point at this machine.

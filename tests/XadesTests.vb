@@ -15,18 +15,20 @@ Public Class XadesTests
     Implements IDisposable
 
     Private Shared ReadOnly CaPath As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), ".cache/appRennenexSign-certs/ca.crt")
-    Private _ntp As SntpServer.SntpResponder = New SntpServer.SntpResponder()
+    Private ReadOnly _program As ProgramFixture
 
     Public Sub New(program As ProgramFixture)
+        _program = program
     End Sub
 
+    ''' <summary>The time servers' stand-in answers again after a test that stopped it.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        StopNtp()
+        If _program.Ntp Is Nothing Then _program.Ntp = New SntpServer.SntpResponder()
     End Sub
 
     Private Sub StopNtp()
-        If _ntp IsNot Nothing Then _ntp.Dispose()
-        _ntp = Nothing
+        If _program.Ntp IsNot Nothing Then _program.Ntp.Dispose()
+        _program.Ntp = Nothing
     End Sub
 
     Private Shared Function B64(text As String) As String
