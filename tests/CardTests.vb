@@ -34,10 +34,6 @@ Public Class CardTests
         Return reply.Result.SelectSingleNode("dokument/odpowiedz/" & name).InnerText
     End Function
 
-    Private Shared Function B64(text As String) As String
-        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(text))
-    End Function
-
     ''' <summary>xmlsec1's verdict on the signed document with the certificate's key only.</summary>
     Private Shared Function Xmlsec1Verifies(signed As String, cert As X509Certificate2) As Boolean
         Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
@@ -63,7 +59,7 @@ Public Class CardTests
         Assert.True(f.cbtKontynuuj.Enabled)
         ProgramFixture.Click(f, "cbtKontynuuj")
         Assert.Equal("2", Odpowiedz(reply, "status/intId"))
-        Assert.Equal(B64("Ewa Dowodowa"), Odpowiedz(reply, "strDane"))
+        Assert.Equal(ProgramFixture.B64("Ewa Dowodowa"), Odpowiedz(reply, "strDane"))
     End Sub
 
     <Fact>
@@ -87,7 +83,7 @@ Public Class CardTests
     <Fact>
     Public Sub PodpiszEDowodXades_PinPanelThenEcdsaXadesVerifiedWithCardCertificate()
         Dim dokument As String = "<akt><tresc>Akt notarialny 1/2026</tresc></akt>"
-        Dim reply = Request("cmdPodpisz.eDowod-Xades", "<strTytul>" & B64("Wypis") & "</strTytul><strDaneDoPodpisu>" & B64(dokument) & "</strDaneDoPodpisu>")
+        Dim reply = Request("cmdPodpisz.eDowod-Xades", "<strTytul>" & ProgramFixture.B64("Wypis") & "</strTytul><strDaneDoPodpisu>" & ProgramFixture.B64(dokument) & "</strDaneDoPodpisu>")
         Dim f As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
         ProgramFixture.WaitUntil(Function() f.pnlPodpisOsobistyPin.Visible, 10000)
         Assert.False(f.lsvCertyfikaty.Visible)

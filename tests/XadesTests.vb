@@ -31,15 +31,8 @@ Public Class XadesTests
         _program.Ntp = Nothing
     End Sub
 
-    Private Shared Function B64(text As String) As String
-        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(text))
-    End Function
-
     Private Shared Function Send(operacja As String, dane As String, Optional modul As String = "modPodpisEl") As Task(Of XDocument)
-        Dim xml As String = "<dokument><info><strTyp>Z</strTyp><strModul>" & modul & "</strModul><strOperacja>" & operacja &
-            "</strOperacja><intOchronaPoziom>0</intOchronaPoziom><intOchronaKlucz>0</intOchronaKlucz></info><zapytanie><dane>" & dane & "</dane></zapytanie></dokument>"
-        Dim request As String = PageClient.PageClient.Envelope("xml", Encoding.UTF8.GetBytes(xml))
-        Return Task.Run(Function() XDocument.Parse(PageClient.PageClient.DecodeReply(PageClient.PageClient.Exchange(request))))
+        Return ProgramFixture.Send(ProgramFixture.Request(modul, operacja, dane))
     End Function
 
     Private Shared Function Status(reply As Task(Of XDocument)) As Integer
@@ -52,7 +45,7 @@ Public Class XadesTests
     End Function
 
     Private Shared Function Common(tytul As String) As String
-        Return "<strTytul>" & B64(tytul) & "</strTytul><strCa>" & B64(File.ReadAllText(CaPath)) & "</strCa>"
+        Return "<strTytul>" & ProgramFixture.B64(tytul) & "</strTytul><strCa>" & ProgramFixture.B64(File.ReadAllText(CaPath)) & "</strCa>"
     End Function
 
     ''' <summary>In frmPodpis: chooses the valid certificate "Jan Testowy" and clicks Podpisz.</summary>
@@ -68,18 +61,6 @@ Public Class XadesTests
         ProgramFixture.OnUi(form, Sub() item.Selected = True)
         ProgramFixture.Click(form, "cbtPodpisz")
         Return form
-    End Function
-
-    ''' <summary>The text of the message box that the program shows (Mono's MessageBoxForm), after OK.</summary>
-    Private Shared Function CloseMessageBox() As String
-        Dim box As Form = Nothing
-        Assert.True(ProgramFixture.WaitUntil(Function()
-                                                 box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm")
-                                                 Return box IsNot Nothing
-                                             End Function, 30000))
-        Dim text As String = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
-        ProgramFixture.OnUi(box, Sub() box.Controls.OfType(Of Button)().First().PerformClick())
-        Return text
     End Function
 
     Private Shared Function CloseKomunikat() As String
@@ -116,7 +97,7 @@ Public Class XadesTests
 
     <Fact>
     Public Sub XadesBes_EnvelopedSignatureWithSigningTimeFromTheTimeServer()
-        Dim reply = Send("cmdPodpisz.Xades-BES", Common("Akt XAdES") & "<strDaneDoPodpisu>" & B64("<akt><tresc>Umowa</tresc></akt>") & "</strDaneDoPodpisu>")
+        Dim reply = Send("cmdPodpisz.Xades-BES", Common("Akt XAdES") & "<strDaneDoPodpisu>" & ProgramFixture.B64("<akt><tresc>Umowa</tresc></akt>") & "</strDaneDoPodpisu>")
         ChooseAndSign()
         Assert.Equal(2, Status(reply))
 
@@ -139,9 +120,9 @@ Public Class XadesTests
     <Fact>
     Public Sub XadesBes_TimeServersSilent_ErrorKeepsTheFormThenAnulujReturnsOne()
         StopNtp()
-        Dim reply = Send("cmdPodpisz.Xades-BES", Common("Akt XAdES") & "<strDaneDoPodpisu>" & B64("<akt/>") & "</strDaneDoPodpisu>")
+        Dim reply = Send("cmdPodpisz.Xades-BES", Common("Akt XAdES") & "<strDaneDoPodpisu>" & ProgramFixture.B64("<akt/>") & "</strDaneDoPodpisu>")
         Dim form As frmPodpis = ChooseAndSign()
-        Assert.Contains("tempus2.gum.gov.pl", CloseMessageBox())
+        Assert.Contains("tempus2.gum.gov.pl", ProgramFixture.TakeMessage(30000))
         Assert.False(reply.Wait(1000))
         Assert.True(form.Visible)
         ProgramFixture.Click(form, "cbtAnuluj")
@@ -151,8 +132,8 @@ Public Class XadesTests
     <Fact>
     Public Sub XadesDetached_SignsTheFilesByNameWithTheirSha256()
         Dim files As New Dictionary(Of String, String) From {{"a.txt", "tekst A"}, {"b.xml", "<b  x=""1""><c/></b>"}}
-        Dim zal As String = "<zalaczniki>" & String.Concat(files.Select(Function(f) "<zalacznik><strNazwa>" & f.Key & "</strNazwa><strTresc>" & B64(f.Value) & "</strTresc></zalacznik>")) & "</zalaczniki>"
-        Dim reply = Send("cmdPodpisz.Xades-Detached", Common("Zalaczniki") & "<strDaneDoPodpisu><x>" & B64(zal) & "</x></strDaneDoPodpisu>")
+        Dim zal As String = "<zalaczniki>" & String.Concat(files.Select(Function(f) "<zalacznik><strNazwa>" & f.Key & "</strNazwa><strTresc>" & ProgramFixture.B64(f.Value) & "</strTresc></zalacznik>")) & "</zalaczniki>"
+        Dim reply = Send("cmdPodpisz.Xades-Detached", Common("Zalaczniki") & "<strDaneDoPodpisu><x>" & ProgramFixture.B64(zal) & "</x></strDaneDoPodpisu>")
         ChooseAndSign()
         Assert.Equal(2, Status(reply))
 
@@ -172,9 +153,9 @@ Public Class XadesTests
     End Sub
 
     Private Shared Function AsicDane(Optional extra As String = "<intSoapRozmiarMax>10000000</intSoapRozmiarMax>") As String
-        Dim pliki As String = "<pliki><plik><strNazwa>a.txt</strNazwa><strDaneB64>" & B64("tekst A") & "</strDaneB64></plik>" &
-            "<plik><strNazwa>b.xml</strNazwa><strDaneB64>" & B64("<b><c/></b>") & "</strDaneB64></plik></pliki>"
-        Return Common("ASiC") & "<strDaneDoPodpisu>" & B64(pliki) & "</strDaneDoPodpisu>" & extra
+        Dim pliki As String = "<pliki><plik><strNazwa>a.txt</strNazwa><strDaneB64>" & ProgramFixture.B64("tekst A") & "</strDaneB64></plik>" &
+            "<plik><strNazwa>b.xml</strNazwa><strDaneB64>" & ProgramFixture.B64("<b><c/></b>") & "</strDaneB64></plik></pliki>"
+        Return Common("ASiC") & "<strDaneDoPodpisu>" & ProgramFixture.B64(pliki) & "</strDaneDoPodpisu>" & extra
     End Function
 
     <Fact>
