@@ -18,20 +18,13 @@ Public Class CardTests
         Directory.SetCurrentDirectory(Folder)
     End Sub
 
-    Private Shared Function Request(operacja As String, dane As String) As Task(Of XmlDocument)
-        Dim xml As String = "<dokument><info><strModul>modPodpisEl</strModul><strOperacja>" & operacja &
-            "</strOperacja><intOchronaPoziom>0</intOchronaPoziom><intOchronaKlucz>0</intOchronaKlucz></info><zapytanie><dane>" &
-            dane & "</dane></zapytanie></dokument>"
-        Return Task.Run(Function()
-                            Dim reply As New XmlDocument()
-                            reply.LoadXml(PageClient.DecodeReply(PageClient.Exchange(PageClient.Envelope("xml", Encoding.UTF8.GetBytes(xml)))))
-                            Return reply
-                        End Function)
+    Private Shared Function Request(operacja As String, dane As String) As Task(Of XDocument)
+        Return ProgramFixture.Send(ProgramFixture.Request("modPodpisEl", operacja, dane))
     End Function
 
-    Private Shared Function Odpowiedz(reply As Task(Of XmlDocument), name As String) As String
+    Private Shared Function Odpowiedz(reply As Task(Of XDocument), name As String) As String
         Assert.True(reply.Wait(60000), "no reply")
-        Return reply.Result.SelectSingleNode("dokument/odpowiedz/" & name).InnerText
+        Return reply.Result.Descendants(name).First().Value
     End Function
 
     ''' <summary>xmlsec1's verdict on the signed document with the certificate's key only.</summary>
@@ -58,7 +51,7 @@ Public Class CardTests
         Dim f As frmGetDowodOsobistyID = ProgramFixture.WaitForForm(Of frmGetDowodOsobistyID)(20000)
         Assert.True(f.cbtKontynuuj.Enabled)
         ProgramFixture.Click(f, "cbtKontynuuj")
-        Assert.Equal("2", Odpowiedz(reply, "status/intId"))
+        Assert.Equal("2", Odpowiedz(reply, "intId"))
         Assert.Equal(ProgramFixture.B64("Ewa Dowodowa"), Odpowiedz(reply, "strDane"))
     End Sub
 
@@ -73,7 +66,7 @@ Public Class CardTests
             Assert.True(f.lblInfo3.Visible)
             Assert.False(f.cbtKontynuuj.Enabled)
             ProgramFixture.Click(f, "cbtAnuluj")
-            Assert.Equal("1", Odpowiedz(reply, "status/intId"))
+            Assert.Equal("1", Odpowiedz(reply, "intId"))
         Finally
             Directory.SetCurrentDirectory(Folder)
             Directory.Delete(empty)
@@ -98,7 +91,7 @@ Public Class CardTests
         Assert.True(f.cbtPodpisz.Enabled)
 
         ProgramFixture.Click(f, "cbtPodpisz")
-        Assert.Equal("2", Odpowiedz(reply, "status/intId"))
+        Assert.Equal("2", Odpowiedz(reply, "intId"))
         Dim signed As String = Encoding.UTF8.GetString(Convert.FromBase64String(Odpowiedz(reply, "strDane")))
         Assert.Contains("xmldsig-more#ecdsa-sha256", signed)
         Assert.Contains("SignedProperties", signed)

@@ -40,23 +40,17 @@ Public Class RegistryTests
     End Function
 
     ''' <summary>Sends the request with a DokumentNot.xml; the reply comes when the job ends.</summary>
-    Private Shared Function Send(modul As String, operacja As String, Optional extra As String = "") As Task(Of XmlDocument)
+    Private Shared Function Send(modul As String, operacja As String, Optional extra As String = "") As Task(Of XDocument)
         Dim dok As String = "<DokumentNot xmlns=""http://lorvivex.pl/rn/rejWypisy#20180101""><operacja><strNazwa>wypisKas</strNazwa></operacja><strRepA>A 12/2026</strRepA></DokumentNot>"
-        Dim req As String = "<dokument><info><strModul>" & modul & "</strModul><strOperacja>" & operacja & "</strOperacja><intOchronaPoziom>0</intOchronaPoziom><intOchronaKlucz>0</intOchronaKlucz></info>" &
-            "<zapytanie><dane><strTytul>" & Convert.ToBase64String(Encoding.UTF8.GetBytes("Wypis do rejestru")) & "</strTytul>" &
-            "<strDaneDoPodpisu><plik>" & Convert.ToBase64String(Encoding.UTF8.GetBytes(dok)) & "</plik></strDaneDoPodpisu><intSoapRozmiarMax>5000000</intSoapRozmiarMax>" & extra & "</dane></zapytanie></dokument>"
-        Return Task.Run(Function()
-                            Dim x As New XmlDocument()
-                            x.LoadXml(PageClient.DecodeReply(PageClient.Exchange(PageClient.Envelope("xml", Encoding.UTF8.GetBytes(req)))))
-                            Return x
-                        End Function)
+        Return ProgramFixture.Send(ProgramFixture.Request(modul, operacja, "<strTytul>" & ProgramFixture.B64("Wypis do rejestru") & "</strTytul>" &
+            "<strDaneDoPodpisu><plik>" & ProgramFixture.B64(dok) & "</plik></strDaneDoPodpisu><intSoapRozmiarMax>5000000</intSoapRozmiarMax>" & extra))
     End Function
 
     ''' <summary>The reply's intId and its strDane decoded (the service's status).</summary>
-    Private Shared Function Wynik(reply As Task(Of XmlDocument)) As Tuple(Of Integer, String)
+    Private Shared Function Wynik(reply As Task(Of XDocument)) As Tuple(Of Integer, String)
         Assert.True(reply.Wait(120000), "no reply")
-        Dim dane As String = reply.Result.SelectSingleNode("//odpowiedz/strDane").InnerText
-        Return Tuple.Create(CInt(reply.Result.SelectSingleNode("//odpowiedz/status/intId").InnerText),
+        Dim dane As String = reply.Result.Descendants("strDane").First().Value
+        Return Tuple.Create(CInt(reply.Result.Descendants("intId").First().Value),
                             If(dane = "", "", Encoding.UTF8.GetString(Convert.FromBase64String(dane))))
     End Function
 
@@ -204,7 +198,7 @@ Public Class RegistryTests
     End Sub
 
     ''' <summary>WypisAsic through its wizard with a deed only (of random bytes), then Podpisz.</summary>
-    Private Function Wypis(deed As String, Optional extra As String = "") As Task(Of XmlDocument)
+    Private Function Wypis(deed As String, Optional extra As String = "") As Task(Of XDocument)
         Dim reply = Send("modKas", "cmdPodpisz.WypisAsic", extra)
         Dim wizard As Form = ProgramFixture.WaitForForm(Of frmWypisKas)(20000)
         Wybierz(wizard, "cbtDokumentNotWybierz", Plik(deed, 30000))
