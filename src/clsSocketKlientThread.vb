@@ -477,6 +477,9 @@ Public Class clsSocketKlientThread
                                     Case frmPodpis.enuWynik.OK
                                         If strAsicDir.Trim.Length = 0 OrElse strAsicPlik.Trim.Length = 0 Then
                                             rtp.odpowiedz.status.intId = enuStatus.errPodpis  'anulowanie przez użytkownika
+                                        Else
+                                            rtp.odpowiedz.status.intId = enuStatus.Ok
+                                            rtp.odpowiedz.strDane = Convert.ToBase64String(Encoding.UTF8.GetBytes("<plik><strNazwa>asic-wykreslenie.zip</strNazwa><strDaneB64>" & Convert.ToBase64String(IO.File.ReadAllBytes(strAsicDir)) & "</strDaneB64></plik>"))
                                         End If
                                     Case frmPodpis.enuWynik.Anuluj
                                         rtp.odpowiedz.status.intId = enuStatus.Anuluj  'anulowanie przez użytkownika

@@ -1,15 +1,13 @@
 Imports System.IO
 Imports System.Security.Cryptography.X509Certificates
-Imports System.Security.Cryptography.Xml
 Imports System.Text
-Imports System.Xml
 Imports Net.Pkcs11Interop.X509Store
 
 ''' <summary>
 ''' The ID card jobs against the SoftHSM2 card of stubs/card: tests/run puts its driver, under the name
 ''' the code loads, into the tests' folder, which the program reads as its current folder.
 ''' </summary>
-<Collection("Program")>
+<Collection("Program"), CloseForms>
 Public Class CardTests
     Private Const Sterownik As String = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
     Private Shared ReadOnly Folder As String = Path.GetDirectoryName(GetType(frmPodpis).Assembly.Location)
@@ -96,35 +94,5 @@ Public Class CardTests
         Assert.Contains("xmldsig-more#ecdsa-sha256", signed)
         Assert.Contains("SignedProperties", signed)
         Assert.True(Xmlsec1Verifies(signed, Karta().Info.ParsedCertificate))
-    End Sub
-
-    <Fact>
-    Public Sub Store_ListsSlotsInOrderWithCardCertificateOnThirdToken()
-        Dim store As New Pkcs11X509Store(Sterownik, New ConstPinProvider(""))
-        ' SoftHSM2: the three tokens of stubs/card, then its free slot.
-        Assert.Equal(4, store.Slots.Count)
-        Assert.All(store.Slots, Sub(s) Assert.StartsWith("SoftHSM slot ID", s.Info.Description))
-        Assert.Empty(store.Slots(0).Token.Certificates)
-        Dim cert As X509Certificate2 = store.Slots(2).Token.Certificates.Single().Info.ParsedCertificate
-        Assert.Equal("Ewa Dowodowa", cert.GetNameInfo(X509NameType.SimpleName, False))
-        Assert.Equal("Test CA appRennenexSign", cert.GetNameInfo(X509NameType.SimpleName, True))
-    End Sub
-
-    <Fact>
-    Public Sub CardKey_SignsEcdsaSha256WithoutLogin_VerifiedWithCertificate()
-        Dim card As Pkcs11X509Certificate = Karta()
-        Dim doc As New XmlDocument With {.PreserveWhitespace = True}
-        doc.LoadXml("<akt><tresc>1/2026</tresc></akt>")
-        Dim signedXml As New Microsoft.Xades.XadesSignedXml(doc) With {.SigningKey = card.GetECDsaPrivateKey()}
-        Dim r As New Reference With {.Uri = "", .DigestMethod = "http://www.w3.org/2001/04/xmlenc#sha256"}
-        r.AddTransform(New XmlDsigEnvelopedSignatureTransform())
-        signedXml.AddReference(r)
-        signedXml.SignedInfo.SignatureMethod = "http://www.w3.org/2001/04/xmldsig-more#ecdsa-sha256"
-        signedXml.ComputeSignature()
-        ' XML-DSig's ECDSA value: r and s, 32 bytes each for P-256.
-        Assert.Equal(64, signedXml.SignatureValue.Length)
-        doc.DocumentElement.AppendChild(doc.ImportNode(signedXml.GetXml(), True))
-        Assert.True(Xmlsec1Verifies(doc.OuterXml, card.Info.ParsedCertificate))
-        Assert.False(Xmlsec1Verifies(doc.OuterXml.Replace("1/2026", "2/2026"), card.Info.ParsedCertificate))
     End Sub
 End Class

@@ -3,19 +3,12 @@ Imports System.Threading
 Imports Microsoft.Win32
 
 ''' <summary>frmStart's Test and Aktualizacja, the timers' checks, the start's configuration check.</summary>
-<Collection("Program")>
+<Collection("Program"), CloseForms>
 Public Class DiagnosticsTests
-    Implements IDisposable
     Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
     Private Const Polaczenie As String = "Wystąpił błąd podczas próby nawiązania połączenia internetowego!"
 
     Public Sub New(program As ProgramFixture)
-    End Sub
-
-    ''' <summary>Closing frmStart only hides it, as the tests found it.</summary>
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Dim start As frmStart = aapAplikacja.aapOknoGlowne
-        If start.IsHandleCreated Then start.Invoke(New Action(AddressOf start.Close))
     End Sub
 
     ''' <summary>frmStart, shown as the tray menu's Przywróć shows it, on the program's thread (the tray icon's).</summary>
@@ -62,9 +55,10 @@ Public Class DiagnosticsTests
         End Try
     End Sub
 
+    ''' <summary>The five-minute timer's tick, on the program's thread; returns when it has run.</summary>
     Private Shared Sub TimerTick(start As frmStart)
         Dim tick As MethodInfo = GetType(clsAplikacja).GetMethod("aafTimerTick", Hidden)
-        start.BeginInvoke(New Action(Sub() tick.Invoke(aapAplikacja, {Nothing, EventArgs.Empty})))
+        start.Invoke(New Action(Sub() tick.Invoke(aapAplikacja, {Nothing, EventArgs.Empty})))
     End Sub
 
     <Fact>
@@ -84,12 +78,11 @@ Public Class DiagnosticsTests
             Sub()
                 ProgramFixture.Click(start, "cbtTest")
                 Answer(Polaczenie, DialogResult.OK)
-                ' The five-minute timer's check tells it too, once.
-                TimerTick(start)
-                Assert.True(ProgramFixture.WaitUntil(Function() Boxes(Polaczenie).Length > 0, 20000))
-                Thread.Sleep(2000)
-                Assert.Single(Boxes(Polaczenie))
+                ' The five-minute timer's check (on a worker thread) tells it too, once: answered, the check ends.
+                Dim check As Task(Of Boolean) = Task.Run(Function() aapAplikacja.aafCheckFirewall(True))
                 Answer(Polaczenie, DialogResult.OK)
+                Assert.True(check.Wait(20000))
+                Assert.Empty(Boxes(Polaczenie))
             End Sub)
     End Sub
 
@@ -100,7 +93,6 @@ Public Class DiagnosticsTests
         Try
             ' The five-minute timer: all answers and the version is the program's: nothing shows; then hourly.
             TimerTick(start)
-            Thread.Sleep(3000)
             Assert.Empty(Boxes(""))
             Dim update As Windows.Forms.Timer = CType(GetType(clsAplikacja).GetProperty("_aapTimerUpdate", Hidden).GetValue(aapAplikacja), Windows.Forms.Timer)
             Assert.True(update.Enabled)

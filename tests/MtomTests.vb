@@ -1,10 +1,10 @@
 Imports System.IO
-Imports System.Reflection
+Imports System.IO.Compression
 Imports System.Text
 Imports PageClient.PageClient
 
 ''' <summary>Issue "MTOM": files for cmdPodpisz.Asic sent in binary frames through the WebSocket.</summary>
-<Collection("Program")>
+<Collection("Program"), CloseForms>
 Public Class MtomTests
     Private ReadOnly _program As ProgramFixture
     Private Const Zadanie As String = "<dokument><info><intOchronaKlucz>0</intOchronaKlucz><intOchronaPoziom>0</intOchronaPoziom><strModul>modPodpisEl</strModul>" &
@@ -22,7 +22,7 @@ Public Class MtomTests
     End Function
 
     <Fact>
-    Public Sub Mtom_FilesArriveWhole_WindowWhileArriving_PodpisOpensForTheFolder()
+    Public Sub Mtom_FilesArriveWhole_WindowWhileArriving_SignedAsicReachesThePage()
         Dim shownWhileArriving As Boolean = True
         Dim frames As List(Of Byte()) = MtomFrames(Zadanie, _names, _files)
         Dim t = Task.Run(Function()
@@ -35,14 +35,21 @@ Public Class MtomTests
         Assert.True(shownWhileArriving)
         Assert.Null(ProgramFixture.FindForm(Of frmMtomOdbiorKomunikat)())
         Assert.Equal("Pliki MTOM", fPodpis.lblNaglowek.Text)
-        Dim dane As Object = GetType(frmPodpis).GetField("_aapPodpisdane", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(fPodpis)
-        Dim folder As String = CStr(dane.GetType().GetField("strPlikiSciezka").GetValue(dane))
+        XadesTests.ChooseAndSign()
+        Assert.True(t.Wait(60000))
+        Assert.Equal("2", Status(t.Result))
+
+        Dim plik As XElement = XElement.Parse(Encoding.UTF8.GetString(Convert.FromBase64String(WebSocketTests.Reply(t.Result).Element("odpowiedz").Element("strDane").Value)))
+        Assert.Equal("asic-wykreslenie.zip", plik.Element("strNazwa").Value)
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Using zip As New ZipArchive(New MemoryStream(Convert.FromBase64String(plik.Element("strDaneB64").Value)))
+            zip.ExtractToDirectory(dir)
+        End Using
         For i As Integer = 0 To _names.Length - 1
-            Assert.Equal(_files(i), File.ReadAllBytes(folder & "\" & _names(i)))
+            Assert.Equal(_files(i), File.ReadAllBytes(Path.Combine(dir, _names(i))))
         Next
-        ProgramFixture.Click(fPodpis, "cbtAnuluj")
-        Assert.True(t.Wait(20000))
-        Assert.Equal("1", Status(t.Result))
+        Assert.True(XadesTests.Xmlsec1Verifies(dir, File.ReadAllText(Path.Combine(dir, "META-INF/podpis-signatures.xml"))))
+        Directory.Delete(dir, True)
     End Sub
 
     <Fact>

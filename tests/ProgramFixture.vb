@@ -113,6 +113,26 @@ Public Class ProgramFixture
     End Sub
 End Class
 
+''' <summary>After each test, passed or failed: closes the message boxes and the program's windows it left open, the newest first.</summary>
+Public Class CloseFormsAttribute
+    Inherits Sdk.BeforeAfterTestAttribute
+    Public Overrides Sub After(methodUnderTest As Reflection.MethodInfo)
+        ProgramFixture.WaitUntil(Function()
+                                     Dim open As Form = Nothing
+                                     Try
+                                         open = Application.OpenForms.Cast(Of Form)().ToArray().LastOrDefault(Function(f) f.Visible AndAlso
+                                             (f.GetType().Assembly Is GetType(frmPodpis).Assembly OrElse f.GetType().Name = "MessageBoxForm"))
+                                     Catch ex As InvalidOperationException
+                                         Return False ' the forms changed while they were listed
+                                     End Try
+                                     If open Is Nothing Then Return True
+                                     open.BeginInvoke(New Action(AddressOf open.Close))
+                                     ProgramFixture.WaitUntil(Function() Not open.Visible, 5000)
+                                     Return False
+                                 End Function, 30000)
+    End Sub
+End Class
+
 <CollectionDefinition("Program")>
 Public Class ProgramCollection
     Implements ICollectionFixture(Of ProgramFixture)

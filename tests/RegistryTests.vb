@@ -9,7 +9,7 @@ Imports System.Xml
 ''' Issue "Registry": modKas / cmdPodpisz.ApdAsic, WypisAsic and modKrs / cmdPodpisz.XmlAsic through the
 ''' WebSocket, with the registry's service stand-in (stubs/RegistryService) on this machine.
 ''' </summary>
-<Collection("Program")>
+<Collection("Program"), CloseForms>
 Public Class RegistryTests
     Implements IDisposable
 

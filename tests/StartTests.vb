@@ -1,4 +1,4 @@
-<Collection("Program")>
+<Collection("Program"), CloseForms>
 Public Class StartTests
     Private ReadOnly _program As ProgramFixture
 

@@ -1,10 +1,9 @@
-Imports System.Threading
 Imports System.IO
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography.Xml
 Imports System.Xml
 
-<Collection("Program")>
+<Collection("Program"), CloseForms>
 Public Class StoreSigningTests
     Private Shared ReadOnly CertsDir As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), ".cache/appRennenexSign-certs")
     Private Shared ReadOnly TestCa As String = File.ReadAllText(Path.Combine(CertsDir, "ca.crt"))
@@ -20,8 +19,12 @@ Public Class StoreSigningTests
     Private Shared Function OpenPodpis(ByRef names As String()) As frmPodpis
         Dim form As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
         Assert.NotNull(form)
-        Thread.Sleep(1500)
         Dim list As ListView = CType(form.Controls.Find("lsvCertyfikaty", True)(0), ListView)
+        Dim filled As Boolean = False
+        Assert.True(ProgramFixture.WaitUntil(Function()
+                                                 ProgramFixture.OnUi(form, Sub() filled = list.Columns.Count > 0)
+                                                 Return filled
+                                             End Function, 20000))
         Dim found As String() = Nothing
         ProgramFixture.OnUi(form, Sub() found = list.Items.Cast(Of ListViewItem)().Select(Function(i) CType(i.Tag, X509Certificate2).Subject).ToArray())
         names = found

@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Xml.Linq
 
 ''' <summary>Issue "WebSocket": the page's requests through clsWebSocket.aafStart (started by the fixture).</summary>
-<Collection("Program")>
+<Collection("Program"), CloseForms>
 Public Class WebSocketTests
     Private ReadOnly _program As ProgramFixture
 

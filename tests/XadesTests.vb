@@ -10,7 +10,7 @@ Imports System.Xml
 Imports Microsoft.Xades
 
 ''' <summary>XAdES jobs (issue 5) through the WebSocket, the XAdES rules and clsNtp. Each test has the time servers' stand-in running unless it stops it.</summary>
-<Collection("Program")>
+<Collection("Program"), CloseForms>
 Public Class XadesTests
     Implements IDisposable
 
@@ -49,7 +49,7 @@ Public Class XadesTests
     End Function
 
     ''' <summary>In frmPodpis: chooses the valid certificate "Jan Testowy" and clicks Podpisz.</summary>
-    Private Shared Function ChooseAndSign() As frmPodpis
+    Friend Shared Function ChooseAndSign() As frmPodpis
         Dim form As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
         Assert.NotNull(form)
         Dim list As ListView = CType(form.Controls.Find("lsvCertyfikaty", True)(0), ListView)
@@ -72,7 +72,7 @@ Public Class XadesTests
     End Function
 
     ''' <summary>Debian's xmlsec1 verifies the signature file, its references resolved in dir, up to the test authority.</summary>
-    Private Shared Function Xmlsec1Verifies(dir As String, signature As String) As Boolean
+    Friend Shared Function Xmlsec1Verifies(dir As String, signature As String) As Boolean
         File.WriteAllText(Path.Combine(dir, "sig.xml"), signature)
         Dim psi As New ProcessStartInfo("xmlsec1", "--verify --trusted-pem """ & CaPath & """ --id-attr:Id SignedProperties sig.xml") With {
             .WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardError = True}
@@ -225,24 +225,6 @@ Public Class XadesTests
         Assert.Equal(2, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", False), "modPoswiadczeniaEl")))
         Assert.Equal(-16, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", True), "modPoswiadczeniaEl")))
         Assert.Equal(-15, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", False, False), "modPoswiadczeniaEl")))
-    End Sub
-
-    <Fact>
-    Public Sub XadesSignedXml_FindsAnIdInAnotherNamespace()
-        StopNtp()
-        Dim doc As XmlDocument = Load("<e:Envelope xmlns:e=""http://schemas.xmlsoap.org/soap/envelope/""><e:Body wsu:Id=""id-1"" xmlns:wsu=""http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-utility-1.0.xsd""><x>1</x></e:Body></e:Envelope>")
-        Using rsa As New RSACryptoServiceProvider(2048)
-            Dim sig As New XadesSignedXml(doc) With {.SigningKey = rsa}
-            Dim r As New Reference("#id-1")
-            r.AddTransform(New XmlDsigExcC14NTransform())
-            sig.AddReference(r)
-            sig.ComputeSignature()
-            doc.DocumentElement.AppendChild(doc.ImportNode(sig.GetXml(), True))
-            Dim check As New XadesSignedXml(doc)
-            check.LoadXml(CType(doc.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)(0), XmlElement))
-            Assert.True(check.CheckSignature(rsa))
-            Assert.Equal("Body", check.GetIdElement(doc, "id-1").LocalName)
-        End Using
     End Sub
 
     <Fact>

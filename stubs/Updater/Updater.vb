@@ -1,8 +1,8 @@
 ' Stand-in: the vendor's updater, appRennenexSignUpdate.exe beside the program, which the program
 ' starts before it ends (clsAplikacja.aafUpdate). Nothing new to install here: it waits for the
 ' program to end, then starts the program from its own folder again with -u (the balloon "updated").
-' Under Mono every managed process is named after mono, so it waits for its parent process (the
-' program that started it) rather than for a name.
+' Under Mono every managed process is named after mono, so it waits until no process has the
+' program's file from its folder loaded (/proc/PID/maps), whenever it starts.
 Imports System.IO
 Imports System.Threading
 
@@ -11,8 +11,7 @@ Module Updater
     Sub Main()
         ' The program names this file by a Windows path ("...\appRennenexSignUpdate.exe", found through MONO_IOMAP).
         Dim folder As String = Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location.Replace("\"c, "/"c))
-        Dim parent As String = Field(File.ReadAllText("/proc/self/stat"), 1)
-        Do While Running(parent)
+        Do While Running(Path.Combine(folder, "appRennenexSign.exe"))
             Thread.Sleep(200)
         Loop
         Dim start As New ProcessStartInfo(Path.Combine(folder, "appRennenexSign.exe"), "-u")
@@ -21,17 +20,15 @@ Module Updater
         Process.Start(start)
     End Sub
 
-    ''' <summary>A field of /proc/PID/stat after "pid (name) ": 0 is the state, 1 the parent's id.</summary>
-    Private Function Field(stat As String, index As Integer) As String
-        Return stat.Substring(stat.LastIndexOf(")"c) + 2).Split(" "c)(index)
-    End Function
-
-    Private Function Running(pid As String) As Boolean
-        Try
-            Return Field(File.ReadAllText("/proc/" & pid & "/stat"), 0) <> "Z"
-        Catch
-            Return False
-        End Try
+    ''' <summary>Whether a process has the file mapped (Mono maps the assemblies it runs).</summary>
+    Private Function Running(exe As String) As Boolean
+        For Each dir As String In Directory.GetDirectories("/proc")
+            Try
+                If File.ReadAllText(dir & "/maps").Contains(" " & exe & vbLf) Then Return True
+            Catch
+            End Try
+        Next
+        Return False
     End Function
 
 End Module
