@@ -1,4 +1,3 @@
-Imports System.Net
 Imports System.Text
 Imports System.Xml.Linq
 
@@ -61,20 +60,7 @@ Public Class WebSocketTests
 
     <Fact>
     Public Sub TestHandshake_Gets101()
-        ' The request aafCheckFirewall sends (it pings outside addresses first, so it is made here).
-        ServicePointManager.ServerCertificateValidationCallback = Function(s, c, ch, e) True
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim request As HttpWebRequest = CType(WebRequest.Create("https://127.0.0.1:9100"), HttpWebRequest)
-        request.Method = "GET"
-        request.Headers.Add("Upgrade: websocket")
-        request.Headers.Add("Sec-WebSocket-Key: dGhlIHNhbXBsZSBub25jZQ==")
-        request.Headers.Add("Sec-WebSocket-Version: 13")
-        request.Headers.Add("Application: test")
-        request.ContentLength = 0
-        request.Timeout = 20000
-        Using response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-            Assert.Equal(HttpStatusCode.SwitchingProtocols, response.StatusCode)
-        End Using
-        request.Abort()
+        ' aafCheckFirewall's own request (its ping addresses point at this machine): True only on the 101 reply.
+        Assert.True(aapAplikacja.aafCheckFirewall(False))
     End Sub
 End Class
