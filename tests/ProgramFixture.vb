@@ -113,7 +113,7 @@ Public Class ProgramFixture
     End Sub
 End Class
 
-''' <summary>After each test, passed or failed: closes the message boxes and the program's windows it left open, the newest first.</summary>
+''' <summary>After each test, passed or failed: closes the message boxes, file dialogs and the program's windows it left open, the newest first.</summary>
 Public Class CloseFormsAttribute
     Inherits Sdk.BeforeAfterTestAttribute
     Public Overrides Sub After(methodUnderTest As Reflection.MethodInfo)
@@ -121,7 +121,7 @@ Public Class CloseFormsAttribute
                                      Dim open As Form = Nothing
                                      Try
                                          open = Application.OpenForms.Cast(Of Form)().ToArray().LastOrDefault(Function(f) f.Visible AndAlso
-                                             (f.GetType().Assembly Is GetType(frmPodpis).Assembly OrElse f.GetType().Name = "MessageBoxForm"))
+                                             (f.GetType().Assembly Is GetType(frmPodpis).Assembly OrElse {"MessageBoxForm", "DialogForm"}.Contains(f.GetType().Name)))
                                      Catch ex As InvalidOperationException
                                          Return False ' the forms changed while they were listed
                                      End Try

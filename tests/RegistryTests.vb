@@ -78,17 +78,23 @@ Public Class RegistryTests
         Return text
     End Function
 
-    ''' <summary>Clicks the form's button, then picks the files in the open-file dialog it shows.</summary>
+    ''' <summary>Clicks the form's button, then picks the files in the open-file dialog it shows. Types them and
+    ''' clicks Open again while the dialog stays open: a click before the dialog can take it (its button not yet
+    ''' selectable, a folder selected in its list, which Open enters instead) leaves it open.</summary>
     Private Shared Sub Wybierz(form As Form, buttonName As String, ParamArray files As String())
         ProgramFixture.Click(form, buttonName)
         Dim dialog As Form = Okno("DialogForm")
         Dim combo As ComboBox = Wszystkie(dialog).OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
         Dim open As Button = Wszystkie(dialog).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open")
-        dialog.BeginInvoke(New Action(Sub()
-                                          combo.Text = If(files.Length = 1, files(0), String.Join(" ", files.Select(Function(f) """" & f & """")))
-                                          open.PerformClick()
-                                      End Sub))
-        ProgramFixture.WaitUntil(Function() Not dialog.Visible, 5000)
+        Dim text As String = If(files.Length = 1, files(0), String.Join(" ", files.Select(Function(f) """" & f & """")))
+        Assert.True(ProgramFixture.WaitUntil(Function()
+                                                 dialog.BeginInvoke(New Action(Sub()
+                                                                                   If Not dialog.Visible Then Return
+                                                                                   combo.Text = text
+                                                                                   open.PerformClick()
+                                                                               End Sub))
+                                                 Return ProgramFixture.WaitUntil(Function() Not dialog.Visible, 2000)
+                                             End Function, 30000), "the file dialog did not take " & text)
     End Sub
 
     Private Shared Function Lista(form As Form) As String()
