@@ -70,6 +70,20 @@ Public Class ProgramFixture
         Return Nothing
     End Function
 
+    ''' <summary>frmPodpis once its Shown has run. The constructor (chkWazne.Checked) fills the certificate list, Shown fills it
+    ''' again and starts the timeout timer last: a choice made before then is lost ("Wybierz certyfikat !!!").</summary>
+    Public Shared Function WaitForPodpis() As frmPodpis
+        Dim form As frmPodpis = WaitForForm(Of frmPodpis)(20000)
+        Assert.NotNull(form)
+        Dim timer As Windows.Forms.Timer = CType(GetType(frmPodpis).GetProperty("aapTimerTimeout", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form), Windows.Forms.Timer)
+        Dim shown As Boolean = False
+        Assert.True(WaitUntil(Function()
+                                  OnUi(form, Sub() shown = timer.Enabled)
+                                  Return shown
+                              End Function, 20000))
+        Return form
+    End Function
+
     ''' <summary>A page request (dokument/info, dokument/zapytanie/dane) as the page sends it.</summary>
     Public Shared Function Request(modul As String, operacja As String, dane As String) As String
         Dim xml As String = "<dokument><info><strTyp>Z</strTyp><strModul>" & modul & "</strModul><strOperacja>" & operacja &

@@ -104,10 +104,8 @@ Public Class RegistryTests
 
     ''' <summary>Picks the first certificate in frmPodpis and clicks Podpisz.</summary>
     Private Shared Sub Podpisz()
-        Dim podpis As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
-        Assert.NotNull(podpis)
+        Dim podpis As frmPodpis = ProgramFixture.WaitForPodpis()
         Dim lsv As ListView = CType(podpis.Controls.Find("lsvCertyfikaty", True)(0), ListView)
-        ProgramFixture.WaitUntil(Function() lsv.Items.Count > 0, 10000)
         ProgramFixture.OnUi(podpis, Sub() lsv.Items(0).Selected = True)
         ProgramFixture.Click(podpis, "cbtPodpisz")
     End Sub

@@ -17,14 +17,8 @@ Public Class StoreSigningTests
 
     ''' <summary>frmPodpis, once its certificate list is filled; the names of the listed certificates.</summary>
     Private Shared Function OpenPodpis(ByRef names As String()) As frmPodpis
-        Dim form As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
-        Assert.NotNull(form)
+        Dim form As frmPodpis = ProgramFixture.WaitForPodpis()
         Dim list As ListView = CType(form.Controls.Find("lsvCertyfikaty", True)(0), ListView)
-        Dim filled As Boolean = False
-        Assert.True(ProgramFixture.WaitUntil(Function()
-                                                 ProgramFixture.OnUi(form, Sub() filled = list.Columns.Count > 0)
-                                                 Return filled
-                                             End Function, 20000))
         Dim found As String() = Nothing
         ProgramFixture.OnUi(form, Sub() found = list.Items.Cast(Of ListViewItem)().Select(Function(i) CType(i.Tag, X509Certificate2).Subject).ToArray())
         names = found

@@ -50,15 +50,9 @@ Public Class XadesTests
 
     ''' <summary>In frmPodpis: chooses the valid certificate "Jan Testowy" and clicks Podpisz.</summary>
     Friend Shared Function ChooseAndSign() As frmPodpis
-        Dim form As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
-        Assert.NotNull(form)
+        Dim form As frmPodpis = ProgramFixture.WaitForPodpis()
         Dim list As ListView = CType(form.Controls.Find("lsvCertyfikaty", True)(0), ListView)
-        Dim item As ListViewItem = Nothing
-        Assert.True(ProgramFixture.WaitUntil(Function()
-                                                 ProgramFixture.OnUi(form, Sub() item = list.Items.Cast(Of ListViewItem)().FirstOrDefault(Function(i) CType(i.Tag, X509Certificate2).Subject.Contains("CN=Jan Testowy")))
-                                                 Return item IsNot Nothing
-                                             End Function, 20000))
-        ProgramFixture.OnUi(form, Sub() item.Selected = True)
+        ProgramFixture.OnUi(form, Sub() list.Items.Cast(Of ListViewItem)().First(Function(i) CType(i.Tag, X509Certificate2).Subject.Contains("CN=Jan Testowy")).Selected = True)
         ProgramFixture.Click(form, "cbtPodpisz")
         Return form
     End Function
