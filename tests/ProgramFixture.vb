@@ -136,11 +136,11 @@ Public Class CloseFormsAttribute
                                      Try
                                          open = Application.OpenForms.Cast(Of Form)().ToArray().LastOrDefault(Function(f) f.Visible AndAlso
                                              (f.GetType().Assembly Is GetType(frmPodpis).Assembly OrElse {"MessageBoxForm", "DialogForm"}.Contains(f.GetType().Name)))
+                                         If open Is Nothing Then Return True
+                                         open.BeginInvoke(New Action(AddressOf open.Close))
                                      Catch ex As InvalidOperationException
-                                         Return False ' the forms changed while they were listed
+                                         Return False ' the forms changed while they were listed, or this one closed (its handle went)
                                      End Try
-                                     If open Is Nothing Then Return True
-                                     open.BeginInvoke(New Action(AddressOf open.Close))
                                      ProgramFixture.WaitUntil(Function() Not open.Visible, 5000)
                                      Return False
                                  End Function, 30000)

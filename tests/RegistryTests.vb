@@ -207,11 +207,13 @@ Public Class RegistryTests
         Dim wizard As Form = ProgramFixture.WaitForForm(Of frmWypisKas)(20000)
         Wybierz(wizard, "cbtDokumentNotWybierz", Plik(deed, 30000))
         ProgramFixture.WaitUntil(Function() wizard.Controls.Find("cbtDalej", True)(0).Enabled, 5000)
-        For Each n As Integer In {0, 1, -1}
+        For Each n As Integer In {0, 1}
             Dim rows As Integer = n
             ProgramFixture.Click(wizard, "cbtDalej")
-            ProgramFixture.WaitUntil(Function() Not wizard.Visible OrElse Lista(wizard).Length = rows, 5000)
+            ProgramFixture.WaitUntil(Function() Lista(wizard).Length = rows, 5000)
         Next
+        ' The summary's Dalej closes the wizard (its handle goes: no Lista then).
+        ProgramFixture.Click(wizard, "cbtDalej")
         Podpisz()
         Return reply
     End Function
