@@ -21,7 +21,7 @@ Public Class DiagnosticsTests
 
     ''' <summary>The message boxes showing (Mono's MessageBoxForm) whose text holds part.</summary>
     Private Shared Function Boxes(part As String) As Form()
-        Return Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm" AndAlso
+        Return ProgramFixture.OpenForms().Where(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm" AndAlso
             CStr(f.GetType().GetField("msgbox_text", Hidden).GetValue(f)).Contains(part)).ToArray()
     End Function
 

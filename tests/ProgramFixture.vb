@@ -63,8 +63,16 @@ Public Class ProgramFixture
         Return found
     End Function
 
+    ''' <summary>The open forms, listed under the lock that Mono's Application takes to add or remove one: the program's
+    ''' threads open and close forms while a test lists them ("Collection was modified").</summary>
+    Public Shared Function OpenForms() As Form()
+        SyncLock Application.OpenForms
+            Return Application.OpenForms.Cast(Of Form)().ToArray()
+        End SyncLock
+    End Function
+
     Public Shared Function FindForm(Of T As Form)() As T
-        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+        For Each f As Form In OpenForms()
             If TypeOf f Is T AndAlso f.Visible Then Return CType(f, T)
         Next
         Return Nothing
@@ -105,7 +113,7 @@ Public Class ProgramFixture
     Public Shared Function TakeMessage(timeoutMs As Integer) As String
         Dim box As Form = Nothing
         WaitUntil(Function()
-                      box = Application.OpenForms.Cast(Of Form)().ToArray().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
+                      box = OpenForms().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
                       Return box IsNot Nothing
                   End Function, timeoutMs)
         If box Is Nothing Then Return Nothing
@@ -134,12 +142,12 @@ Public Class CloseFormsAttribute
         ProgramFixture.WaitUntil(Function()
                                      Dim open As Form = Nothing
                                      Try
-                                         open = Application.OpenForms.Cast(Of Form)().ToArray().LastOrDefault(Function(f) f.Visible AndAlso
+                                         open = ProgramFixture.OpenForms().LastOrDefault(Function(f) f.Visible AndAlso
                                              (f.GetType().Assembly Is GetType(frmPodpis).Assembly OrElse {"MessageBoxForm", "DialogForm"}.Contains(f.GetType().Name)))
                                          If open Is Nothing Then Return True
                                          open.BeginInvoke(New Action(AddressOf open.Close))
                                      Catch ex As InvalidOperationException
-                                         Return False ' the forms changed while they were listed, or this one closed (its handle went)
+                                         Return False ' this one closed (its handle went)
                                      End Try
                                      ProgramFixture.WaitUntil(Function() Not open.Visible, 5000)
                                      Return False

@@ -62,7 +62,7 @@ Public Class RegistryTests
     Private Shared Function Okno(typeName As String, Optional timeoutMs As Integer = 20000) As Form
         Dim found As Form = Nothing
         ProgramFixture.WaitUntil(Function()
-                                     found = Application.OpenForms.Cast(Of Form)().ToArray().FirstOrDefault(Function(f) f.GetType().Name = typeName AndAlso f.Visible)
+                                     found = ProgramFixture.OpenForms().FirstOrDefault(Function(f) f.GetType().Name = typeName AndAlso f.Visible)
                                      Return found IsNot Nothing
                                  End Function, timeoutMs)
         Assert.True(found IsNot Nothing, typeName & " not shown")
