@@ -277,6 +277,7 @@ Public Class clsAplikacja
                 Environment.Exit(0)
                 Application.Exit()
             Catch ex As Exception
+                aafBlad(ex, 0, "modAplikacja", "aafUpdate")
             End Try
         Catch ex As Exception
             aafBlad(ex, 0, "modAplikacja", "aafUpdate")
@@ -529,10 +530,10 @@ Public Class clsAplikacja
         If Not File.Exists(strFileName) Then
             Dim fs As FileStream = File.Create(strFileName)
             fs.Close()
-            Dim sw As StreamWriter = File.AppendText(strFileName)
-            sw.Write(strDane)
-            sw.Close()
         End If
+        Dim sw As StreamWriter = File.AppendText(strFileName)
+        sw.Write(strDane)
+        sw.Close()
 
     End Sub
 

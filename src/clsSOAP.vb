@@ -562,7 +562,7 @@ Public Class clsSOAP
 
             strWynik = "<status>"
             strWynik &= "<intStatus>" & -3003 & "</intStatus>"
-            strWynik &= "<strStatusPl>" & ex.Message & "</strStatusPl>"
+            strWynik &= "<strStatusPl>" & System.Security.SecurityElement.Escape(ex.Message) & "</strStatusPl>"
             strWynik &= "</status>"
             RaiseEvent aaeSoapWysylkaBlad(ex.Message, "")
 
@@ -611,6 +611,7 @@ Public Class clsSOAP
         Dim fs As IO.FileStream = IO.File.OpenRead(strPlikSciezka)
         Dim hash As New SHA256Managed()
         Dim checksum As Byte() = hash.ComputeHash(fs)
+        fs.Close()
         Return BitConverter.ToString(checksum).Replace("-", String.Empty)
     End Function
 

@@ -351,7 +351,9 @@ Public Class clsSocketKlientThread
                                                     Call aafWebsocketWriteSSL(objSslStream, strSerializedData)
                                                 End If
                                                 achMtomZmienne.Clear()
-                                                achMtomZmienne = Nothing
+                                                achMtomZmienne = New ArrayList()
+                                                blnWebsocketMtom = False
+                                                strBuforZnakowy = ""
                                                 GC.Collect()
                                             ElseIf Not blnWebsocketMtom Then
                                                 Dim strSerializedData As String = ""
@@ -361,6 +363,7 @@ Public Class clsSocketKlientThread
                                                 Else
                                                     Call aafWebsocketWriteSSL(objSslStream, strSerializedData)
                                                 End If
+                                                strBuforZnakowy = ""
                                             End If
                                         Else
                                             If Not blnWebsocketMtom Then
@@ -488,6 +491,10 @@ Public Class clsSocketKlientThread
                                     Case Else
                                         'anulowanie przez użytkownika
                                 End Select
+                                Try
+                                    IO.Directory.Delete(strMtom, True)
+                                Catch ex As Exception
+                                End Try
                             End If
                         End If
                         GC.Collect()
@@ -932,6 +939,10 @@ Public Class clsSocketKlientThread
                                     rtp.odpowiedz.strDane = ""
                                 Case Else
                             End Select
+                            Try
+                                IO.Directory.Delete(strDirKas, True)
+                            Catch ex As Exception
+                            End Try
                         End If
                     ElseIf rtp.zapytanie.strModul = "modKas" AndAlso
                         rtp.zapytanie.strOperacja = "cmdPodpisz.ApdAsic" Then
@@ -1780,7 +1791,7 @@ Public Class clsSocketKlientThread
         Dim strLinia = ""
         Dim blnIsCid As Boolean = False
         For i As Integer = 0 To strInput.Length - 1
-            If strLinia.Contains("content-id: <") Then
+            If strLinia.ToLowerInvariant().Contains("content-id: <") Then
                 blnIsCid = True
                 strLinia = ""
             End If

@@ -74,7 +74,7 @@ Public Class clsTray
             If Not IsNothing(aapAplikacja) AndAlso Not IsNothing(aapAplikacja.aapOknoGlowne) AndAlso Not aapAplikacja.aapOknoGlowne.visible Then
 
                 aapAplikacja.aapOknoGlowne.Show()
-            Else
+            ElseIf Not IsNothing(aapAplikacja) AndAlso Not IsNothing(aapAplikacja.aapOknoGlowne) Then
                 aapAplikacja.aapOknoGlowne.Hide()
             End If
 

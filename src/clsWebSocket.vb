@@ -72,6 +72,7 @@ Public Class clsWebSocket
         Try
             If Not IsNothing(_aapFormKomunikat) Then
                 _aapFormKomunikat.Hide()
+                _aapFormKomunikat.Close()
                 _aapFormKomunikat = Nothing
             End If
         Catch ex As Exception

@@ -80,6 +80,8 @@ Public Class frmGetDowodOsobistyID
                 End If
             End If
         Catch ex As Exception
+            aafGetDowodOsobistyID = enuWynik.Blad
+            Exit Function
         End Try
 
         If _aapCertyfikatDane.Trim.Length > 0 Then
@@ -143,16 +145,17 @@ Public Class frmGetDowodOsobistyID
                 Throw New Exception("Nie odnaleziono sterownika dla czytnika dowodu osobistego. Upewnij się, że oprogramowanie e-Dowód manager jest zainstalowane.")
             End If
 
-            Dim store = New Pkcs11X509Store(strNazwaPliku, New ConstPinProvider(""))
+            Using store = New Pkcs11X509Store(strNazwaPliku, New ConstPinProvider(""))
 
 
 
-            If IsNothing(store.Slots(2).Token) Then
-                Throw New Exception("Dowód osobisty nie zawiera certyfikatu podpisu osobistego lub wystąpił błąd podczas komunikacji czytnika z dowodem osobistym. Wyjmij dowód z czytnika i powtórz operację.")
-            Else
-                ' An empty certificate list throws here and is reported below.
-                certDowod = store.Slots(2).Token.Certificates(0).Info.ParsedCertificate
-            End If
+                If IsNothing(store.Slots(2).Token) Then
+                    Throw New Exception("Dowód osobisty nie zawiera certyfikatu podpisu osobistego lub wystąpił błąd podczas komunikacji czytnika z dowodem osobistym. Wyjmij dowód z czytnika i powtórz operację.")
+                Else
+                    ' An empty certificate list throws here and is reported below.
+                    certDowod = store.Slots(2).Token.Certificates(0).Info.ParsedCertificate
+                End If
+            End Using
 
 
         Catch ex As Exception

@@ -56,11 +56,11 @@ Public Class frmPodpis
         Dim strIDKluczaPodmiotu As String
     End Structure
 
-    Private Delegate Sub aafPodpiszCallback(strTytul As String, strDaneWe As String, ByRef strDaneWy As String, strPodmiotID As String, intFormat As enuPodpiszTryb)
-    Private Delegate Sub aafPodpiszDetachedCallback(strTytul As String, xZalaczniki As XmlNodeList, ByRef strZipSciezka As String, ByRef strFolderTempSciezka As String, strPodmiotID As String)
-    Private Delegate Sub aafPodpiszDetachedMtomCallback(strTytul As String, strPlikiSciezka As String, ByRef strZipSciezka As String, ByRef strFolderTempSciezka As String, strPodmiotID As String)
-    Private Delegate Sub aafPodpiszDetachedXadesAsicCallback(strTytul As String, arPliki As ArrayList, strTempSciezka As String, strPodmiotID As String, ByRef strPlikXmlPodpis As String)
-    Private Delegate Sub aafPodpiszDowodOsobistyCallback(strTytul As String, strDaneWe As String, ByRef strDaneWy As String)
+    Private Delegate Function aafPodpiszCallback(strTytul As String, strDaneWe As String, ByRef strDaneWy As String, strPodmiotID As String, intFormat As enuPodpiszTryb) As enuWynik
+    Private Delegate Function aafPodpiszDetachedCallback(strTytul As String, xZalaczniki As XmlNodeList, ByRef strZipSciezka As String, ByRef strFolderTempSciezka As String, strPodmiotID As String) As enuWynik
+    Private Delegate Function aafPodpiszDetachedMtomCallback(strTytul As String, strPlikiSciezka As String, ByRef strZipSciezka As String, ByRef strFolderTempSciezka As String, strPodmiotID As String) As enuWynik
+    Private Delegate Function aafPodpiszDetachedXadesAsicCallback(strTytul As String, arPliki As ArrayList, strTempSciezka As String, strPodmiotID As String, ByRef strPlikXmlPodpis As String) As enuWynik
+    Private Delegate Function aafPodpiszDowodOsobistyCallback(strTytul As String, strDaneWe As String, ByRef strDaneWy As String) As enuWynik
 
     Private aapOknoTryb As enuOknoTryb
     Friend aapCertyfikatDane As String = ""
@@ -118,7 +118,13 @@ Public Class frmPodpis
 
                         SXML.LoadXml(CType(PodpisXML(0), XmlElement))
 
-                        Dim bPodpisPoprawny As Boolean = SXML.CheckSignature()
+                        ' Checked against the certificate in KeyInfo, together with its key usage, validity and trusted chain
+                        Dim bPodpisPoprawny As Boolean = False
+                        For Each objDaneX509 As KeyInfoX509Data In SXML.KeyInfo.OfType(Of KeyInfoX509Data)()
+                            For Each certPodpis As X509Certificate2 In objDaneX509.Certificates
+                                If SXML.CheckSignature(certPodpis, False) Then bPodpisPoprawny = True
+                            Next
+                        Next
 
                         If bPodpisPoprawny Then
                             objWynik = enuWynikWeryfikacji.Poprawny
@@ -146,7 +152,11 @@ Public Class frmPodpis
             If Me.InvokeRequired Then
                 'Cross-threaded operation
                 Dim d As New aafPodpiszDetachedCallback(AddressOf aafPodpiszDetached)
-                Me.Invoke(d, New Object() {strTytul, xZalaczniki, strPlikZipSciezka, strFolderTempSciezka, strPodmiotID})
+                Dim arArgumenty() As Object = {strTytul, xZalaczniki, strPlikZipSciezka, strFolderTempSciezka, strPodmiotID}
+                Dim objWynikWatku As enuWynik = Me.Invoke(d, arArgumenty)
+                strPlikZipSciezka = arArgumenty(2)
+                strFolderTempSciezka = arArgumenty(3)
+                Return objWynikWatku
 
             Else
                 aapOknoTryb = enuOknoTryb.Podpis
@@ -186,7 +196,10 @@ Public Class frmPodpis
             If Me.InvokeRequired Then
                 'Cross-threaded operation
                 Dim d As New aafPodpiszDetachedXadesAsicCallback(AddressOf aafPodpiszDetachedXadesAsic)
-                Me.Invoke(d, New Object() {strTytul, arPliki, strTempSciezka, strPodmiotID, strPlikXmlPodpis})
+                Dim arArgumenty() As Object = {strTytul, arPliki, strTempSciezka, strPodmiotID, strPlikXmlPodpis}
+                Dim objWynikWatku As enuWynik = Me.Invoke(d, arArgumenty)
+                strPlikXmlPodpis = arArgumenty(4)
+                Return objWynikWatku
 
             Else
 
@@ -226,7 +239,11 @@ Public Class frmPodpis
             If Me.InvokeRequired Then
                 'Cross-threaded operation
                 Dim d As New aafPodpiszDetachedMtomCallback(AddressOf aafPodpiszDetachedMtom)
-                Me.Invoke(d, New Object() {strTytul, strPlikiSciezka, strPlikZipSciezka, strFolderTempSciezka, strPodmiotID})
+                Dim arArgumenty() As Object = {strTytul, strPlikiSciezka, strPlikZipSciezka, strFolderTempSciezka, strPodmiotID}
+                Dim objWynikWatku As enuWynik = Me.Invoke(d, arArgumenty)
+                strPlikZipSciezka = arArgumenty(2)
+                strFolderTempSciezka = arArgumenty(3)
+                Return objWynikWatku
 
             Else
                 aapOknoTryb = enuOknoTryb.Podpis
@@ -268,7 +285,10 @@ Public Class frmPodpis
             If Me.InvokeRequired Then
                 'Cross-threaded operation
                 Dim d As New aafPodpiszCallback(AddressOf aafPodpisz)
-                Me.Invoke(d, New Object() {strTytul, strDaneWe, strDaneWy, strPodmiotID, intFormat})
+                Dim arArgumenty() As Object = {strTytul, strDaneWe, strDaneWy, strPodmiotID, intFormat}
+                Dim objWynikWatku As enuWynik = Me.Invoke(d, arArgumenty)
+                strDaneWy = arArgumenty(2)
+                Return objWynikWatku
 
             Else
                 aapOknoTryb = enuOknoTryb.Podpis
@@ -317,7 +337,10 @@ Public Class frmPodpis
             If Me.InvokeRequired Then
                 'Cross-threaded operation
                 Dim d As New aafPodpiszDowodOsobistyCallback(AddressOf aafPodpiszDowodOsobisty)
-                Me.Invoke(d, New Object() {strTytul, strDaneWe, strDaneWy})
+                Dim arArgumenty() As Object = {strTytul, strDaneWe, strDaneWy}
+                Dim objWynikWatku As enuWynik = Me.Invoke(d, arArgumenty)
+                strDaneWy = arArgumenty(2)
+                Return objWynikWatku
 
             Else
                 aapOknoTryb = enuOknoTryb.Podpis
@@ -349,6 +372,7 @@ Public Class frmPodpis
                     Dim pkcs11Lib As String = bieg
                     Dim pkcs11Store As Pkcs11X509Store = New Pkcs11X509Store(pkcs11Lib, New ConstPinProvider(""))
                     Dim czytnik As String = pkcs11Store.Slots(2).Info.Description
+                    pkcs11Store.Dispose()
 
                     If czytnik.Contains("REINER SCT") Then
                         Me.pnlPodpisOsobisty.Parent = Me
@@ -387,7 +411,8 @@ Public Class frmPodpis
 
 
         Catch ex As Exception
-
+            aafBlad(ex, 0, Me.Name, "aafPodpiszDowodOsobisty")
+            Return enuWynik.Blad
         End Try
 
         If _aapPodpisdane.blnStatus Then
@@ -467,11 +492,11 @@ Public Class frmPodpis
             Dim osCertStore As X509Store
             osCertStore = New X509Store(StoreLocation.CurrentUser)
             osCertStore.Open(OpenFlags.OpenExistingOnly)
+            Dim lItemIndex As Integer = 0
             For i As Integer = 0 To osCertStore.Certificates.Count - 1
                 Try
                     fCertyfikat = osCertStore.Certificates(i)
 
-                    Dim lItemIndex As Integer = 0
                     If chkWazne.Checked = False OrElse (fCertyfikat.NotBefore <= DateTime.Now AndAlso fCertyfikat.NotAfter >= DateTime.Now) Then
 
                         If aapAplikacja.aapCertyfikatyNadrzedne.aafIsCertKwalifikowany(fCertyfikat) AndAlso fCertyfikat.HasPrivateKey = True Then
@@ -813,13 +838,14 @@ Public Class frmPodpis
                 Throw New Exception("Nie odnaleziono sterownika dla czytnika dowodu osobistego. Upewnij się, że oprogramowanie e-Dowód manager jest zainstalowane.")
             Else
                 Dim pkcs11Lib As String = bieg
-                Dim pkcs11Store As Pkcs11X509Store = New Pkcs11X509Store(pkcs11Lib, New ConstPinProvider(""))
+                Using pkcs11Store As Pkcs11X509Store = New Pkcs11X509Store(pkcs11Lib, New ConstPinProvider(""))
 
-                If IsNothing(pkcs11Store.Slots(2).Token) Then
-                    Throw New Exception("Dowód osobisty nie zawiera certyfikatu podpisu osobistego lub wystąpił błąd podczas komunikacji czytnika z dowodem osobistym. Wyjmij dowód z czytnika i powtórz operację.")
-                Else
-                    ret = pkcs11Store.Slots(2).Token.Certificates(0).Info.ParsedCertificate
-                End If
+                    If IsNothing(pkcs11Store.Slots(2).Token) Then
+                        Throw New Exception("Dowód osobisty nie zawiera certyfikatu podpisu osobistego lub wystąpił błąd podczas komunikacji czytnika z dowodem osobistym. Wyjmij dowód z czytnika i powtórz operację.")
+                    Else
+                        ret = pkcs11Store.Slots(2).Token.Certificates(0).Info.ParsedCertificate
+                    End If
+                End Using
             End If
         Catch ex As Exception
             System.Windows.Forms.MessageBox.Show("Wystąpił błąd podczas identyfikacji za pomocą e-Dowodu. Szczegóły błędu: " & ControlChars.NewLine & ex.Message, "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -835,6 +861,7 @@ Public Class frmPodpis
         Try
             If _aapPodpisdane.intFormat = enuPodpiszTryb.Xades_BES_eDowod Then
 
+                Dim pkcs11Store As Pkcs11X509Store = Nothing
                 Try
                     Dim _64Bit As Boolean = Environment.Is64BitOperatingSystem
                     Dim bieg = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
@@ -847,7 +874,7 @@ Public Class frmPodpis
                     End If
 
                     Dim pkcs11Lib As String = bieg
-                    Dim pkcs11Store As Pkcs11X509Store = New Pkcs11X509Store(pkcs11Lib, New ConstPinProvider(""))
+                    pkcs11Store = New Pkcs11X509Store(pkcs11Lib, New ConstPinProvider(txtPin.Text))
                     If IsNothing(pkcs11Store.Slots(2).Token) Then
                         Throw New Exception("Dowód osobisty nie zawiera certyfikatu podpisu osobistego lub wystąpił błąd podczas komunikacji czytnika z dowodem osobistym. Wyjmij dowód z czytnika i powtórz operację.")
                     End If
@@ -975,6 +1002,8 @@ Public Class frmPodpis
                 Catch ex As Exception
                     System.Windows.Forms.MessageBox.Show("Wystąpił błąd podczas podpisywania za pomocą e-Dowodu. Szczegóły błędu: " & ControlChars.NewLine & ex.Message, "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Throw ex
+                Finally
+                    If Not IsNothing(pkcs11Store) Then pkcs11Store.Dispose()
                 End Try
 
             Else
@@ -1073,13 +1102,13 @@ Public Class frmPodpis
                                         If Not bPodpisPoprawny Then
                                             MessageBox.Show("Sygnatura podpisu elektronicznego jest niepoprawna! Możliwą przyczyną problemu jest nieaktualne oprogramowanie czytnika kart kryptograficznych lub błędnie wygenerowany certyfikat podpisu.")
                                             File.WriteAllText("podpis-nieprawidlowy.xml", xDokument_DO.InnerXml)
+                                        Else
+                                            arDaneBinIn = System.Text.Encoding.UTF8.GetBytes(xDokument_DO.OuterXml.Trim)
+
+                                            _aapPodpisdane.strDaneWy = Convert.ToBase64String(arDaneBinIn)
+                                            _aapPodpisdane.blnStatus = True
+                                            _aapPodpisdane.intWynik = enuWynik.OK
                                         End If
-
-                                        arDaneBinIn = System.Text.Encoding.UTF8.GetBytes(xDokument_DO.OuterXml.Trim)
-
-                                        _aapPodpisdane.strDaneWy = Convert.ToBase64String(arDaneBinIn)
-                                        _aapPodpisdane.blnStatus = True
-                                        _aapPodpisdane.intWynik = enuWynik.OK
 
                                         blnDerCertNotImportedToRoot = False
                                     Catch ex As CryptographicException
@@ -1277,7 +1306,7 @@ Public Class frmPodpis
                                             Dim objStream As Stream = objAssembly.GetManifestResourceStream(strResource)
 
                                             Dim intBytes As Integer = Convert.ToInt32(objStream.Length)
-                                            Dim arBinDat() As Byte = New Byte((intBytes)) {}
+                                            Dim arBinDat() As Byte = New Byte(intBytes - 1) {}
                                             objStream.Read(arBinDat, 0, intBytes)
 
                                             objStream.Close()
@@ -1447,7 +1476,7 @@ Public Class frmPodpis
                                             Dim objStream As Stream = objAssembly.GetManifestResourceStream(strResource)
 
                                             Dim intBytes As Integer = Convert.ToInt32(objStream.Length)
-                                            Dim arBinDat() As Byte = New Byte((intBytes)) {}
+                                            Dim arBinDat() As Byte = New Byte(intBytes - 1) {}
                                             objStream.Read(arBinDat, 0, intBytes)
 
                                             objStream.Close()

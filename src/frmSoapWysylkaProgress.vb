@@ -116,6 +116,7 @@ Public Class frmSoapWysylkaProgress
             Me.lblBladOpis.Text = "Opis błędu:" & vbNewLine & vbNewLine & strBlad
             Me.lblBladOpisRed.Text = strBladRed
             Me.cbtAnuluj.Text = "Zamknij"
+            Me.cbtAnuluj.Enabled = True
             Application.DoEvents()
             Me.Refresh()
 

@@ -315,6 +315,7 @@ Public Class frmStart
                                     startpi.Verb = "runas"
                                     certpun.StartInfo = startpi
                                     certpun.Start()
+                                    certpun.WaitForExit()
 
                                     Dim certpun2 As New Diagnostics.Process()
                                     Dim startpi2 As New Diagnostics.ProcessStartInfo(strDirPath & "certutil.exe", "-A -n ""localhost"" -t ""P,P,P"" -i """ & strDirPath & "cert.der"" -d ""sql:" & diProfileSub.FullName & """")
@@ -324,6 +325,7 @@ Public Class frmStart
                                     startpi2.Verb = "runas"
                                     certpun2.StartInfo = startpi2
                                     certpun2.Start()
+                                    certpun2.WaitForExit()
 
                                 Next
 

@@ -419,6 +419,7 @@ Public Class frmWypisKas
         Try
 
             ' Setting DialogResult closes a modally shown form and gives the caller Cancel.
+            aapTimerTimeout.Stop()
             Me.DialogResult = Windows.Forms.DialogResult.Cancel
 
         Catch ex As Exception
@@ -550,6 +551,7 @@ Public Class frmWypisKas
                     crtProcessStart.RedirectStandardError = False
                     crtProcess.StartInfo = crtProcessStart
                     crtProcess.Start()
+                    crtProcess.Dispose()
                 End If
 
             End If

@@ -286,6 +286,7 @@ Public Class frmZalaczniki
         Try
             ' After Cancel the caller gets whatever the properties held at that moment, possibly a
             ' partly filled list.
+            aapTimerTimeout.Stop()
             DialogResult = DialogResult.Cancel
         Catch exc As Exception
             aafBlad(exc, 0, Me.Name, "cbtAnuluj_Click")
@@ -433,6 +434,7 @@ Public Class frmZalaczniki
                     iurProcesInfo.RedirectStandardError = False
                     iurProces.StartInfo = iurProcesInfo
                     iurProces.Start()
+                    iurProces.Dispose()
                 End If
             End If
         Catch exc As Exception

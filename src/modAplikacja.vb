@@ -47,9 +47,11 @@ Module modAplikacja
             Application.DoEvents()
 
             aapAplikacja.aafInit()
+            ' The mutex is held until the program ends, not only while the collector sees it in use.
+            GC.KeepAlive(mtxMutex)
 
         Catch ex As Exception
-
+            aafBlad(ex, 0, "modAplikacja", "Main")
         End Try
     End Sub
 

@@ -39,8 +39,10 @@ Public Class CardTests
         Return p.ExitCode = 0
     End Function
 
-    Private Shared Function Karta() As Pkcs11X509Certificate
-        Return New Pkcs11X509Store(Sterownik, New ConstPinProvider("")).Slots(2).Token.Certificates(0)
+    Private Shared Function Karta() As X509Certificate2
+        Using store As New Pkcs11X509Store(Sterownik, New ConstPinProvider(""))
+            Return store.Slots(2).Token.Certificates(0).Info.ParsedCertificate
+        End Using
     End Function
 
     <Fact>
@@ -72,9 +74,10 @@ Public Class CardTests
     End Sub
 
     <Fact>
-    Public Sub PodpiszEDowodXades_PinPanelThenEcdsaXadesVerifiedWithCardCertificate()
+    Public Sub PodpiszEDowodXades_PinPanelThenEcdsaXadesVerifiedWithCardCertificate_AWrongPinSignsNothing()
         Dim dokument As String = "<akt><tresc>Akt notarialny 1/2026</tresc></akt>"
-        Dim reply = Request("cmdPodpisz.eDowod-Xades", "<strTytul>" & ProgramFixture.B64("Wypis") & "</strTytul><strDaneDoPodpisu>" & ProgramFixture.B64(dokument) & "</strDaneDoPodpisu>")
+        Dim dane As String = "<strTytul>" & ProgramFixture.B64("Wypis") & "</strTytul><strDaneDoPodpisu>" & ProgramFixture.B64(dokument) & "</strDaneDoPodpisu>"
+        Dim reply = Request("cmdPodpisz.eDowod-Xades", dane)
         Dim f As frmPodpis = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
         ProgramFixture.WaitUntil(Function() f.pnlPodpisOsobistyPin.Visible, 10000)
         Assert.False(f.lsvCertyfikaty.Visible)
@@ -93,6 +96,19 @@ Public Class CardTests
         Dim signed As String = Encoding.UTF8.GetString(Convert.FromBase64String(Odpowiedz(reply, "strDane")))
         Assert.Contains("xmldsig-more#ecdsa-sha256", signed)
         Assert.Contains("SignedProperties", signed)
-        Assert.True(Xmlsec1Verifies(signed, Karta().Info.ParsedCertificate))
+        Assert.True(Xmlsec1Verifies(signed, Karta()))
+
+        ' The card's key signs only after a login with its PIN (the signing before left no session logged in).
+        reply = Request("cmdPodpisz.eDowod-Xades", dane)
+        f = ProgramFixture.WaitForForm(Of frmPodpis)(20000)
+        ProgramFixture.WaitUntil(Function() f.pnlPodpisOsobistyPin.Visible, 10000)
+        ProgramFixture.Click(f, "cbtPodpisz")
+        Assert.True(ProgramFixture.WaitUntil(Function() f.txtPin.Visible, 20000))
+        ProgramFixture.OnUi(f, Sub() f.txtPin.Text = "654321")
+        ProgramFixture.Click(f, "cbtPodpisz")
+        Assert.Contains("CKR_PIN_INCORRECT", ProgramFixture.TakeMessage(20000))
+        ProgramFixture.TakeMessage(10000)
+        ProgramFixture.Click(f, "cbtAnuluj")
+        Assert.Equal("1", Odpowiedz(reply, "intId"))
     End Sub
 End Class

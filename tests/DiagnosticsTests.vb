@@ -13,9 +13,7 @@ Public Class DiagnosticsTests
 
     ''' <summary>frmStart, shown as the tray menu's Przywróć shows it, on the program's thread (the tray icon's).</summary>
     Private Shared Function ShowStart() As frmStart
-        Dim tray As NotifyIcon = CType(GetType(clsTray).GetProperty("_aapTray", Hidden).GetValue(aapAplikacja.aapTray), NotifyIcon)
-        Dim window As Control = CType(GetType(NotifyIcon).GetField("window", Hidden).GetValue(tray), Control)
-        window.Invoke(New Action(Sub() aapAplikacja.aapTray.mnuMenuClick(New ToolStripMenuItem() With {.Name = "Przywroc"}, EventArgs.Empty)))
+        ProgramFixture.TrayWindow().Invoke(New Action(Sub() aapAplikacja.aapTray.mnuMenuClick(New ToolStripMenuItem() With {.Name = "Przywroc"}, EventArgs.Empty)))
         Return ProgramFixture.WaitForForm(Of frmStart)(10000)
     End Function
 

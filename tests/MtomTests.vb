@@ -73,4 +73,20 @@ Public Class MtomTests
         End Using
         Assert.True(ProgramFixture.WaitUntil(Function() ProgramFixture.FindForm(Of frmMtomOdbiorKomunikat)() Is Nothing, 5000))
     End Sub
+
+    <Fact>
+    Public Sub Mtom_TwoTransfersThenARequestOnOneConnection_EachAnswered()
+        Using conn As New Connection(timeoutMs:=30000)
+            Assert.Equal("-13", Status(SendMtom(conn, MtomFrames(Zadanie, {"a.txt"}, {New Byte() {1, 2, 3}}, {"inny@page"}))))
+            Dim drugie As String = Zadanie.Replace("UGxpa2kgTVRPTQ==", ProgramFixture.B64("Drugie MTOM"))
+            Dim t = Task.Run(Function() SendMtom(conn, MtomFrames(drugie, _names, _files)))
+            Dim fPodpis As frmPodpis = ProgramFixture.WaitForPodpis()
+            Assert.Equal("Drugie MTOM", fPodpis.lblNaglowek.Text)
+            ProgramFixture.Click(fPodpis, "cbtAnuluj")
+            Assert.True(t.Wait(30000))
+            Assert.Equal("1", Status(t.Result))
+            conn.SendText(Envelope("xml", WebSocketTests.Request("modX")))
+            Assert.Equal("-10", Status(conn.ReceiveText()))
+        End Using
+    End Sub
 End Class

@@ -123,6 +123,13 @@ Public Class ProgramFixture
         Return text
     End Function
 
+    ''' <summary>The tray icon's window (Mono's NotifyIcon), made on the program's main thread.</summary>
+    Public Shared Function TrayWindow() As Control
+        Dim hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim tray As NotifyIcon = CType(GetType(clsTray).GetProperty("_aapTray", hidden).GetValue(aapAplikacja.aapTray), NotifyIcon)
+        Return CType(GetType(NotifyIcon).GetField("window", hidden).GetValue(tray), Control)
+    End Function
+
     ''' <summary>Runs an action on the form's own thread.</summary>
     Public Shared Sub OnUi(form As Control, action As Action)
         form.Invoke(action)

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography.Xml
 Imports System.Xml
@@ -93,5 +94,41 @@ Public Class StoreSigningTests
         Assert.Equal("mazowieckie", dane.Element("Wojewodztwo").Value)
         Assert.Equal("Kancelaria Testowa", dane.Element("O").Value)
         Assert.Equal("Notariusz", dane.Element("OU").Value)
+    End Sub
+
+    <Fact>
+    Public Sub SigningAskedFromAnotherThread_GivesTheCallerTheSignatureAndTheAsicPaths()
+        ' frmPodpis lives on the tray's thread; a worker thread asks it to sign (Invoke), as the WebSocket thread may.
+        Dim forms(1) As frmPodpis
+        ProgramFixture.OnUi(ProgramFixture.TrayWindow(), Sub()
+                                                             For i As Integer = 0 To 1
+                                                                 forms(i) = New frmPodpis()
+                                                                 Dim handle As IntPtr = forms(i).Handle
+                                                             Next
+                                                         End Sub)
+        Dim names As String() = Nothing
+        Dim podpis As String = ""
+        Dim wynik = Task.Run(Function() forms(0).aafPodpisz("Podpis z wątku", "<akt><tresc>Umowa</tresc></akt>", podpis, "", frmPodpis.enuPodpiszTryb.XmlDSig))
+        Dim form As frmPodpis = OpenPodpis(names)
+        Choose(form, "CN=Jan Testowy")
+        ProgramFixture.Click(form, "cbtPodpisz")
+        Assert.True(wynik.Wait(30000))
+        Assert.Equal(frmPodpis.enuWynik.OK, wynik.Result)
+        Assert.Contains("<tresc>Umowa</tresc>", Encoding.UTF8.GetString(Convert.FromBase64String(podpis)))
+
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "umowa.txt"), "Umowa")
+        Dim zip As String = "", folder As String = ""
+        wynik = Task.Run(Function() forms(1).aafPodpiszDetachedMtom("Pliki z wątku", dir, zip, folder, ""))
+        form = OpenPodpis(names)
+        Choose(form, "CN=Jan Testowy")
+        ProgramFixture.Click(form, "cbtPodpisz")
+        Assert.True(wynik.Wait(30000))
+        Assert.Equal(frmPodpis.enuWynik.OK, wynik.Result)
+        Assert.Equal(dir, folder)
+        Assert.True(File.Exists(zip))
+        File.Delete(zip)
+        Directory.Delete(dir, True)
     End Sub
 End Class

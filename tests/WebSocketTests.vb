@@ -63,4 +63,18 @@ Public Class WebSocketTests
         ' aafCheckFirewall's own request (its ping addresses point at this machine): True only on the 101 reply.
         Assert.True(aapAplikacja.aafCheckFirewall(False))
     End Sub
+
+    <Fact>
+    Public Sub RequestsAndAnEmptyFrameOnOneConnection_EachRequestAnswered()
+        ' The page keeps its connection: an empty frame (its keep-alive) between two requests.
+        Using conn As New PageClient.PageClient.Connection(timeoutMs:=20000)
+            conn.SendText(PageClient.PageClient.Envelope("xml", Request("modX")))
+            Assert.Equal("modX", Reply(conn.ReceiveText()).Element("info").Element("strModul").Value)
+            conn.SendFrame(1, New Byte() {})
+            conn.SendText(PageClient.PageClient.Envelope("xml", Request("modY")))
+            Dim r As XElement = Reply(conn.ReceiveText())
+            Assert.Equal("-10", r.Element("odpowiedz").Element("status").Element("intId").Value)
+            Assert.Equal("modY", r.Element("info").Element("strModul").Value)
+        End Using
+    End Sub
 End Class

@@ -181,19 +181,24 @@ Public Class XadesTests
         Assert.Equal(1, Status(reply))
     End Sub
 
-    ''' <summary>An ASiC whose META-INF/signatures.xml signs a ds:Object inside itself (Mono cannot resolve references to files).</summary>
-    Private Shared Function AsicDoWeryfikacji(tresc As String, zmien As Boolean, Optional zPodpisem As Boolean = True) As String
+    ''' <summary>An ASiC whose META-INF/signatures.xml signs a ds:Object inside itself (Mono cannot resolve references to files):
+    ''' by "Jan Testowy" with his certificate in KeyInfo, or with a key of its own given there as RSAKeyValue.</summary>
+    Private Shared Function AsicDoWeryfikacji(tresc As String, zmien As Boolean, Optional zPodpisem As Boolean = True, Optional wlasnyKlucz As Boolean = False) As String
         Dim doc As New XmlDocument()
         doc.LoadXml("<asic:XAdESSignatures xmlns:asic=""http://uri.etsi.org/02918/v1.2.1#""/>")
         Dim data As XmlElement = doc.CreateElement("dokument")
         data.InnerText = tresc
         Dim sig As New SignedXml(doc)
         Using rsa As New RSACryptoServiceProvider(2048)
-            sig.SigningKey = rsa
+            Dim store As New X509Store(StoreLocation.CurrentUser)
+            store.Open(OpenFlags.ReadOnly)
+            Dim jan As X509Certificate2 = store.Certificates.Cast(Of X509Certificate2)().First(Function(c) c.Subject.Contains("CN=Jan Testowy") AndAlso c.HasPrivateKey)
+            store.Close()
+            sig.SigningKey = If(wlasnyKlucz, rsa, jan.PrivateKey)
             sig.AddObject(New DataObject("dane", "", "", data))
             sig.AddReference(New Reference("#dane"))
             sig.KeyInfo = New KeyInfo()
-            sig.KeyInfo.AddClause(New RSAKeyValue(rsa))
+            sig.KeyInfo.AddClause(If(wlasnyKlucz, CType(New RSAKeyValue(rsa), KeyInfoClause), New KeyInfoX509Data(jan)))
             sig.ComputeSignature()
             doc.DocumentElement.AppendChild(doc.ImportNode(sig.GetXml(), True))
         End Using
@@ -214,11 +219,13 @@ Public Class XadesTests
     End Function
 
     <Fact>
-    Public Sub WeryfikujAsic_TwoWhenTheSignatureVerifies_MinusSixteenWhenChanged_MinusFifteenWithoutIt()
+    Public Sub WeryfikujAsic_TwoWhenTheSignatureVerifies_MinusSixteenWhenChangedOrByAKeyOfItsOwn_MinusFifteenWithoutIt()
         StopNtp()
         Assert.Equal(2, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", False), "modPoswiadczeniaEl")))
         Assert.Equal(-16, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", True), "modPoswiadczeniaEl")))
         Assert.Equal(-15, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", False, False), "modPoswiadczeniaEl")))
+        ' A key made by the signer and placed in KeyInfo: the signature matches it, but no trusted certificate stands behind it.
+        Assert.Equal(-16, Status(Send("cmdWeryfikuj.Asic", AsicDoWeryfikacji("akt notarialny", False, wlasnyKlucz:=True), "modPoswiadczeniaEl")))
     End Sub
 
     <Fact>

@@ -1,6 +1,6 @@
 ' Helper of stubs/card, the stand-in for the ID card: writes a P-256 key pair and its certificate to
-' the token of one slot, with the same CKA_ID. The private key is not CKA_PRIVATE, so that it signs
-' without a login, as the card does when its reader asks for the PIN itself.
+' the token of one slot, with the same CKA_ID. The private key is CKA_PRIVATE: it is found and signs
+' only after a login with the user's PIN, as the card's signing key does.
 ' Usage: Card.exe LIBRARY SLOT-INDEX USER-PIN PRIVATE-VALUE-HEX EC-POINT-HEX CERT.der
 Imports System.Collections.Generic
 Imports Net.Pkcs11Interop.Common
@@ -21,7 +21,7 @@ Module Card
                 Dim common = Function(c As CKO) New List(Of IObjectAttribute) From {
                     a.Create(CKA.CKA_CLASS, c), a.Create(CKA.CKA_TOKEN, True), a.Create(CKA.CKA_ID, id), a.Create(CKA.CKA_LABEL, "podpis osobisty")}
                 Dim privateKey = common(CKO.CKO_PRIVATE_KEY)
-                privateKey.AddRange({a.Create(CKA.CKA_KEY_TYPE, CKK.CKK_EC), a.Create(CKA.CKA_PRIVATE, False), a.Create(CKA.CKA_SENSITIVE, True),
+                privateKey.AddRange({a.Create(CKA.CKA_KEY_TYPE, CKK.CKK_EC), a.Create(CKA.CKA_PRIVATE, True), a.Create(CKA.CKA_SENSITIVE, True),
                     a.Create(CKA.CKA_SIGN, True), a.Create(CKA.CKA_EC_PARAMS, curve), a.Create(CKA.CKA_VALUE, Hex(args(3)))})
                 Dim publicKey = common(CKO.CKO_PUBLIC_KEY)
                 ' CKA_EC_POINT is the DER OCTET STRING of the point.

@@ -1,7 +1,8 @@
 ' Stand-in: Net.Pkcs11Interop.X509Store (not served), written from its callers (ConstPinProvider,
 ' frmPodpis, frmGetDowodOsobistyID) over Pkcs11Interop 5.3.0, with only the members they reach:
 ' the library's slots in its order, the X.509 certificates on each token, and an ECDsa whose
-' SignHash is C_Sign (CKM_ECDSA) with the token's private key of the certificate's CKA_ID.
+' SignHash is C_Sign (CKM_ECDSA) with the token's private key of the certificate's CKA_ID; Dispose
+' logs out and closes the store's sessions.
 ' A PIN from the IPinProvider logs in; an empty one makes no login (the reader asks for it itself).
 Imports System.Collections.Generic
 Imports System.Security.Cryptography
@@ -47,6 +48,7 @@ Namespace Net.Pkcs11Interop.X509Store
     End Class
 
     Public Class Pkcs11X509Store
+        Implements IDisposable
         ' One loaded library per path for the process: a second load would finalize the first one's sessions.
         Private Shared ReadOnly _libraries As New Dictionary(Of String, IPkcs11Library)
         Friend Shared ReadOnly Factories As New Pkcs11InteropFactories()
@@ -66,6 +68,13 @@ Namespace Net.Pkcs11Interop.X509Store
                 Dim s As New Pkcs11Slot With {.Info = New Pkcs11SlotInfo With {.Description = slot.GetSlotInfo().SlotDescription.Trim()}}
                 If slot.GetSlotInfo().SlotFlags.TokenPresent Then s.Token = New Pkcs11Token(Me, s, slot, pinProvider)
                 Slots.Add(s)
+            Next
+        End Sub
+
+        ''' <summary>Ends the store's sessions, logged out first: the library stays loaded for the process.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            For Each s As Pkcs11Slot In Slots
+                If s.Token IsNot Nothing AndAlso s.Token.Session IsNot Nothing Then s.Token.Close()
             Next
         End Sub
     End Class
@@ -107,6 +116,12 @@ Namespace Net.Pkcs11Interop.X509Store
             Catch ex As Pkcs11Exception When ex.RV = CKR.CKR_USER_ALREADY_LOGGED_IN
             End Try
             _loggedIn = True
+        End Sub
+
+        Friend Sub Close()
+            If _loggedIn Then Session.Logout()
+            Session.Dispose()
+            Session = Nothing
         End Sub
 
         ''' <summary>The handle of the token's object of a class with this CKA_ID, or Nothing.</summary>

@@ -138,9 +138,8 @@ Public Module PageClient
     ''' The frames of an MTOM request as the program reads them: the text "#mtomb:<base64>:<SHA-1>#" whose
     ''' base64 is the root part (MIME headers with the boundary, then the request XML on one line, with a
     ''' zalacznik per file in dokument/zapytanie/dane: strNazwa in base64, Dane with xop:Include
-    ''' href="cid:..."); then the multipart body in binary frames: each part's headers (lower-case
-    ''' "content-id: <cid>", as the program looks for it) in a frame of their own, the file in chunks, and
-    ''' the closing delimiter; then the text "#mtome". partCids (default: the zalaczniki's) name the parts.
+    ''' href="cid:..."); then the multipart body in binary frames: each part's headers ("Content-ID: <cid>")
+    ''' in a frame of their own, the file in chunks, and the closing delimiter; then the text "#mtome". partCids (default: the zalaczniki's) name the parts.
     ''' </summary>
     Public Function MtomFrames(requestXml As String, names As String(), files As Byte()(), Optional partCids As String() = Nothing, Optional chunk As Integer = 65536) As List(Of Byte())
         Dim boundary As String = "----=_Part_" & Guid.NewGuid().ToString("N")
@@ -160,8 +159,8 @@ Public Module PageClient
         Dim frames As New List(Of Byte()) From {Encoding.ASCII.GetBytes(Envelope("mtomb", Encoding.UTF8.GetBytes(root)))}
         For i As Integer = 0 To files.Length - 1
             frames.Add(Encoding.UTF8.GetBytes(If(i = 0, "", vbCrLf) & "--" & boundary & vbCrLf &
-                "content-type: application/octet-stream; name=" & names(i) & vbCrLf & "content-transfer-encoding: binary" & vbCrLf &
-                "content-id: <" & If(partCids, cids)(i) & ">" & vbCrLf & vbCrLf))
+                "Content-Type: application/octet-stream; name=" & names(i) & vbCrLf & "Content-Transfer-Encoding: binary" & vbCrLf &
+                "Content-ID: <" & If(partCids, cids)(i) & ">" & vbCrLf & vbCrLf))
             For offset As Integer = 0 To files(i).Length - 1 Step chunk
                 frames.Add(files(i).Skip(offset).Take(chunk).ToArray())
             Next
