@@ -418,8 +418,8 @@ Public Class frmWypisKas
     Private Sub cbtAnuluj_Click(sender As Object, e As EventArgs) Handles cbtAnuluj.Click
         Try
 
-            ' Setting DialogResult closes a modally shown form and gives the caller Cancel.
             aapTimerTimeout.Stop()
+            ' Setting DialogResult closes a modally shown form and gives the caller Cancel.
             Me.DialogResult = Windows.Forms.DialogResult.Cancel
 
         Catch ex As Exception

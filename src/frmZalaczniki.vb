@@ -284,9 +284,9 @@ Public Class frmZalaczniki
     End Function
     Private Sub cbtAnuluj_Click(sender As Object, e As EventArgs) Handles cbtAnuluj.Click
         Try
+            aapTimerTimeout.Stop()
             ' After Cancel the caller gets whatever the properties held at that moment, possibly a
             ' partly filled list.
-            aapTimerTimeout.Stop()
             DialogResult = DialogResult.Cancel
         Catch exc As Exception
             aafBlad(exc, 0, Me.Name, "cbtAnuluj_Click")
