@@ -106,12 +106,9 @@ Public Class StoreSigningTests
                                                                  Dim handle As IntPtr = forms(i).Handle
                                                              Next
                                                          End Sub)
-        Dim names As String() = Nothing
         Dim podpis As String = ""
         Dim wynik = Task.Run(Function() forms(0).aafPodpisz("Podpis z wątku", "<akt><tresc>Umowa</tresc></akt>", podpis, "", frmPodpis.enuPodpiszTryb.XmlDSig))
-        Dim form As frmPodpis = OpenPodpis(names)
-        Choose(form, "CN=Jan Testowy")
-        ProgramFixture.Click(form, "cbtPodpisz")
+        XadesTests.ChooseAndSign()
         Assert.True(wynik.Wait(30000))
         Assert.Equal(frmPodpis.enuWynik.OK, wynik.Result)
         Assert.Contains("<tresc>Umowa</tresc>", Encoding.UTF8.GetString(Convert.FromBase64String(podpis)))
@@ -121,9 +118,7 @@ Public Class StoreSigningTests
         File.WriteAllText(Path.Combine(dir, "umowa.txt"), "Umowa")
         Dim zip As String = "", folder As String = ""
         wynik = Task.Run(Function() forms(1).aafPodpiszDetachedMtom("Pliki z wątku", dir, zip, folder, ""))
-        form = OpenPodpis(names)
-        Choose(form, "CN=Jan Testowy")
-        ProgramFixture.Click(form, "cbtPodpisz")
+        XadesTests.ChooseAndSign()
         Assert.True(wynik.Wait(30000))
         Assert.Equal(frmPodpis.enuWynik.OK, wynik.Result)
         Assert.Equal(dir, folder)
