@@ -357,20 +357,19 @@ Public Class frmPodpis
                 Me.cbtCertyfikatSzczegoly.Visible = False
 
                 Dim _64Bit As Boolean = Environment.Is64BitOperatingSystem
-                Dim bieg = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
+                Dim strNazwaPliku = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
                 If Not _64Bit Then
-                    bieg = "C:\Program Files\PWPW\e-dowod\32\e-dowod-pkcs11-32.dll"
+                    strNazwaPliku = "C:\Program Files\PWPW\e-dowod\32\e-dowod-pkcs11-32.dll"
                 End If
 
-                If File.Exists(bieg) = False Then
+                If File.Exists(strNazwaPliku) = False Then
                     Me.pnlPodpisOsobistyBrakSterownika.Parent = Me
                     Me.pnlPodpisOsobistyBrakSterownika.Visible = True
                     Me.pnlPodpisOsobistyBrakSterownika.Dock = DockStyle.Fill
 
                     Me.cbtPodpisz.Enabled = False
                 Else
-                    Dim pkcs11Lib As String = bieg
-                    Dim pkcs11Store As Pkcs11X509Store = New Pkcs11X509Store(pkcs11Lib, New ConstPinProvider(""))
+                    Dim pkcs11Store As Pkcs11X509Store = New Pkcs11X509Store(strNazwaPliku, New ConstPinProvider(""))
                     Dim czytnik As String = pkcs11Store.Slots(2).Info.Description
                     pkcs11Store.Dispose()
 
@@ -516,7 +515,7 @@ Public Class frmPodpis
 
                             If strKEYIDCert.Trim.Length = 0 Then
                                 Dim sha1 As New System.Security.Cryptography.SHA1CryptoServiceProvider()
-                                strKEYIDCert = aafHexStringFromBytes(sha1.ComputeHash(fCertyfikat.GetPublicKey())).ToString.ToUpper
+                                strKEYIDCert = aafHexStringFromBytes(sha1.ComputeHash(fCertyfikat.GetPublicKey())).ToUpper
                             End If
 
 
@@ -573,12 +572,12 @@ Public Class frmPodpis
 
     End Sub
 
-    Private Delegate Sub aafCertyfikatySzczegolyCallbask(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Delegate Sub aafCertyfikatySzczegolyCallback(ByVal sender As Object, ByVal e As System.EventArgs)
     Public Sub cbtCertyfikatSzczegoly_Click(sender As Object, e As EventArgs) Handles cbtCertyfikatSzczegoly.Click
         Try
             If Me.InvokeRequired Then
                 'Cross-threaded operation
-                Dim d As New aafCertyfikatySzczegolyCallbask(AddressOf cbtCertyfikatSzczegoly_Click)
+                Dim d As New aafCertyfikatySzczegolyCallback(AddressOf cbtCertyfikatSzczegoly_Click)
                 Me.Invoke(d, New Object() {sender, e})
 
             Else
@@ -745,7 +744,7 @@ Public Class frmPodpis
             Dim nip As String = ""
             Dim pesel As String = ""
             Dim SN As String = ""
-            Dim C As String = ""
+            Dim G As String = ""
 
             If Not IsNothing(cert) Then
                 Dim arDane() As String = cert.Subject().Split(","c)
@@ -796,7 +795,7 @@ Public Class frmPodpis
                         ElseIf strLine.Contains("SN=") Then
                             SN = strVal
                         ElseIf strLine.Contains("G=") Then
-                            C = strVal
+                            G = strVal
                         End If
                     End If
                 Next
@@ -804,7 +803,7 @@ Public Class frmPodpis
                 Dim strXML As String
 
                 strXML = "<Certyfikat>"
-                strXML += "<Imie>" & C & "</Imie>"
+                strXML += "<Imie>" & G & "</Imie>"
                 strXML += "<Nazwisko>" & SN & "</Nazwisko>"
                 strXML += "<Pesel>" & pesel & "</Pesel>"
                 strXML += "<Nip>" & nip & "</Nip>"
@@ -829,16 +828,15 @@ Public Class frmPodpis
         Try
 
             Dim _64Bit As Boolean = Environment.Is64BitOperatingSystem
-            Dim bieg = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
+            Dim strNazwaPliku = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
             If Not _64Bit Then
-                bieg = "C:\Program Files\PWPW\e-dowod\32\e-dowod-pkcs11-32.dll"
+                strNazwaPliku = "C:\Program Files\PWPW\e-dowod\32\e-dowod-pkcs11-32.dll"
             End If
 
-            If File.Exists(bieg) = False Then
+            If File.Exists(strNazwaPliku) = False Then
                 Throw New Exception("Nie odnaleziono sterownika dla czytnika dowodu osobistego. Upewnij się, że oprogramowanie e-Dowód manager jest zainstalowane.")
             Else
-                Dim pkcs11Lib As String = bieg
-                Using pkcs11Store As Pkcs11X509Store = New Pkcs11X509Store(pkcs11Lib, New ConstPinProvider(""))
+                Using pkcs11Store As Pkcs11X509Store = New Pkcs11X509Store(strNazwaPliku, New ConstPinProvider(""))
 
                     If IsNothing(pkcs11Store.Slots(2).Token) Then
                         Throw New Exception("Dowód osobisty nie zawiera certyfikatu podpisu osobistego lub wystąpił błąd podczas komunikacji czytnika z dowodem osobistym. Wyjmij dowód z czytnika i powtórz operację.")
@@ -864,17 +862,16 @@ Public Class frmPodpis
                 Dim pkcs11Store As Pkcs11X509Store = Nothing
                 Try
                     Dim _64Bit As Boolean = Environment.Is64BitOperatingSystem
-                    Dim bieg = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
+                    Dim strNazwaPliku = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
                     If Not _64Bit Then
-                        bieg = "C:\Program Files\PWPW\e-dowod\32\e-dowod-pkcs11-32.dll"
+                        strNazwaPliku = "C:\Program Files\PWPW\e-dowod\32\e-dowod-pkcs11-32.dll"
                     End If
 
-                    If File.Exists(bieg) = False Then
+                    If File.Exists(strNazwaPliku) = False Then
                         Throw New Exception("Nie odnaleziono sterownika dla czytnika dowodu osobistego. Upewnij się, że oprogramowanie e-Dowód manager jest zainstalowane.")
                     End If
 
-                    Dim pkcs11Lib As String = bieg
-                    pkcs11Store = New Pkcs11X509Store(pkcs11Lib, New ConstPinProvider(txtPin.Text))
+                    pkcs11Store = New Pkcs11X509Store(strNazwaPliku, New ConstPinProvider(txtPin.Text))
                     If IsNothing(pkcs11Store.Slots(2).Token) Then
                         Throw New Exception("Dowód osobisty nie zawiera certyfikatu podpisu osobistego lub wystąpił błąd podczas komunikacji czytnika z dowodem osobistym. Wyjmij dowód z czytnika i powtórz operację.")
                     End If
@@ -949,7 +946,7 @@ Public Class frmPodpis
                     kidDat.AddIssuerSerial(certData.IssuerName.Name, certData.SerialNumber)
 
                     Dim x509IssuerSerial As X509IssuerSerial = CType((kidDat.IssuerSerials(0)), X509IssuerSerial)
-                    Dim serialNumber As String = CType(x509IssuerSerial, X509IssuerSerial).SerialNumber
+                    Dim serialNumber As String = x509IssuerSerial.SerialNumber
 
                     xadesc.IssuerSerial.X509SerialNumber = serialNumber
 
@@ -1215,7 +1212,7 @@ Public Class frmPodpis
                                         kidDat.AddIssuerSerial(fCertyfikat.IssuerName.Name, fCertyfikat.SerialNumber)
 
                                         Dim x509IssuerSerial As X509IssuerSerial = CType((kidDat.IssuerSerials(0)), X509IssuerSerial)
-                                        Dim serialNumber As String = CType(x509IssuerSerial, X509IssuerSerial).SerialNumber
+                                        Dim serialNumber As String = x509IssuerSerial.SerialNumber
 
 
                                         xadesc.IssuerSerial.X509SerialNumber = serialNumber
@@ -1390,7 +1387,7 @@ Public Class frmPodpis
 
 
                                         Dim x509IssuerSerial As X509IssuerSerial = CType((kidDat.IssuerSerials(0)), X509IssuerSerial)
-                                        Dim serialNumber As String = CType(x509IssuerSerial, X509IssuerSerial).SerialNumber
+                                        Dim serialNumber As String = x509IssuerSerial.SerialNumber
 
                                         xadesc.IssuerSerial.X509SerialNumber = serialNumber
 
@@ -1562,7 +1559,7 @@ Public Class frmPodpis
                                         kidDat.AddIssuerSerial(fCertyfikat.Issuer, fCertyfikat.SerialNumber)
 
                                         Dim x509IssuerSerial As X509IssuerSerial = CType((kidDat.IssuerSerials(0)), X509IssuerSerial)
-                                        Dim serialNumber As String = CType(x509IssuerSerial, X509IssuerSerial).SerialNumber
+                                        Dim serialNumber As String = x509IssuerSerial.SerialNumber
 
                                         xadesc.IssuerSerial.X509SerialNumber = serialNumber
 
@@ -1617,12 +1614,12 @@ Public Class frmPodpis
                                             lblProces.Text = "Trwa pakowanie danych. Proszę czekać ..."
                                             Me.Refresh()
 
-                                            Dim tempFolder As String = System.IO.Path.GetTempFileName
-                                            System.IO.File.Delete(tempFolder)
+                                            Dim strZipSciezka As String = System.IO.Path.GetTempFileName
+                                            System.IO.File.Delete(strZipSciezka)
 
-                                            System.IO.Compression.ZipFile.CreateFromDirectory(strPlikiSciezka, tempFolder)
+                                            System.IO.Compression.ZipFile.CreateFromDirectory(strPlikiSciezka, strZipSciezka)
 
-                                            _aapPodpisdane.strPlikZipSciezka = tempFolder
+                                            _aapPodpisdane.strPlikZipSciezka = strZipSciezka
                                             _aapPodpisdane.strFolderTempSciezka = strPlikiSciezka
 
                                             aapAplikacja.aafWait(200)
