@@ -68,15 +68,15 @@ Public Class clsSocketKlientThread
     Private _aapAnuluj As Boolean = False
     Friend Event aaeOdbiorMtomBegin()
     Friend Event aaeOdbiorMtomEnd()
-    Private ReadOnly aapXyz As String
+    Private ReadOnly aapCertyfikatSerwerPfx As String
     Public Sub New()
-        aapXyz = "MIIJoQIBAzCCCWcGCSqGSIb3DQEHAaCCCVgEgglUMIIJUDCCBAcGCSqGSIb3DQEHBqCCA/gwggP0AgEAMIID7QYJKoZIhvcNAQcBMBwGCiqGSIb3DQEMAQMwDgQIOvn2/fPe9zcCAggAgIIDwH6NTOIFj4mDYktC0jaDEDHzwaNkrsJuVIf7fIAstyoZm6bZMguzTUCYLwcSW5BAhm9Ak3loTDkvO4hlYwJA2sululGUTWaGGATxtcW3Tx8++u3Dm1GduWIQipN174yiU1kSKna5LItkYUr1qGqlaef6qPtHXYhs5eBcnYw9xJNYQxTeFSGpxdPcHhOikNzRxZ5foW4TcUASotPlHhvugPqZL9ry408I/MeCvaCKjdFZn+DKh4CqpsfkJatOnvS+Ytq1jxGrO4p8ZxhRTowx78vwXkRD+uVoPuwGOnJtXL9+8jaXflhhYy5emFFYOqZ/5CMLxa9ttQyyjE9jR6O+D+9NNDrWvxbsbO46UGsei1FLuRGknNl43XiVbwKudJJf1fUnxPPdq7/tY723TjjkwTQKj40VScV+fX0T3jmHUzKz+aXH7ltj3lTYNoWm+zCY5nX4snnG4ZTx0BqXvNIJyxO/E16BS8c/CJySQQU/QlULIHJdIRWEwPV+OidT6G6J6AXXPcntUFgESlDZm7gIx40WTERijjeBsIMyAHblYJxJcQ67Ib2Gp6ucHa9Yh0218BjycZaYG6KAk3E0BAWsEkOcbldllPgFriRxKHrWvF5VJczxlRyGx2Neq+2e6OqSEISDCXge9OE9nXb8szygZ6s+Z4MwQkbN6+R0hMUpXSK1YxAn2GIa5J+6hkLUh/luUWOf8OU1odXq7TWzWvasq8e/HD/2qwnPJl+oPyRqmiZIQHo1/Z9WCs2UfPCUJ57eLU0yV5xFKnydJkAaHrIAwwiIG+rXOk8zj8qRswsNcoCPzPso81wYdAYF8K1PGAQd7+pG/7oSDXy5csDRPYECO/oQzWcTt2a7xxt1vx13i33y4C7wM9uM7MSSZzr1mbBAgDbThFERO1+KD2uNCj0oJYO++mwzIrJhp7vhc1GrWz1dQoALJQH+8CrkKeh3yyF6v/SWS1yDRskrE8jAaWk6FF5MNuBsnvOKKa90feJa7eR9McvCvL4TiefhU+4Ye6RESh0gc9Nk+RXgNhumt9KlfX6b564700+gm0C0Xl+VzM5R4lre2a47RXJ3oxTGHSE0Kpnte2e1JzZbGw/zI3rk9V6G77foAVf6CwS6Rl0ZWOo8hsuegCCqtdLTsp2dTxk7onrFx4tlECS9WaghxZ/PL8IP2+Y34Kho9MaV8WSIeuhQccoq4qMPKawKiF7NCFRfwySAIB0pG/L+rimKoh1RSZJWC+dnXfEYR/VbDRhb81CB13OCzt8KHF6OdgRvWbzGQjCCBUEGCSqGSIb3DQEHAaCCBTIEggUuMIIFKjCCBSYGCyqGSIb3DQEMCgECoIIE7jCCBOowHAYKKoZIhvcNAQwBAzAOBAhQKNAH/JJTEgICCAAEggTIPz4jsbaoBkxblIO81Cp44UkQTikvBxQk8BqmKCrxVQ5Yaxk3n2yzBXTGTkVpCMLser2OKQd1IilqrCf/pyRSWlDz9XUF93S/Q/PaHcJhrQ32QYxOGuGmYnjaJ9RrB82kJj4+y7FTWJs69PmUUSjKWLRYeqHv2Fkk4dJR2PG3OVRiU9qp2pJMQ8rWpRgP2kwS4UvddPVj+PF+cOJtj06QusVfpUSyADx/QH5omSKl8u0nWaX8XPggD71eYRYtzYq5GhWUUOvjRX2QxxLw9Px7kmEre3lEUQOpszpRr38DfCc63WMdO2YD9HaAk44sa4hlCem+xWgGQzFmRQlmpqHFKW5RPe9cQlWw8q+yd7znqYaw0zoYvJh3YxohWgWJJWQheEdT/Ls3Y0JUv1mQ6wYKIntpf9j1zC/74Dnj22QiKl2Yn9cm0B9Vm8L5lmwo0ev1kAVu1XSbU+g/JNgDaQPXJQjzHBJIMro+Z57mqxtSXCdz4z4qsERHvjOdA+EdI9PavUUj2Pev3ysS38n3YRii8cW4bNwbh5LPmDANJ20ESrxRD9p2B5049qcbBcRZo07as7VDSLsSWucF//TnAtCYH2ygNN3lySQHHWvYxHB9SKT5U21ndgvv7fn3IvbTXtNTrafw7Y2SEgwOgPuDBYJtRkxzDr4Mes5qG1GqF5qBkdfFj6jHNzSFoj1KPyKJJ4O2MZ7tVicTgY1X09H7v/RNfwe159StBrYTwOQr7gxRLJEgofAFG9eB6bZtCHrsX0D3c9Q2kkPd+YWNJTBNKbU8HupasbkdK6AqHg72KK7vPNBz9I2UnCCCqUa0ogIkAT+U1KOh3TELmMVazDV1vAnoo9m+nol+lO2r1moJYloQQHuUFkFUUxfECD+0ZEYgS9rjyDlfqecGsgibknTg1DxFKmUDzHIorwcdvWdT3AseEAZy7jfuyBAl8Cf03HH5YbLo7wbL5EMKhAtax7IZWNSobIC69ctym7wlDx0BBdhT9TMg7nfMrTPRggCibPOGfu+y/sHRFIMhpE7RkGMwismNbh/R8rVev8CesUrU60qWkxIc8EbCfQCGut0RQHjCOTkzAAUaEr+RqskwjIWLRtGyldl9IsMYJawmz03amMpIgdC9cUKYbbnONYnJQR8gR+smD3cJTZJX6swL4YUT3L+VL5HSLSjI6yEb4Aspm+zHai/82e+G0R96t+yQW7BUgLq6D+k3SfWMFX0obZIqaoqVCLfAumgznVczTOpZHGyWX7Nm4ooby/o3Yx04JrgSxttj5Ell3rfifSAF2xArxVXqacYgEH/w5nZVQ1lNRJWStnvg9LLvObSyO70Iv0nWPGN+K67WMBu7Y00PUiuoGLFhpPYMvGMlkJndI3x2ST+9wiTC5KyJtecA0RExbBl+99zc0i4LNq1pbY5IYf0u6sX69nbGICPuP7/wpTINlVhZXcC6DTqK2u5nBzfaVv+BBNdXsfV/mesFUF+t3XNCLCQ74IHIHDKLV52IxrVEnbG6WEEHSoLmGrI+iOniNIUCYmZa7lPk9+Pslr2At9GL97OXO8L11CffcLwBjteghWQydaiTv9L9zvjurYwDcqddlORIIRbnWpDbpwcj4xsRYpLb67kcvrRAJz4DMSUwIwYJKoZIhvcNAQkVMRYEFH85z9ZAsFfDYlsCsp0Z3Up/0bpeMDEwITAJBgUrDgMCGgUABBRWDpyJl5Sq143AZxJM9urKGZY+WQQIUUBPmgRvlscCAggA"
+        aapCertyfikatSerwerPfx = "MIIJoQIBAzCCCWcGCSqGSIb3DQEHAaCCCVgEgglUMIIJUDCCBAcGCSqGSIb3DQEHBqCCA/gwggP0AgEAMIID7QYJKoZIhvcNAQcBMBwGCiqGSIb3DQEMAQMwDgQIOvn2/fPe9zcCAggAgIIDwH6NTOIFj4mDYktC0jaDEDHzwaNkrsJuVIf7fIAstyoZm6bZMguzTUCYLwcSW5BAhm9Ak3loTDkvO4hlYwJA2sululGUTWaGGATxtcW3Tx8++u3Dm1GduWIQipN174yiU1kSKna5LItkYUr1qGqlaef6qPtHXYhs5eBcnYw9xJNYQxTeFSGpxdPcHhOikNzRxZ5foW4TcUASotPlHhvugPqZL9ry408I/MeCvaCKjdFZn+DKh4CqpsfkJatOnvS+Ytq1jxGrO4p8ZxhRTowx78vwXkRD+uVoPuwGOnJtXL9+8jaXflhhYy5emFFYOqZ/5CMLxa9ttQyyjE9jR6O+D+9NNDrWvxbsbO46UGsei1FLuRGknNl43XiVbwKudJJf1fUnxPPdq7/tY723TjjkwTQKj40VScV+fX0T3jmHUzKz+aXH7ltj3lTYNoWm+zCY5nX4snnG4ZTx0BqXvNIJyxO/E16BS8c/CJySQQU/QlULIHJdIRWEwPV+OidT6G6J6AXXPcntUFgESlDZm7gIx40WTERijjeBsIMyAHblYJxJcQ67Ib2Gp6ucHa9Yh0218BjycZaYG6KAk3E0BAWsEkOcbldllPgFriRxKHrWvF5VJczxlRyGx2Neq+2e6OqSEISDCXge9OE9nXb8szygZ6s+Z4MwQkbN6+R0hMUpXSK1YxAn2GIa5J+6hkLUh/luUWOf8OU1odXq7TWzWvasq8e/HD/2qwnPJl+oPyRqmiZIQHo1/Z9WCs2UfPCUJ57eLU0yV5xFKnydJkAaHrIAwwiIG+rXOk8zj8qRswsNcoCPzPso81wYdAYF8K1PGAQd7+pG/7oSDXy5csDRPYECO/oQzWcTt2a7xxt1vx13i33y4C7wM9uM7MSSZzr1mbBAgDbThFERO1+KD2uNCj0oJYO++mwzIrJhp7vhc1GrWz1dQoALJQH+8CrkKeh3yyF6v/SWS1yDRskrE8jAaWk6FF5MNuBsnvOKKa90feJa7eR9McvCvL4TiefhU+4Ye6RESh0gc9Nk+RXgNhumt9KlfX6b564700+gm0C0Xl+VzM5R4lre2a47RXJ3oxTGHSE0Kpnte2e1JzZbGw/zI3rk9V6G77foAVf6CwS6Rl0ZWOo8hsuegCCqtdLTsp2dTxk7onrFx4tlECS9WaghxZ/PL8IP2+Y34Kho9MaV8WSIeuhQccoq4qMPKawKiF7NCFRfwySAIB0pG/L+rimKoh1RSZJWC+dnXfEYR/VbDRhb81CB13OCzt8KHF6OdgRvWbzGQjCCBUEGCSqGSIb3DQEHAaCCBTIEggUuMIIFKjCCBSYGCyqGSIb3DQEMCgECoIIE7jCCBOowHAYKKoZIhvcNAQwBAzAOBAhQKNAH/JJTEgICCAAEggTIPz4jsbaoBkxblIO81Cp44UkQTikvBxQk8BqmKCrxVQ5Yaxk3n2yzBXTGTkVpCMLser2OKQd1IilqrCf/pyRSWlDz9XUF93S/Q/PaHcJhrQ32QYxOGuGmYnjaJ9RrB82kJj4+y7FTWJs69PmUUSjKWLRYeqHv2Fkk4dJR2PG3OVRiU9qp2pJMQ8rWpRgP2kwS4UvddPVj+PF+cOJtj06QusVfpUSyADx/QH5omSKl8u0nWaX8XPggD71eYRYtzYq5GhWUUOvjRX2QxxLw9Px7kmEre3lEUQOpszpRr38DfCc63WMdO2YD9HaAk44sa4hlCem+xWgGQzFmRQlmpqHFKW5RPe9cQlWw8q+yd7znqYaw0zoYvJh3YxohWgWJJWQheEdT/Ls3Y0JUv1mQ6wYKIntpf9j1zC/74Dnj22QiKl2Yn9cm0B9Vm8L5lmwo0ev1kAVu1XSbU+g/JNgDaQPXJQjzHBJIMro+Z57mqxtSXCdz4z4qsERHvjOdA+EdI9PavUUj2Pev3ysS38n3YRii8cW4bNwbh5LPmDANJ20ESrxRD9p2B5049qcbBcRZo07as7VDSLsSWucF//TnAtCYH2ygNN3lySQHHWvYxHB9SKT5U21ndgvv7fn3IvbTXtNTrafw7Y2SEgwOgPuDBYJtRkxzDr4Mes5qG1GqF5qBkdfFj6jHNzSFoj1KPyKJJ4O2MZ7tVicTgY1X09H7v/RNfwe159StBrYTwOQr7gxRLJEgofAFG9eB6bZtCHrsX0D3c9Q2kkPd+YWNJTBNKbU8HupasbkdK6AqHg72KK7vPNBz9I2UnCCCqUa0ogIkAT+U1KOh3TELmMVazDV1vAnoo9m+nol+lO2r1moJYloQQHuUFkFUUxfECD+0ZEYgS9rjyDlfqecGsgibknTg1DxFKmUDzHIorwcdvWdT3AseEAZy7jfuyBAl8Cf03HH5YbLo7wbL5EMKhAtax7IZWNSobIC69ctym7wlDx0BBdhT9TMg7nfMrTPRggCibPOGfu+y/sHRFIMhpE7RkGMwismNbh/R8rVev8CesUrU60qWkxIc8EbCfQCGut0RQHjCOTkzAAUaEr+RqskwjIWLRtGyldl9IsMYJawmz03amMpIgdC9cUKYbbnONYnJQR8gR+smD3cJTZJX6swL4YUT3L+VL5HSLSjI6yEb4Aspm+zHai/82e+G0R96t+yQW7BUgLq6D+k3SfWMFX0obZIqaoqVCLfAumgznVczTOpZHGyWX7Nm4ooby/o3Yx04JrgSxttj5Ell3rfifSAF2xArxVXqacYgEH/w5nZVQ1lNRJWStnvg9LLvObSyO70Iv0nWPGN+K67WMBu7Y00PUiuoGLFhpPYMvGMlkJndI3x2ST+9wiTC5KyJtecA0RExbBl+99zc0i4LNq1pbY5IYf0u6sX69nbGICPuP7/wpTINlVhZXcC6DTqK2u5nBzfaVv+BBNdXsfV/mesFUF+t3XNCLCQ74IHIHDKLV52IxrVEnbG6WEEHSoLmGrI+iOniNIUCYmZa7lPk9+Pslr2At9GL97OXO8L11CffcLwBjteghWQydaiTv9L9zvjurYwDcqddlORIIRbnWpDbpwcj4xsRYpLb67kcvrRAJz4DMSUwIwYJKoZIhvcNAQkVMRYEFH85z9ZAsFfDYlsCsp0Z3Up/0bpeMDEwITAJBgUrDgMCGgUABBRWDpyJl5Sq143AZxJM9urKGZY+WQQIUUBPmgRvlscCAggA"
     End Sub
     Public Sub aafRun(ByRef objSocketKlient As TcpClient)
         Try
             Dim objCertyfikatSerwer As X509Certificate2 = New X509Certificate2
             Try
-                Dim cert As Byte() = Convert.FromBase64String(aapXyz)
+                Dim cert As Byte() = Convert.FromBase64String(aapCertyfikatSerwerPfx)
                 objCertyfikatSerwer = New X509Certificate2(cert, "<SERVER_PFX_PASSWORD_PLACEHOLDER>", X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
             Catch ex As Exception
                 Beep()
@@ -297,7 +297,7 @@ Public Class clsSocketKlientThread
                             achMask(1) = achDaneWs(intDataIndex + 1)
                             achMask(2) = achDaneWs(intDataIndex + 2)
                             achMask(3) = achDaneWs(intDataIndex + 3)
-                            Dim bin_data As Byte() = New Byte(CType(Convert.ToInt32(ulngMessageLength - 1), Integer)) {}
+                            Dim bin_data As Byte() = New Byte(Convert.ToInt32(ulngMessageLength - 1)) {}
                             System.Buffer.BlockCopy(achDaneWs, intDataIndex + 4, bin_data, 0, CType(ulngMessageLength, Integer))
 
                             achDaneWs = Nothing
@@ -305,7 +305,7 @@ Public Class clsSocketKlientThread
                             GC.Collect()
 
                             For i As Integer = 0 To bin_data.Length - 1
-                                bin_data(i) = CType((bin_data(i) Xor achMask(i Mod 4)), Byte)
+                                bin_data(i) = bin_data(i) Xor achMask(i Mod 4)
                             Next
 
                             Dim str_data As String = ""
@@ -473,16 +473,16 @@ Public Class clsSocketKlientThread
                                 aapAplikacja.aapCertyfikatyNadrzedne.aafLoad(strCa)
                             Catch ex As Exception
                             End Try
-                            Dim strAsicDir As String = ""
-                            Dim strAsicPlik As String = ""
+                            Dim strZipSciezka As String = ""
+                            Dim strFolderTempSciezka As String = ""
                             If strMtom.Trim.Length > 0 Then
-                                Select Case fPodpis.aafPodpiszDetachedMtom(strTytul, strMtom, strAsicDir, strAsicPlik, "")
+                                Select Case fPodpis.aafPodpiszDetachedMtom(strTytul, strMtom, strZipSciezka, strFolderTempSciezka, "")
                                     Case frmPodpis.enuWynik.OK
-                                        If strAsicDir.Trim.Length = 0 OrElse strAsicPlik.Trim.Length = 0 Then
+                                        If strZipSciezka.Trim.Length = 0 OrElse strFolderTempSciezka.Trim.Length = 0 Then
                                             rtp.odpowiedz.status.intId = enuStatus.errPodpis  'anulowanie przez użytkownika
                                         Else
                                             rtp.odpowiedz.status.intId = enuStatus.Ok
-                                            rtp.odpowiedz.strDane = Convert.ToBase64String(Encoding.UTF8.GetBytes("<plik><strNazwa>asic-wykreslenie.zip</strNazwa><strDaneB64>" & Convert.ToBase64String(IO.File.ReadAllBytes(strAsicDir)) & "</strDaneB64></plik>"))
+                                            rtp.odpowiedz.strDane = Convert.ToBase64String(Encoding.UTF8.GetBytes("<plik><strNazwa>asic-wykreslenie.zip</strNazwa><strDaneB64>" & Convert.ToBase64String(IO.File.ReadAllBytes(strZipSciezka)) & "</strDaneB64></plik>"))
                                         End If
                                     Case frmPodpis.enuWynik.Anuluj
                                         rtp.odpowiedz.status.intId = enuStatus.Anuluj  'anulowanie przez użytkownika
@@ -764,8 +764,8 @@ Public Class clsSocketKlientThread
                         Else
                             Dim xDaneWe As New XmlDocument
                             xDaneWe.LoadXml(strDane)
-                            Dim asicDir As String = ""
-                            Dim asicPath As String = ""
+                            Dim strZipSciezka As String = ""
+                            Dim strFolderTempSciezka As String = ""
                             Dim xPliki As XmlNodeList = xDaneWe.GetElementsByTagName("plik")
                             If xPliki.Count > 0 Then
                                 Dim strDirTemp As String = IO.Path.GetTempPath
@@ -778,16 +778,16 @@ Public Class clsSocketKlientThread
                                         IO.File.WriteAllBytes(aafSciezkaWKatalogu(strDirKas, xPliki(intX).ChildNodes(0).InnerText), Convert.FromBase64String(xPliki(intX).ChildNodes(1).InnerText))
                                     Next
                                     Dim frmPodpis As New frmPodpis
-                                    Dim wynik As frmPodpis.enuWynik = frmPodpis.aafPodpiszDetachedMtom(strTytul, strDirKas, asicDir, asicPath, strIdKlucza)
+                                    Dim wynik As frmPodpis.enuWynik = frmPodpis.aafPodpiszDetachedMtom(strTytul, strDirKas, strZipSciezka, strFolderTempSciezka, strIdKlucza)
                                     Select Case wynik
                                         Case frmPodpis.enuWynik.OK
-                                            If asicDir.Trim.Length = 0 OrElse asicPath.Trim.Length = 0 Then
+                                            If strZipSciezka.Trim.Length = 0 OrElse strFolderTempSciezka.Trim.Length = 0 Then
                                                 MessageBox.Show("Błąd podczas podpisywnania. Nie zapisano pliku ASIC.")
                                             Else
-                                                Dim objFileInfo As New IO.FileInfo(asicDir)
-                                                Dim lngAsicDirSize As Long = objFileInfo.Length
+                                                Dim objFileInfo As New IO.FileInfo(strZipSciezka)
+                                                Dim lngAsicSize As Long = objFileInfo.Length
                                                 If objFileInfo.Length > aapAplikacja.aapSoapRozmiarMax Then
-                                                    Dim strAsicSize As String = modTools.aafGetPlikRozmiar(lngAsicDirSize)
+                                                    Dim strAsicSize As String = modTools.aafGetPlikRozmiar(lngAsicSize)
                                                     Dim SoapSize As String = modTools.aafGetPlikRozmiar(aapAplikacja.aapSoapRozmiarMax)
                                                     Dim msg As String
                                                     msg = "Rozmiar wybranych plików przekracza dopuszczalny limit."
@@ -803,7 +803,7 @@ Public Class clsSocketKlientThread
                                                     rtp.odpowiedz.status.intId = enuStatus.Anuluj 'anulowanie przez użytkownika
                                                     rtp.odpowiedz.strDane = ""
                                                 Else
-                                                    Dim b64 As String = System.Convert.ToBase64String(System.IO.File.ReadAllBytes(asicDir))
+                                                    Dim b64 As String = System.Convert.ToBase64String(System.IO.File.ReadAllBytes(strZipSciezka))
                                                     Dim xmlDana As String = "<plik>" &
                                                         "<strNazwa>asic-wykreslenie.zip</strNazwa>" &
                                                         "<strDaneB64>" & b64 & "</strDaneB64>" &
@@ -1050,17 +1050,17 @@ Public Class clsSocketKlientThread
                                         info = Nothing
                                     Next
                                     Dim frmPodpis As New frmPodpis
-                                    Dim asicDir As String = ""
-                                    Dim asicPath As String = ""
-                                    Select Case frmPodpis.aafPodpiszDetachedMtom(strTytul, strDirKas, asicDir, asicPath, strIdKlucza)
+                                    Dim strZipSciezka As String = ""
+                                    Dim strFolderTempSciezka As String = ""
+                                    Select Case frmPodpis.aafPodpiszDetachedMtom(strTytul, strDirKas, strZipSciezka, strFolderTempSciezka, strIdKlucza)
                                         Case frmPodpis.enuWynik.OK
-                                            If asicDir.Trim.Length = 0 OrElse asicPath.Trim.Length = 0 Then
+                                            If strZipSciezka.Trim.Length = 0 OrElse strFolderTempSciezka.Trim.Length = 0 Then
                                                 MessageBox.Show("Błąd podczas podpisywnania. Nie zapisano pliku ASIC.")
                                             Else
-                                                Dim objFileInfo As New IO.FileInfo(asicDir)
-                                                Dim lngAsicDirSize As Long = objFileInfo.Length
+                                                Dim objFileInfo As New IO.FileInfo(strZipSciezka)
+                                                Dim lngAsicSize As Long = objFileInfo.Length
                                                 If objFileInfo.Length > aapAplikacja.aapSoapRozmiarMax Then
-                                                    Dim strAsicSize As String = modTools.aafGetPlikRozmiar(lngAsicDirSize)
+                                                    Dim strAsicSize As String = modTools.aafGetPlikRozmiar(lngAsicSize)
                                                     Dim SoapSize As String = modTools.aafGetPlikRozmiar(aapAplikacja.aapSoapRozmiarMax)
                                                     Dim msg As String
                                                     msg = "Rozmiar wybranych plików przekracza dopuszczalny limit."
@@ -1077,14 +1077,14 @@ Public Class clsSocketKlientThread
                                                 Else
                                                     'pomyślnie utworzony plik ASIC
                                                     'PODPISANY BASE64 ZIP - gotowy do interfejsu KAS
-                                                    Dim FileContent As String = ""
-                                                    Dim wsUser As String = ""
+                                                    Dim strWynik As String = ""
+                                                    Dim strWynikZewn As String = ""
 
                                                     Dim cert As New X509Certificate2
 
                                                     Try
-                                                        Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
-                                                        Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
+                                                        Dim appName As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
+                                                        Dim resName As String = appName & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
                                                         Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
@@ -1098,18 +1098,18 @@ Public Class clsSocketKlientThread
 
                                                     objSOAP = New clsSOAP()
                                                     Dim blnAnulowanie As Boolean = False
-                                                    If objSOAP.aafWebserwisSendKrs(asicDir, FileContent, wsUser, cert, blnAnulowanie, strOperacja, strUslugaUrl) Then
+                                                    If objSOAP.aafWebserwisSendKrs(strZipSciezka, strWynik, strWynikZewn, cert, blnAnulowanie, strOperacja, strUslugaUrl) Then
                                                         rtp.odpowiedz.status.intId = enuStatus.Ok
-                                                        rtp.odpowiedz.strDane = FileContent
+                                                        rtp.odpowiedz.strDane = strWynik
                                                     Else
                                                         rtp.odpowiedz.status.intId = enuStatus.Ok
                                                         If blnAnulowanie Then
                                                             rtp.odpowiedz.status.intId = enuStatus.Anuluj
                                                         End If
-                                                        rtp.odpowiedz.strDane = FileContent
+                                                        rtp.odpowiedz.strDane = strWynik
                                                     End If
                                                     Try
-                                                        System.IO.File.Delete(asicDir)
+                                                        System.IO.File.Delete(strZipSciezka)
                                                     Catch ex As Exception
                                                     End Try
                                                     objSOAP = Nothing
@@ -1244,17 +1244,17 @@ Public Class clsSocketKlientThread
                                     Next
 
                                     Dim frmPodpis As New frmPodpis
-                                    Dim asicDir As String = ""
-                                    Dim asicPath As String = ""
-                                    Select Case frmPodpis.aafPodpiszDetachedMtom(strTytul, strDirKas, asicDir, asicPath, strIdKlucza)
+                                    Dim strZipSciezka As String = ""
+                                    Dim strFolderTempSciezka As String = ""
+                                    Select Case frmPodpis.aafPodpiszDetachedMtom(strTytul, strDirKas, strZipSciezka, strFolderTempSciezka, strIdKlucza)
                                         Case frmPodpis.enuWynik.OK
-                                            If asicDir.Trim.Length = 0 OrElse asicPath.Trim.Length = 0 Then
+                                            If strZipSciezka.Trim.Length = 0 OrElse strFolderTempSciezka.Trim.Length = 0 Then
                                                 MessageBox.Show("Błąd podczas podpisywnania. Nie zapisano pliku ASIC.")
                                             Else
-                                                Dim objFileInfo As New IO.FileInfo(asicDir)
-                                                Dim lngAsicDirSize As Long = objFileInfo.Length
+                                                Dim objFileInfo As New IO.FileInfo(strZipSciezka)
+                                                Dim lngAsicSize As Long = objFileInfo.Length
                                                 If objFileInfo.Length > aapAplikacja.aapSoapRozmiarMax Then
-                                                    Dim strAsicSize As String = modTools.aafGetPlikRozmiar(lngAsicDirSize)
+                                                    Dim strAsicSize As String = modTools.aafGetPlikRozmiar(lngAsicSize)
                                                     Dim SoapSize As String = modTools.aafGetPlikRozmiar(aapAplikacja.aapSoapRozmiarMax)
                                                     Dim msg As String
                                                     msg = "Rozmiar wybranych plików przekracza dopuszczalny limit."
@@ -1271,14 +1271,14 @@ Public Class clsSocketKlientThread
                                                 Else
                                                     'pomyślnie utworzony plik ASIC
                                                     'PODPISANY BASE64 PDF - gotowy do interfejsu KAS
-                                                    Dim FileContent As String = ""
-                                                    Dim wsUser As String = ""
+                                                    Dim strWynik As String = ""
+                                                    Dim strWynikZewn As String = ""
 
                                                     Dim cert As New X509Certificate2
 
                                                     Try
-                                                        Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
-                                                        Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
+                                                        Dim appName As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
+                                                        Dim resName As String = appName & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
                                                         Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
@@ -1292,18 +1292,18 @@ Public Class clsSocketKlientThread
 
                                                     objSOAP = New clsSOAP()
                                                     Dim blnAnulowanie As Boolean = False
-                                                    If objSOAP.aafWebserwisSendKrs(asicDir, FileContent, wsUser, cert, blnAnulowanie, strOperacja, strUslugaUrl) Then
+                                                    If objSOAP.aafWebserwisSendKrs(strZipSciezka, strWynik, strWynikZewn, cert, blnAnulowanie, strOperacja, strUslugaUrl) Then
                                                         rtp.odpowiedz.status.intId = enuStatus.Ok
-                                                        rtp.odpowiedz.strDane = FileContent
+                                                        rtp.odpowiedz.strDane = strWynik
                                                     Else
                                                         rtp.odpowiedz.status.intId = enuStatus.Ok
                                                         If blnAnulowanie Then
                                                             rtp.odpowiedz.status.intId = enuStatus.Anuluj
                                                         End If
-                                                        rtp.odpowiedz.strDane = FileContent
+                                                        rtp.odpowiedz.strDane = strWynik
                                                     End If
                                                     Try
-                                                        System.IO.File.Delete(asicDir)
+                                                        System.IO.File.Delete(strZipSciezka)
                                                     Catch ex As Exception
                                                     End Try
                                                     objSOAP = Nothing
@@ -1424,17 +1424,17 @@ Public Class clsSocketKlientThread
                                         info = Nothing
                                     Next
                                     Dim frmPodpis As New frmPodpis
-                                    Dim asicDir As String = ""
-                                    Dim asicPath As String = ""
-                                    Select Case frmPodpis.aafPodpiszDetachedMtom(strTytul, strDirKas, asicDir, asicPath, strIdKlucza)
+                                    Dim strZipSciezka As String = ""
+                                    Dim strFolderTempSciezka As String = ""
+                                    Select Case frmPodpis.aafPodpiszDetachedMtom(strTytul, strDirKas, strZipSciezka, strFolderTempSciezka, strIdKlucza)
                                         Case frmPodpis.enuWynik.OK
-                                            If asicDir.Trim.Length = 0 OrElse asicPath.Trim.Length = 0 Then
+                                            If strZipSciezka.Trim.Length = 0 OrElse strFolderTempSciezka.Trim.Length = 0 Then
                                                 MessageBox.Show("Błąd podczas podpisywnania. Nie zapisano pliku ASIC.")
                                             Else
-                                                Dim objFileInfo As New IO.FileInfo(asicDir)
-                                                Dim lngAsicDirSize As Long = objFileInfo.Length
+                                                Dim objFileInfo As New IO.FileInfo(strZipSciezka)
+                                                Dim lngAsicSize As Long = objFileInfo.Length
                                                 If objFileInfo.Length > aapAplikacja.aapSoapRozmiarMax Then
-                                                    Dim strAsicSize As String = modTools.aafGetPlikRozmiar(lngAsicDirSize)
+                                                    Dim strAsicSize As String = modTools.aafGetPlikRozmiar(lngAsicSize)
                                                     Dim SoapSize As String = modTools.aafGetPlikRozmiar(aapAplikacja.aapSoapRozmiarMax)
                                                     Dim msg As String
                                                     msg = "Rozmiar wybranych plików przekracza dopuszczalny limit."
@@ -1451,14 +1451,14 @@ Public Class clsSocketKlientThread
                                                 Else
                                                     'pomyślnie utworzony plik ASIC
                                                     'PODPISANY BASE64 PDF - gotowy do interfejsu KAS
-                                                    Dim FileContent As String = ""
-                                                    Dim wsUser As String = ""
+                                                    Dim strWynik As String = ""
+                                                    Dim strWynikZewn As String = ""
 
                                                     Dim cert As New X509Certificate2
 
                                                     Try
-                                                        Dim appDir As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
-                                                        Dim resName As String = appDir & ".crtRejestryNot_wsRennenexSign.pfx"
+                                                        Dim appName As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
+                                                        Dim resName As String = appName & ".crtRejestryNot_wsRennenexSign.pfx"
                                                         Dim resource As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resName)
                                                         Dim b(Convert.ToInt32(resource.Length) - 1) As Byte
                                                         resource.Read(b, 0, Convert.ToInt32(resource.Length))
@@ -1472,18 +1472,18 @@ Public Class clsSocketKlientThread
 
                                                     objSOAP = New clsSOAP()
                                                     Dim blnAnulowanie As Boolean = False
-                                                    If objSOAP.aafWebserwisSendKrs(asicDir, FileContent, wsUser, cert, blnAnulowanie, strOperacja, strUslugaUrl) Then
+                                                    If objSOAP.aafWebserwisSendKrs(strZipSciezka, strWynik, strWynikZewn, cert, blnAnulowanie, strOperacja, strUslugaUrl) Then
                                                         rtp.odpowiedz.status.intId = enuStatus.Ok
-                                                        rtp.odpowiedz.strDane = FileContent
+                                                        rtp.odpowiedz.strDane = strWynik
                                                     Else
                                                         rtp.odpowiedz.status.intId = enuStatus.Ok
                                                         If blnAnulowanie Then
                                                             rtp.odpowiedz.status.intId = enuStatus.Anuluj
                                                         End If
-                                                        rtp.odpowiedz.strDane = FileContent
+                                                        rtp.odpowiedz.strDane = strWynik
                                                     End If
                                                     Try
-                                                        System.IO.File.Delete(asicDir)
+                                                        System.IO.File.Delete(strZipSciezka)
                                                     Catch ex As Exception
                                                     End Try
                                                     objSOAP = Nothing
@@ -1602,8 +1602,7 @@ Public Class clsSocketKlientThread
         Dim nss As NetworkStream = objSocketKlient.GetStream
         Dim buffer(100000) As [Byte]
         Dim numberOfBytesRead As Int32 = nss.Read(buffer, 0, buffer.Length)
-        Dim response As String = System.Text.Encoding.UTF8.GetString(buffer)
-        Return response
+        Return System.Text.Encoding.UTF8.GetString(buffer)
     End Function
     Private Sub aafWrite(ByRef objSocketKlient As TcpClient, strDaneWy As String)
         Dim nss As NetworkStream = objSocketKlient.GetStream
@@ -1637,8 +1636,7 @@ Public Class clsSocketKlientThread
         Dim strTempDir As String = IO.Path.GetTempPath
 
         Dim strDirKas As Object = strTempDir & IIf(Not strTempDir.EndsWith("\"), "\", "")
-        Dim objGuid As Guid = Guid.NewGuid()
-        Dim strAsicDir As String = strDirKas & objGuid.ToString
+        Dim strAsicDir As String = strDirKas & Guid.NewGuid().ToString
         IO.Directory.CreateDirectory(strAsicDir)
         Dim strLinia As String = ""
         Dim strBoundary As String = ""
