@@ -177,13 +177,13 @@ Public Class clsAplikacja
         Try
             Dim frmKonf As New frmKonfiguracjaUpdateKomunikat
             If frmKonf.ShowDialog = DialogResult.OK Then
-                Dim procNotepad = New Process
-                Dim piNotepad As New ProcessStartInfo(IIf(My.Application.Info.DirectoryPath.EndsWith("\"), My.Application.Info.DirectoryPath, My.Application.Info.DirectoryPath & "\") & "appRennenexSignKonfig.exe")
-                piNotepad.WindowStyle = ProcessWindowStyle.Hidden
-                piNotepad.UseShellExecute = True
-                piNotepad.RedirectStandardError = False
-                procNotepad.StartInfo = piNotepad
-                procNotepad.Start()
+                Dim procKonfig = New Process
+                Dim piKonfig As New ProcessStartInfo(IIf(My.Application.Info.DirectoryPath.EndsWith("\"), My.Application.Info.DirectoryPath, My.Application.Info.DirectoryPath & "\") & "appRennenexSignKonfig.exe")
+                piKonfig.WindowStyle = ProcessWindowStyle.Hidden
+                piKonfig.UseShellExecute = True
+                piKonfig.RedirectStandardError = False
+                procKonfig.StartInfo = piKonfig
+                procKonfig.Start()
             End If
         Catch ex As Exception
         End Try
@@ -257,7 +257,7 @@ Public Class clsAplikacja
             If aafCheckForUpdate() Then
                 aafUpdate()
             End If
-            _aapTimerUpdate.Interval = 3600000
+            _aapTimerUpdate.Interval = aapUpdateInterval
             _aapTimerUpdate.Start()
         Catch ex As Exception
             aafBlad(ex, 0, "modAplikacja", "aafTimerTick")
@@ -266,13 +266,13 @@ Public Class clsAplikacja
     Friend Sub aafUpdate()
         Try
             Try
-                Dim procNotepad = New Process
-                Dim piNotepad As New ProcessStartInfo(IIf(My.Application.Info.DirectoryPath.EndsWith("\"), My.Application.Info.DirectoryPath, My.Application.Info.DirectoryPath & "\") & "appRennenexSignUpdate.exe")
-                piNotepad.WindowStyle = ProcessWindowStyle.Hidden
-                piNotepad.UseShellExecute = True
-                piNotepad.RedirectStandardError = False
-                procNotepad.StartInfo = piNotepad
-                procNotepad.Start()
+                Dim procUpdate = New Process
+                Dim piUpdate As New ProcessStartInfo(IIf(My.Application.Info.DirectoryPath.EndsWith("\"), My.Application.Info.DirectoryPath, My.Application.Info.DirectoryPath & "\") & "appRennenexSignUpdate.exe")
+                piUpdate.WindowStyle = ProcessWindowStyle.Hidden
+                piUpdate.UseShellExecute = True
+                piUpdate.RedirectStandardError = False
+                procUpdate.StartInfo = piUpdate
+                procUpdate.Start()
 
                 Environment.Exit(0)
                 Application.Exit()

@@ -493,13 +493,13 @@ Public Class clsSOAP
                                          "Rozmiar utworzonego pliku ASIC: " + strRozmiar + vbCrLf + vbCrLf +
                                          "Najczęstszą przyczyną tego błędu jest załączenie zeskanowanych dokumentów o wysokiej rozdzielczości. Proszę się upewnić, że treść wypisu/wyciągu jest tekstowym plikiem PDF, oraz sprawdzić czy istnieje możliwość zmniejszenia rozmiaru załączników."
 
-                Dim strSkret As Integer = -3004
+                Dim intCode As Integer = -3004
 
                 RaiseEvent aaeSoapWysylkaEnd()
                 RaiseEvent aaeSoapWysylkaBlad(strExMsg, "")
 
                 strWynik = "<status>"
-                strWynik &= "<intStatus>" & strSkret & "</intStatus>"
+                strWynik &= "<intStatus>" & intCode & "</intStatus>"
                 strWynik &= "<strStatusPl>" & strExMsg & "</strStatusPl>"
                 strWynik &= "</status>"
 

@@ -13,20 +13,20 @@ Public Class clsWebSocket
 
     <STAThread()>
     Public Sub aafStart()
-        Dim obiSocket As TcpListener
+        Dim objSocket As TcpListener
 
         Try
             ' Only loopback connections on port 9100 are accepted; the loop runs until _aapKoniec
             ' is set.
-            obiSocket = New TcpListener(System.Net.IPAddress.Loopback, 9100)
-            obiSocket.Start()
+            objSocket = New TcpListener(System.Net.IPAddress.Loopback, 9100)
+            objSocket.Start()
 
             Do While Not _aapKoniec
 
                 ' Checking Pending keeps AcceptTcpClient from blocking, so the loop keeps pumping
                 ' messages.
-                If obiSocket.Pending() Then
-                    objSocketKlient = obiSocket.AcceptTcpClient()
+                If objSocket.Pending() Then
+                    objSocketKlient = objSocket.AcceptTcpClient()
 
                     objKlientThread = New clsSocketKlientThread
                     Try
@@ -47,7 +47,7 @@ Public Class clsWebSocket
             Loop
 
             objSocketKlient.Close()
-            obiSocket.Stop()
+            objSocket.Stop()
 
         Catch ex As Exception
             MessageBox.Show("Błąd krytyczny aplikacji: " & ex.Message, "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Error)

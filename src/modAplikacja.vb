@@ -13,7 +13,7 @@ Module modAplikacja
 
     Friend aapStart As New frmStart()
 
-    Friend threadMain As Thread = Nothing
+    Friend threadWebSocket As Thread = Nothing
 
     Private WithEvents _aapFormKomunikat As frmMtomOdbiorKomunikat = Nothing
 
@@ -41,9 +41,9 @@ Module modAplikacja
 
             ' The web-socket service runs on its own STA thread, which leaves this thread free for
             ' aafInit below.
-            threadMain = New Thread(AddressOf aapWebSocket.aafStart)
-            threadMain.ApartmentState = ApartmentState.STA
-            threadMain.Start()
+            threadWebSocket = New Thread(AddressOf aapWebSocket.aafStart)
+            threadWebSocket.ApartmentState = ApartmentState.STA
+            threadWebSocket.Start()
             Application.DoEvents()
 
             aapAplikacja.aafInit()

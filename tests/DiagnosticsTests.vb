@@ -42,13 +42,13 @@ Public Class DiagnosticsTests
         Dim koniec As FieldInfo = GetType(clsWebSocket).GetField("_aapKoniec", Hidden)
         koniec.SetValue(aapWebSocket, True)
         Try
-            Assert.True(threadMain.Join(10000))
+            Assert.True(threadWebSocket.Join(10000))
             action()
         Finally
             koniec.SetValue(aapWebSocket, False)
-            threadMain = New Thread(AddressOf aapWebSocket.aafStart) With {.IsBackground = True}
-            threadMain.SetApartmentState(ApartmentState.STA)
-            threadMain.Start()
+            threadWebSocket = New Thread(AddressOf aapWebSocket.aafStart) With {.IsBackground = True}
+            threadWebSocket.SetApartmentState(ApartmentState.STA)
+            threadWebSocket.Start()
             Assert.True(ProgramFixture.WaitUntil(AddressOf ProgramFixture.PortOpen, 10000))
         End Try
     End Sub

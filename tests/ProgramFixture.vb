@@ -30,7 +30,7 @@ Public Class ProgramFixture
 
     ''' <summary>The WebSocket thread is a foreground thread: let the runner end without it.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        If modAplikacja.threadMain IsNot Nothing Then modAplikacja.threadMain.IsBackground = True
+        If modAplikacja.threadWebSocket IsNot Nothing Then modAplikacja.threadWebSocket.IsBackground = True
     End Sub
 
     Public Shared Function PortOpen() As Boolean
