@@ -52,9 +52,9 @@ Public Class frmGetDowodOsobistyID
             Else
                 ' The library path follows the bitness of Windows; aafGetDowodCertyfikat uses the
                 ' same choice, so keep both in step.
-                Dim b64 = Environment.Is64BitOperatingSystem
+                Dim _64Bit = Environment.Is64BitOperatingSystem
                 Dim strNazwaPliku = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
-                If b64 = False Then
+                If _64Bit = False Then
                     strNazwaPliku = "C:\Program Files\PWPW\e-dowod\32\e-dowod-pkcs11-32.dll"
                 End If
                 ' Without the library only the install notice and Anuluj are usable, so the result
@@ -73,8 +73,7 @@ Public Class frmGetDowodOsobistyID
                 End If
                 ' Kontynuuj closes with OK even when no certificate was read, so the name check
                 ' below decides.
-                Dim r = Me.ShowDialog()
-                If r = Windows.Forms.DialogResult.Cancel Then
+                If Me.ShowDialog() = Windows.Forms.DialogResult.Cancel Then
                     aafGetDowodOsobistyID = enuWynik.Anuluj
                     Exit Function
                 End If
@@ -136,9 +135,9 @@ Public Class frmGetDowodOsobistyID
         Dim certDowod As X509Certificate2 = Nothing
         Try
 
-            Dim b64 = Environment.Is64BitOperatingSystem
+            Dim _64Bit = Environment.Is64BitOperatingSystem
             Dim strNazwaPliku = "C:\Program Files\PWPW\e-dowod\64\e-dowod-pkcs11-64.dll"
-            If b64 = False Then
+            If _64Bit = False Then
                 strNazwaPliku = "C:\Program Files\PWPW\e-dowod\32\e-dowod-pkcs11-32.dll"
             End If
             If Not IO.File.Exists(strNazwaPliku) Then

@@ -163,8 +163,8 @@ Public Class frmStart
 
             If Me.InvokeRequired Then
                 Try
-                    Dim aixProcedure As New aafCheckForUpdateAsyncResultCallback(AddressOf aafCheckForUpdateAsyncResultKomunikat)
-                    Me.Invoke(aixProcedure, New Object() {blnUpdate})
+                    Dim d As New aafCheckForUpdateAsyncResultCallback(AddressOf aafCheckForUpdateAsyncResultKomunikat)
+                    Me.Invoke(d, New Object() {blnUpdate})
                 Catch ex As Exception
 
                 End Try
@@ -205,16 +205,16 @@ Public Class frmStart
         Dim blnResult As Boolean = False
         Try
 
-            Dim urlBank As String = "http://www.vendor.example/exe/appRennenexSign/appRennenexSign.xml"
+            Dim urlAktualizacja As String = "http://www.vendor.example/exe/appRennenexSign/appRennenexSign.xml"
 
-            Dim xmlBankInfo As New XmlDocument
+            Dim xmlAktualizacjaInfo As New XmlDocument
 
-            xmlBankInfo.Load(urlBank)
+            xmlAktualizacjaInfo.Load(urlAktualizacja)
 
-            If xmlBankInfo.GetElementsByTagName("strAplikacja").Count > 0 Then
-                If xmlBankInfo.GetElementsByTagName("strAplikacja")(0).InnerText = "appRennenexSign" Then
-                    If xmlBankInfo.GetElementsByTagName("strWersja").Count > 0 Then
-                        If xmlBankInfo.GetElementsByTagName("strWersja")(0).InnerText <> aapAplikacja.aapWersja.Replace(".", "") Then
+            If xmlAktualizacjaInfo.GetElementsByTagName("strAplikacja").Count > 0 Then
+                If xmlAktualizacjaInfo.GetElementsByTagName("strAplikacja")(0).InnerText = "appRennenexSign" Then
+                    If xmlAktualizacjaInfo.GetElementsByTagName("strWersja").Count > 0 Then
+                        If xmlAktualizacjaInfo.GetElementsByTagName("strWersja")(0).InnerText <> aapAplikacja.aapWersja.Replace(".", "") Then
                             RaiseEvent aaeCheckForUpdateResult(True)
                             Return True
 
@@ -225,7 +225,7 @@ Public Class frmStart
 
             RaiseEvent aaeCheckForUpdateResult(False)
 
-            xmlBankInfo = Nothing
+            xmlAktualizacjaInfo = Nothing
         Catch ex As Exception
 
         End Try
@@ -307,25 +307,25 @@ Public Class frmStart
                                 'Obsluga profili FF
                                 For Each diProfileSub As IO.DirectoryInfo In diProfile.GetDirectories()
 
-                                    Dim certpun As New Diagnostics.Process()
+                                    Dim procCertutil As New Diagnostics.Process()
                                     Dim startpi As New Diagnostics.ProcessStartInfo(strDirPath & "certutil.exe", "-A -n ""Rejestry Notarialne"" -t ""CT,C,C"" -i """ & strDirPath & "ca.crt"" -d ""sql:" & diProfileSub.FullName & """")
                                     startpi.WindowStyle = ProcessWindowStyle.Hidden
                                     startpi.UseShellExecute = True
                                     startpi.RedirectStandardError = False
                                     startpi.Verb = "runas"
-                                    certpun.StartInfo = startpi
-                                    certpun.Start()
-                                    certpun.WaitForExit()
+                                    procCertutil.StartInfo = startpi
+                                    procCertutil.Start()
+                                    procCertutil.WaitForExit()
 
-                                    Dim certpun2 As New Diagnostics.Process()
+                                    Dim procCertutil2 As New Diagnostics.Process()
                                     Dim startpi2 As New Diagnostics.ProcessStartInfo(strDirPath & "certutil.exe", "-A -n ""localhost"" -t ""P,P,P"" -i """ & strDirPath & "cert.der"" -d ""sql:" & diProfileSub.FullName & """")
                                     startpi2.WindowStyle = ProcessWindowStyle.Hidden
                                     startpi2.UseShellExecute = True
                                     startpi2.RedirectStandardError = False
                                     startpi2.Verb = "runas"
-                                    certpun2.StartInfo = startpi2
-                                    certpun2.Start()
-                                    certpun2.WaitForExit()
+                                    procCertutil2.StartInfo = startpi2
+                                    procCertutil2.Start()
+                                    procCertutil2.WaitForExit()
 
                                 Next
 

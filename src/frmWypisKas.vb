@@ -227,8 +227,7 @@ Public Class frmWypisKas
                 ' A missing file still gets a row but no size column.
                 If File.Exists(_aapZalaczniki(i)) Then
                     Dim objFile As New FileInfo(_aapZalaczniki(i).ToString)
-                    Dim PlikRozmiar As Long = objFile.Length
-                    objLvi.SubItems.Add(aafGetPlikRozmiar(PlikRozmiar))
+                    objLvi.SubItems.Add(aafGetPlikRozmiar(objFile.Length))
                 End If
             Next
 
@@ -262,8 +261,7 @@ Public Class frmWypisKas
         ' If the document file is missing, its row has no size and no open link.
         If File.Exists(_aapDokumentNot) Then
             Dim objFile As New FileInfo(_aapDokumentNot)
-            Dim PlikRozmiar As Long = objFile.Length
-            objLvi_DokumentNot.SubItems.Add(aafGetPlikRozmiar(PlikRozmiar))
+            objLvi_DokumentNot.SubItems.Add(aafGetPlikRozmiar(objFile.Length))
             objLvi_DokumentNot.SubItems.Add("pokaż")
         End If
 
@@ -277,8 +275,7 @@ Public Class frmWypisKas
             ' Only existing files get a size and an open link.
             If File.Exists(_aapZalaczniki(i)) Then
                 Dim objFile As New FileInfo(_aapZalaczniki(i).ToString)
-                Dim PlikRozmiar As Long = objFile.Length
-                objLvi.SubItems.Add(aafGetPlikRozmiar(PlikRozmiar))
+                objLvi.SubItems.Add(aafGetPlikRozmiar(objFile.Length))
                 Dim objSubItem As New ListViewItem.ListViewSubItem
                 objSubItem.Text = "pokaż"
                 objSubItem.ForeColor = Color.Blue
@@ -439,57 +436,57 @@ Public Class frmWypisKas
             objOpenFileDialog.Title = "Wybierz załączniki"
 
             If objOpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                Dim _aapTemp As String() = objOpenFileDialog.FileNames
+                Dim arrPliki As String() = objOpenFileDialog.FileNames
                 ' Each picked file is checked on its own, and every rejection shows its own
                 ' message.
-                For i = 0 To _aapTemp.Count - 1
+                For i = 0 To arrPliki.Count - 1
 
                     ' The comparison is trimmed and case-insensitive, so the document file cannot
                     ' come back as an attachment under different casing.
-                    If _aapTemp(i).Trim.ToUpper = _aapDokumentNot.Trim.ToUpper Then
+                    If arrPliki(i).Trim.ToUpper = _aapDokumentNot.Trim.ToUpper Then
 
-                        MessageBox.Show("Plik " & Path.GetFileName(_aapTemp(i)) & " został już wskazany jako Dokument Notarialny. " &
+                        MessageBox.Show("Plik " & Path.GetFileName(arrPliki(i)) & " został już wskazany jako Dokument Notarialny. " &
                                         "Dodanie tego samego pliku jako załącznika nie jest możliwe.", "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
                     Else
-                        Dim bllAktywny As Boolean = True
+                        Dim blnAktywny As Boolean = True
                         ' Answering No to the PDF question skips only this file.
-                        If _aapTemp(i).ToLower.EndsWith(".pdf") Then
+                        If arrPliki(i).ToLower.EndsWith(".pdf") Then
                             If MessageBox.Show("Wybrano plik z rozszerzeniem .pdf." & vbCrLf &
                                                "Zgodnie z postanowieniami art. 84a §3 ustawy Ordynacja podatkowa oraz postanowieniami rozporządzenia w sprawie Krajowych Ram Interoperacyjności, dokumenty skanowane powinny być ograniczone do " &
                                            "niezbędnego minimum (mapy, decyzje administracyjne)." & vbCrLf & vbCrLf & "Czy na pewno chcesz dołączyć plik w formacie PDF?",
                                            "appRennenexSign", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = MsgBoxResult.No Then
-                                bllAktywny = False
+                                blnAktywny = False
                             End If
-                        ElseIf _aapTemp(i).ToLower.EndsWith(".ods") OrElse _aapTemp(i).ToLower.EndsWith(".xls") OrElse _aapTemp(i).ToLower.EndsWith(".xlsx") Then
-                            bllAktywny = True
-                        ElseIf _aapTemp(i).ToLower.EndsWith(".odt") OrElse _aapTemp(i).ToLower.EndsWith(".rtf") OrElse _aapTemp(i).ToLower.EndsWith(".doc") OrElse _aapTemp(i).ToLower.EndsWith(".docx") Then
-                            bllAktywny = True
+                        ElseIf arrPliki(i).ToLower.EndsWith(".ods") OrElse arrPliki(i).ToLower.EndsWith(".xls") OrElse arrPliki(i).ToLower.EndsWith(".xlsx") Then
+                            blnAktywny = True
+                        ElseIf arrPliki(i).ToLower.EndsWith(".odt") OrElse arrPliki(i).ToLower.EndsWith(".rtf") OrElse arrPliki(i).ToLower.EndsWith(".doc") OrElse arrPliki(i).ToLower.EndsWith(".docx") Then
+                            blnAktywny = True
                         Else
                             MessageBox.Show("Wybrane rozszerzenie pliku nie jest dozwolone w załączniku nr 2 do rozporządzenia dotyczącego " &
                             "Krajowych Ram Interoperacyjności, minimalnych wymagań dla rejestrów publicznych i wymiany informacji w postaci elektronicznej " &
                             "i wymagań dla systemów teleinformatycznych.", "appRenneNexSign", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                            bllAktywny = False
+                            blnAktywny = False
                         End If
 
-                        If bllAktywny Then
+                        If blnAktywny Then
                             ' Attachments are stored lowercased, so this duplicate check ignores
                             ' the case of the picked name, and removal by row text later finds the
                             ' same string.
-                            If Not _aapZalaczniki.Contains(_aapTemp(i).ToLower) Then
+                            If Not _aapZalaczniki.Contains(arrPliki(i).ToLower) Then
 
                                 'Rozmiar pliku
-                                Dim objFile As New FileInfo(_aapTemp(i))
+                                Dim objFile As New FileInfo(arrPliki(i))
                                 ' Attachments shorter than 100 bytes are rejected one by one; the
                                 ' other picked files are still processed.
                                 If objFile.Length < 100 Then
-                                    MessageBox.Show("Wybrany plik jest mniejszy niż 1KB! Nazwa pliku: " & Path.GetFileName(_aapTemp(i)), "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                    MessageBox.Show("Wybrany plik jest mniejszy niż 1KB! Nazwa pliku: " & Path.GetFileName(arrPliki(i)), "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 Else
 
                                     ' The lowercased path is what the list shows and what
                                     ' cbtUsun_Click passes to Remove, so both must keep the same
                                     ' form.
-                                    _aapZalaczniki.Add(_aapTemp(i).ToLower)
+                                    _aapZalaczniki.Add(arrPliki(i).ToLower)
                                 End If
 
                             End If

@@ -37,10 +37,10 @@ Public Class frmZalaczniki
     End Sub
     Private Sub aafFrmLoad(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
-            Dim iurAssembly As Reflection.Assembly
-            iurAssembly = Reflection.Assembly.GetExecutingAssembly()
+            Dim objAssembly As Reflection.Assembly
+            objAssembly = Reflection.Assembly.GetExecutingAssembly()
             ' Any exception here skips the control setup below, because it shares the same Try.
-            Me.Icon = New Icon(iurAssembly.GetManifestResourceStream(Me.GetType(), "icoTray1.ico"))
+            Me.Icon = New Icon(objAssembly.GetManifestResourceStream(Me.GetType(), "icoTray1.ico"))
             Me.Text = "appRennenexSign"
             Me.SuspendLayout()
             '------------------------------------------------------------------------------------------------------------------
@@ -173,18 +173,17 @@ Public Class frmZalaczniki
             lsvZalaczniki.HotTracking = False
             lsvZalaczniki.HoverSelection = False
             lsvZalaczniki.MultiSelect = True
-            Dim iurIndex As Integer = 0
-            For iurIndex = 0 To _aapZalaczniki.Count - 1
-                Dim iurItem As ListViewItem
+            Dim i As Integer = 0
+            For i = 0 To _aapZalaczniki.Count - 1
+                Dim objLvi As ListViewItem
                 ' The row Text is the exact path stored in _aapZalaczniki. cbtUsun_Click removes
                 ' entries by this Text, so both must stay identical.
-                iurItem = lsvZalaczniki.Items.Add(_aapZalaczniki(iurIndex).ToString)
-                iurItem.ImageIndex = aafGetImageIndex(_aapZalaczniki(iurIndex).ToString)
+                objLvi = lsvZalaczniki.Items.Add(_aapZalaczniki(i).ToString)
+                objLvi.ImageIndex = aafGetImageIndex(_aapZalaczniki(i).ToString)
                 ' A file that no longer exists still gets a row, but with no size column.
-                If File.Exists(_aapZalaczniki(iurIndex)) Then
-                    Dim iurFile As FileInfo = New FileInfo(_aapZalaczniki(iurIndex).ToString)
-                    Dim iurSize As Long = iurFile.Length
-                    iurItem.SubItems.Add(aafGetPlikRozmiar(iurSize))
+                If File.Exists(_aapZalaczniki(i)) Then
+                    Dim objFile As FileInfo = New FileInfo(_aapZalaczniki(i).ToString)
+                    objLvi.SubItems.Add(aafGetPlikRozmiar(objFile.Length))
                 End If
             Next
         Catch ex As Exception
@@ -202,35 +201,33 @@ Public Class frmZalaczniki
         lsvZalaczniki.BackColor = SystemColors.Info
         lsvZalaczniki.MultiSelect = False
         lsvZalaczniki.HotTracking = True
-        Dim iurItem As ListViewItem
+        Dim objLvi_DokumentNot As ListViewItem
         ' The deed is always the first row, shown in brown so it stands apart from the
         ' attachments.
-        iurItem = lsvZalaczniki.Items.Add(_aapDokumentNot & "    (dokument notarialny)")
-        iurItem.ForeColor = Color.Brown
-        iurItem.Tag = _aapDokumentNot
-        iurItem.ImageIndex = aafGetImageIndex(_aapDokumentNot)
+        objLvi_DokumentNot = lsvZalaczniki.Items.Add(_aapDokumentNot & "    (dokument notarialny)")
+        objLvi_DokumentNot.ForeColor = Color.Brown
+        objLvi_DokumentNot.Tag = _aapDokumentNot
+        objLvi_DokumentNot.ImageIndex = aafGetImageIndex(_aapDokumentNot)
         ' Size and "pokaż" appear only for files that still exist. A missing file shows just its
         ' path.
         If File.Exists(_aapDokumentNot) Then
-            Dim iurFile As FileInfo = New FileInfo(_aapDokumentNot)
-            Dim iurSize As Long = iurFile.Length
-            iurItem.SubItems.Add(aafGetPlikRozmiar(iurSize))
-            iurItem.SubItems.Add("pokaż")
+            Dim objFile As FileInfo = New FileInfo(_aapDokumentNot)
+            objLvi_DokumentNot.SubItems.Add(aafGetPlikRozmiar(objFile.Length))
+            objLvi_DokumentNot.SubItems.Add("pokaż")
         End If
-        Dim iurIndex As Integer = 0
-        For iurIndex = 0 To _aapZalaczniki.Count - 1
-            Dim iurAnotherItem As ListViewItem
-            iurAnotherItem = lsvZalaczniki.Items.Add(_aapZalaczniki(iurIndex).ToString)
-            iurAnotherItem.Tag = _aapZalaczniki(iurIndex).ToString
-            iurAnotherItem.ImageIndex = aafGetImageIndex(_aapZalaczniki(iurIndex).ToString)
-            If File.Exists(_aapZalaczniki(iurIndex)) Then
-                Dim iurFile As FileInfo = New FileInfo(_aapZalaczniki(iurIndex).ToString)
-                Dim iurSize As Long = iurFile.Length
-                iurAnotherItem.SubItems.Add(aafGetPlikRozmiar(iurSize))
-                Dim iurAnotherSubItem As New ListViewItem.ListViewSubItem
-                iurAnotherSubItem.Text = "pokaż"
-                iurAnotherSubItem.ForeColor = Color.Blue
-                iurAnotherItem.SubItems.Add(iurAnotherSubItem)
+        Dim i As Integer = 0
+        For i = 0 To _aapZalaczniki.Count - 1
+            Dim objLvi As ListViewItem
+            objLvi = lsvZalaczniki.Items.Add(_aapZalaczniki(i).ToString)
+            objLvi.Tag = _aapZalaczniki(i).ToString
+            objLvi.ImageIndex = aafGetImageIndex(_aapZalaczniki(i).ToString)
+            If File.Exists(_aapZalaczniki(i)) Then
+                Dim objFile As FileInfo = New FileInfo(_aapZalaczniki(i).ToString)
+                objLvi.SubItems.Add(aafGetPlikRozmiar(objFile.Length))
+                Dim objSubItem As New ListViewItem.ListViewSubItem
+                objSubItem.Text = "pokaż"
+                objSubItem.ForeColor = Color.Blue
+                objLvi.SubItems.Add(objSubItem)
 
             End If
         Next
@@ -296,41 +293,41 @@ Public Class frmZalaczniki
         Try
             cbtFocus.Focus()
             cbtFocus.Select()
-            Dim iurFileDialog As OpenFileDialog
-            iurFileDialog = New OpenFileDialog()
-            iurFileDialog.InitialDirectory = "::{20D04FE0-3AEA-1069-A2D8-08002B30309D}"
-            iurFileDialog.Multiselect = True
-            iurFileDialog.Title = "Wybierz załączniki"
-            If iurFileDialog.ShowDialog() = DialogResult.OK Then
+            Dim objOpenFileDialog As OpenFileDialog
+            objOpenFileDialog = New OpenFileDialog()
+            objOpenFileDialog.InitialDirectory = "::{20D04FE0-3AEA-1069-A2D8-08002B30309D}"
+            objOpenFileDialog.Multiselect = True
+            objOpenFileDialog.Title = "Wybierz załączniki"
+            If objOpenFileDialog.ShowDialog() = DialogResult.OK Then
                 Dim arrPliki() As String
-                arrPliki = iurFileDialog.FileNames
-                Dim iurIndex As Integer
-                For iurIndex = 0 To arrPliki.Count - 1
+                arrPliki = objOpenFileDialog.FileNames
+                Dim i As Integer
+                For i = 0 To arrPliki.Count - 1
                     ' The deed may not also be an attachment. This comparison ignores case and
                     ' surrounding spaces.
-                    If arrPliki(iurIndex).Trim.ToUpper = _aapDokumentNot.Trim.ToUpper Then
-                        MessageBox.Show("Plik " & Path.GetFileName(arrPliki(iurIndex)) & " został już wskazany jako Dokument Notarialny. " &
+                    If arrPliki(i).Trim.ToUpper = _aapDokumentNot.Trim.ToUpper Then
+                        MessageBox.Show("Plik " & Path.GetFileName(arrPliki(i)) & " został już wskazany jako Dokument Notarialny. " &
                                         "Dodanie tego samego pliku jako załącznika nie jest możliwe.",
                             "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    ElseIf _aapZalaczniki.Contains(arrPliki(iurIndex)) Then
+                    ElseIf _aapZalaczniki.Contains(arrPliki(i)) Then
                         'Wskazany plik został już wcześniej dodany jako załącznik
                     Else
-                        Dim iurFile As New FileInfo(arrPliki(iurIndex))
+                        Dim objFile As New FileInfo(arrPliki(i))
                         ' Files shorter than 100 bytes are not added; the others in the same
                         ' selection are still processed.
-                        If iurFile.Length < 100 Then
+                        If objFile.Length < 100 Then
                             ' The name is shown so the user can tell which file of a multiple
                             ' selection was skipped.
-                            MessageBox.Show("Wybrany plik jest mniejszy niż 1KB! Nazwa pliku: " & Path.GetFileName(arrPliki(iurIndex)),
+                            MessageBox.Show("Wybrany plik jest mniejszy niż 1KB! Nazwa pliku: " & Path.GetFileName(arrPliki(i)),
                                             "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Else
-                            _aapZalaczniki.Add(arrPliki(iurIndex))
+                            _aapZalaczniki.Add(arrPliki(i))
                         End If
                     End If
                 Next
                 aafFillZalaczniki()
             End If
-            iurFileDialog = Nothing
+            objOpenFileDialog = Nothing
         Catch exc As Exception
             aafBlad(exc, 0, Me.Name, "cbtDodaj_Click")
         End Try
@@ -341,12 +338,12 @@ Public Class frmZalaczniki
             cbtFocus.Select()
             If lsvZalaczniki.SelectedItems.Count > 0 Then
                 If MessageBox.Show("Czy chcesz usunąć zaznaczony plik z listy?", "appRennenexSign", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
-                    Dim iurIndex As Integer
-                    For iurIndex = 0 To lsvZalaczniki.SelectedItems.Count - 1
+                    Dim i As Integer
+                    For i = 0 To lsvZalaczniki.SelectedItems.Count - 1
                         ' Only _aapZalaczniki changes inside the loop, so SelectedItems stays
                         ' stable until the list is rebuilt. ArrayList.Remove drops the first equal
                         ' string and does nothing if none matches.
-                        _aapZalaczniki.Remove(lsvZalaczniki.SelectedItems(iurIndex).Text)
+                        _aapZalaczniki.Remove(lsvZalaczniki.SelectedItems(i).Text)
                     Next
                     aafFillZalaczniki()
                 End If
@@ -361,18 +358,18 @@ Public Class frmZalaczniki
         Try
             cbtFocus.Focus()
             cbtFocus.Select()
-            Dim iurFileDialog As OpenFileDialog
-            iurFileDialog = New OpenFileDialog()
-            iurFileDialog.Title = "Wybierz plik zawierający dokument notarialny"
-            iurFileDialog.Filter = "Pliki programu Adobe Reader(*.pdf)|*.pdf"
-            iurFileDialog.InitialDirectory = "::{20D04FE0-3AEA-1069-A2D8-08002B30309D}"
-            If iurFileDialog.ShowDialog() = DialogResult.OK Then
+            Dim objOpenFileDialog As OpenFileDialog
+            objOpenFileDialog = New OpenFileDialog()
+            objOpenFileDialog.Title = "Wybierz plik zawierający dokument notarialny"
+            objOpenFileDialog.Filter = "Pliki programu Adobe Reader(*.pdf)|*.pdf"
+            objOpenFileDialog.InitialDirectory = "::{20D04FE0-3AEA-1069-A2D8-08002B30309D}"
+            If objOpenFileDialog.ShowDialog() = DialogResult.OK Then
                 ' The filter can be bypassed by typing a name, so the extension is checked again
                 ' here.
-                If iurFileDialog.FileName.ToLower.EndsWith(".pdf") Then
-                    Dim iurFile As New FileInfo(iurFileDialog.FileName)
+                If objOpenFileDialog.FileName.ToLower.EndsWith(".pdf") Then
+                    Dim objFile As New FileInfo(objOpenFileDialog.FileName)
                     ' The limit comes from aapAplikacja. A file exactly that size is rejected too.
-                    If iurFile.Length <= aapAplikacja.aapDokNotarialnyRozmiarMin Then
+                    If objFile.Length <= aapAplikacja.aapDokNotarialnyRozmiarMin Then
                         MessageBox.Show("Wybrany plik jest mniejszy niż 1KB!" & vbCrLf & vbCrLf &
                                         "Wybierz plik pdf zawierający treść dokumentu notarialnego i spróbuj jeszcze raz ...",
                                             "appRennenexSign", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -380,23 +377,23 @@ Public Class frmZalaczniki
 
                         lblDokumentNotPlikNazwa.ForeColor = Color.CornflowerBlue
                         lblDokumentNotPlikNazwa.Font = New Font("Arial", 10, FontStyle.Bold)
-                        lblDokumentNotPlikNazwa.Text = iurFileDialog.FileName
+                        lblDokumentNotPlikNazwa.Text = objOpenFileDialog.FileName
                         Me.Refresh()
                         Me.SuspendLayout()
                         lblPlikDataModyfikacji.Visible = True
                         lblPlikDataModyfikacjiValue.Visible = True
                         ' The pattern has two spaces between date and time.
-                        lblPlikDataModyfikacjiValue.Text = Format(iurFile.LastWriteTime, "yyyy-MM-dd  HH:mm").Trim
+                        lblPlikDataModyfikacjiValue.Text = Format(objFile.LastWriteTime, "yyyy-MM-dd  HH:mm").Trim
                         lblPlikDataUtworzenia.Visible = True
                         lblPlikDataUtworzeniaValue.Visible = True
-                        lblPlikDataUtworzeniaValue.Text = Format(iurFile.CreationTime, "yyyy-MM-dd  HH:mm").Trim
+                        lblPlikDataUtworzeniaValue.Text = Format(objFile.CreationTime, "yyyy-MM-dd  HH:mm").Trim
                         lblPlikRozmiar.Visible = True
                         lblPlikRozmiarValue.Visible = True
-                        lblPlikRozmiarValue.Text = aafGetPlikRozmiar(iurFile.Length)
-                        iurFile = Nothing
+                        lblPlikRozmiarValue.Text = aafGetPlikRozmiar(objFile.Length)
+                        objFile = Nothing
                         ' The path is stored only after every check passes. A rejected choice
                         ' keeps the previous deed.
-                        _aapDokumentNot = iurFileDialog.FileName
+                        _aapDokumentNot = objOpenFileDialog.FileName
                         cbtDalej.Enabled = True
                         cbtDalej.BackColor = Color.PaleGreen
                         cbtDokumentNotWybierz.Text = "Zmień plik"
@@ -423,18 +420,18 @@ Public Class frmZalaczniki
             If aapWidok = enuWidok.Podsumowanie Then
                 System.Windows.Forms.Application.DoEvents()
                 If lsvZalaczniki.SelectedItems.Count > 0 Then
-                    Dim iurProces As Process = New Process()
+                    Dim objProces As Process = New Process()
                     ' Tag holds the bare path. The deed row's Text carries the "(dokument
                     ' notarialny)" suffix, so Text cannot be used here. UseShellExecute opens the
                     ' file in whatever program Windows associates with its extension. With
                     ' FullRowSelect, a click anywhere on a row opens it, not only on "pokaż".
-                    Dim iurProcesInfo As ProcessStartInfo = New ProcessStartInfo(CStr(lsvZalaczniki.SelectedItems(0).Tag))
-                    iurProcesInfo.WindowStyle = ProcessWindowStyle.Maximized
-                    iurProcesInfo.UseShellExecute = True
-                    iurProcesInfo.RedirectStandardError = False
-                    iurProces.StartInfo = iurProcesInfo
-                    iurProces.Start()
-                    iurProces.Dispose()
+                    Dim objProcesInfo As ProcessStartInfo = New ProcessStartInfo(CStr(lsvZalaczniki.SelectedItems(0).Tag))
+                    objProcesInfo.WindowStyle = ProcessWindowStyle.Maximized
+                    objProcesInfo.UseShellExecute = True
+                    objProcesInfo.RedirectStandardError = False
+                    objProces.StartInfo = objProcesInfo
+                    objProces.Start()
+                    objProces.Dispose()
                 End If
             End If
         Catch exc As Exception
