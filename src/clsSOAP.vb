@@ -54,14 +54,14 @@ Public Class clsSOAP
             Dim strEnvelopeXML As String
 
             Dim xmlED As XmlDocument
-            Dim ixRef As System.Security.Cryptography.Xml.Reference
-            Dim ixSigXML As Microsoft.Xades.XadesSignedXml
-            Dim ifcIT As System.Security.Cryptography.Xml.XmlDsigExcC14NTransform
+            Dim objReference As System.Security.Cryptography.Xml.Reference
+            Dim objSignedXml As Microsoft.Xades.XadesSignedXml
+            Dim objTransform As System.Security.Cryptography.Xml.XmlDsigExcC14NTransform
             Dim cspUpgraded As System.Security.Cryptography.RSACryptoServiceProvider
-            Dim ikniBST As System.Security.Cryptography.Xml.KeyInfoNode
+            Dim objKeyInfoNode As System.Security.Cryptography.Xml.KeyInfoNode
             Dim xmlBST, xmlRef As System.Xml.XmlElement
             Dim xmlBSTIdAttr, xmlBSTValueTypeAttr As XmlAttribute
-            Dim ikiKI As System.Security.Cryptography.Xml.KeyInfo
+            Dim objKeyInfo As System.Security.Cryptography.Xml.KeyInfo
             Dim xmlTS As System.Xml.XmlElement
             Dim xmlAttr As XmlAttribute
             Dim xmlEl, xmlExpires As System.Xml.XmlElement
@@ -116,38 +116,38 @@ Public Class clsSOAP
             'dodaj algorytm RSAPKCS1SHA256SignatureDescription
 
             System.Security.Cryptography.CryptoConfig.AddAlgorithm(GetType(System.Deployment.Internal.CodeSigning.RSAPKCS1SHA256SignatureDescription), "http://www.w3.org/2001/04/xmldsig-more#rsa-sha256")
-            ixRef = New System.Security.Cryptography.Xml.Reference
+            objReference = New System.Security.Cryptography.Xml.Reference
 
-            ixSigXML = New Microsoft.Xades.XadesSignedXml(xmlED)
+            objSignedXml = New Microsoft.Xades.XadesSignedXml(xmlED)
 
             'Dodaj signature method
-            ixSigXML.SignedInfo.SignatureMethod = "http://www.w3.org/2001/04/xmldsig-more#rsa-sha256"
+            objSignedXml.SignedInfo.SignatureMethod = "http://www.w3.org/2001/04/xmldsig-more#rsa-sha256"
 
             'Dodaj SignatureId
-            ixSigXML.Signature.Id = "SignatureId"
+            objSignedXml.Signature.Id = "SignatureId"
 
             'tworzę signedInfo
             Dim signedInfoA As New System.Security.Cryptography.Xml.SignedInfo()
 
             'Dodaj CanonicalizationMethod
-            ixSigXML.SignedInfo.CanonicalizationMethod = "http://www.w3.org/2001/10/xml-exc-c14n#"
+            objSignedXml.SignedInfo.CanonicalizationMethod = "http://www.w3.org/2001/10/xml-exc-c14n#"
             ' The server must canonicalize with the same inclusive prefixes: "soapenv ws" for
             ' SignedInfo and "ws" for the Body reference.
-            DirectCast(ixSigXML.SignedInfo.CanonicalizationMethodObject, System.Security.Cryptography.Xml.XmlDsigExcC14NTransform).InclusiveNamespacesPrefixList = "soapenv ws"
+            DirectCast(objSignedXml.SignedInfo.CanonicalizationMethodObject, System.Security.Cryptography.Xml.XmlDsigExcC14NTransform).InclusiveNamespacesPrefixList = "soapenv ws"
 
             'dodaj referencja id
-            ixRef.Uri = "#id-184F55D6E6169A15E4148585602954632"
+            objReference.Uri = "#id-184F55D6E6169A15E4148585602954632"
 
             'Dodaj Digest Method
-            ixRef.DigestMethod = "http://www.w3.org/2001/04/xmlenc#sha256"
+            objReference.DigestMethod = "http://www.w3.org/2001/04/xmlenc#sha256"
 
             'Dodaj transform
-            ifcIT = New System.Security.Cryptography.Xml.XmlDsigExcC14NTransform
-            ifcIT.InclusiveNamespacesPrefixList = "ws"
-            ixRef.AddTransform(ifcIT)
+            objTransform = New System.Security.Cryptography.Xml.XmlDsigExcC14NTransform
+            objTransform.InclusiveNamespacesPrefixList = "ws"
+            objReference.AddTransform(objTransform)
 
             'dodaj referencję
-            ixSigXML.AddReference(ixRef)
+            objSignedXml.AddReference(objReference)
 
             ' Any exception here, including a private key that is not CSP-based, leaves
             ' cspUpgraded as Nothing, and signing falls back to cert.PrivateKey as is.
@@ -157,12 +157,12 @@ Public Class clsSOAP
             Catch ex As Exception
             End Try
             If Not IsNothing(cspUpgraded) Then
-                ixSigXML.SigningKey = cspUpgraded
+                objSignedXml.SigningKey = cspUpgraded
             Else
-                ixSigXML.SigningKey = cert.PrivateKey
+                objSignedXml.SigningKey = cert.PrivateKey
             End If
 
-            ikniBST = New System.Security.Cryptography.Xml.KeyInfoNode
+            objKeyInfoNode = New System.Security.Cryptography.Xml.KeyInfoNode
             xmlBST = xmlED.CreateElement("wsse", "SecurityTokenReference", "http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd")
             xmlRef = xmlED.CreateElement("wsse:Reference", "http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd")
             xmlBSTIdAttr = xmlED.CreateAttribute("URI")
@@ -172,23 +172,23 @@ Public Class clsSOAP
             xmlBSTValueTypeAttr.Value = "http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-x509-token-profile-1.0#X509v3"
             xmlRef.Attributes.Append(xmlBSTValueTypeAttr)
             xmlBST.AppendChild(xmlRef)
-            ikniBST.Value = xmlBST
+            objKeyInfoNode.Value = xmlBST
 
-            ikiKI = New System.Security.Cryptography.Xml.KeyInfo
-            ikiKI.AddClause(ikniBST)
+            objKeyInfo = New System.Security.Cryptography.Xml.KeyInfo
+            objKeyInfo.AddClause(objKeyInfoNode)
 
-            Dim IXNode As XmlNode = xmlED.GetElementsByTagName("wsse:Security")(0)
+            Dim xmlSecurity As XmlNode = xmlED.GetElementsByTagName("wsse:Security")(0)
 
-            ixSigXML.KeyInfo = ikiKI
+            objSignedXml.KeyInfo = objKeyInfo
             ' Only the Body is referenced. The Signature and the Timestamp are appended to the
             ' header after ComputeSignature, so neither changes the digest, and the Timestamp is
             ' covered by no reference.
-            ixSigXML.ComputeSignature()
+            objSignedXml.ComputeSignature()
 
-            'do IXnode dodaj podpis
+            'do xmlSecurity dodaj podpis
 
-            ixSigXML.GetXml()
-            IXNode.AppendChild(xmlED.ImportNode(ixSigXML.GetXml, True))
+            objSignedXml.GetXml()
+            xmlSecurity.AppendChild(xmlED.ImportNode(objSignedXml.GetXml, True))
 
             'Timestamp
             xmlTS = xmlED.CreateElement("wsu:Timestamp", "http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-utility-1.0.xsd")
@@ -212,8 +212,8 @@ Public Class clsSOAP
             xmlExpires.InnerText = dtmExpires.ToString("yyyy-MM-ddTHH:mm:ss.fffZ")
             xmlTS.AppendChild(xmlED.ImportNode(xmlExpires, True))
 
-            'dodaj Timestamp do IXNode
-            IXNode.AppendChild(xmlED.ImportNode(xmlTS, True))
+            'dodaj Timestamp do xmlSecurity
+            xmlSecurity.AppendChild(xmlED.ImportNode(xmlTS, True))
 
             '' PORT KNOCKING
 
@@ -619,25 +619,25 @@ Public Class clsSOAP
     'Metoda przetwarza kryptograficzne dostawcow uslug jesli ich type jest Microsoft AES Cryptographic Provider (24)
     Private Shared Function aafUpgradeCsp(ByVal privateKey As RSACryptoServiceProvider) As RSACryptoServiceProvider
 
-        Dim pxsCIP As CspKeyContainerInfo = privateKey.CspKeyContainerInfo
+        Dim ci As CspKeyContainerInfo = privateKey.CspKeyContainerInfo
 
         'Preprace and populate SP standard csp parameters object
-        Dim ucspCSP As New CspParameters(24)
+        Dim csp As New CspParameters(24)
         ' Copies container name, key number and machine store so the type-24 provider opens the
         ' certificate's existing key rather than creating one.
-        ucspCSP.KeyContainerName = pxsCIP.KeyContainerName
-        ucspCSP.KeyNumber = CType(pxsCIP.KeyNumber, Integer)
+        csp.KeyContainerName = ci.KeyContainerName
+        csp.KeyNumber = CType(ci.KeyNumber, Integer)
 
         'Possibly UseMachineKeyStore in next statement
-        ucspCSP.Flags = CspProviderFlags.UseExistingKey
+        csp.Flags = CspProviderFlags.UseExistingKey
 
         ' With UseExistingKey, construction throws if the container cannot be opened. The caller
         ' catches that and keeps the original key.
-        If pxsCIP.MachineKeyStore Then ucspCSP.Flags = ucspCSP.Flags Or CspProviderFlags.UseMachineKeyStore
-        If pxsCIP.ProviderType = 24 Then ucspCSP.ProviderName = pxsCIP.ProviderName 'Only assign if uses AES provider
+        If ci.MachineKeyStore Then csp.Flags = csp.Flags Or CspProviderFlags.UseMachineKeyStore
+        If ci.ProviderType = 24 Then csp.ProviderName = ci.ProviderName 'Only assign if uses AES provider
 
         'Return new RSACryptoServiceProvider that uses the Microsoft Enhanced RSA and AES Cryptographic Provider
-        Return New RSACryptoServiceProvider(ucspCSP)
+        Return New RSACryptoServiceProvider(csp)
 
     End Function
 
